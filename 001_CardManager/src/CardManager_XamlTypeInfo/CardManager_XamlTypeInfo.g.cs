@@ -1,0 +1,10 @@
+namespace CardManager.CardManager_XamlTypeInfo
+{
+    delegate void Setter(object instance, object value);
+    delegate object Getter(object instance);
+    delegate void AddToCollection(object instance, object item);
+    delegate void AddToDictionary(object instance, object key, object item);
+    delegate object BoxInstanceMethod(object instance);
+    delegate object CreateFromStringMethod(string args);
+    delegate object Activator();
+}

@@ -1,0 +1,13 @@
+global using CommunityToolkit.Maui.Alerts;
+global using CommunityToolkit.Maui.Views;
+global using System;
+global using System.Collections.Generic;
+global using System.Collections.ObjectModel;
+global using System.Diagnostics;
+global using System.Linq;
+global using System.Threading.Tasks;
+global using System.Windows.Input;
+global using UraniumUI.Icons.MaterialIcons;
+global using UraniumUI.Material.Controls;
+global using UraniumUI.Pages;
+global using System.Text;
