@@ -350,7 +350,7 @@ namespace libPCSC.pcscWrapper
             // get the call number parameter
             nuint RCount2 = (nuint)ReaderState.Length;
             // Make initial call in polling mode (zero timeout) to obtain the current states
-            nuint Ret = SCardGetStatusChange(hContext, UIntPtr.Zero, ReaderState, RCount2);
+            nuint Ret = GetStatusChange(hContext, UIntPtr.Zero, ReaderState, RCount2);
             // A timeout is accepted from the zero-timeout snapshot, because the event states it
             // fills in are still used as the baseline for the next call.
             if (!ReturnValues.IsRet(Ret, PCSC_RETURN.SCARD_S_SUCCESS) && !ReturnValues.IsRet(Ret, PCSC_RETURN.SCARD_E_TIMEOUT))
@@ -368,7 +368,7 @@ namespace libPCSC.pcscWrapper
                 ReaderState[i].dwCurrentState = ReaderState[i].dwEventState;
             }
             // Do the Actual call in infinite mode
-            Ret = SCardGetStatusChange(hContext, Globals.SCARD_INFINITE, ReaderState, RCount2);
+            Ret = GetStatusChange(hContext, Globals.SCARD_INFINITE, ReaderState, RCount2);
             if (!ReturnValues.IsRet(Ret, PCSC_RETURN.SCARD_S_SUCCESS))
             {
                 return null;
@@ -394,6 +394,32 @@ namespace libPCSC.pcscWrapper
         }
 
         /// <summary>
+        /// SCardGetStatusChange for READERSTATE32 arrays: a 64-bit runtime outside Windows (pcsc-lite) takes
+        /// READERSTATE64, so the states are copied over for the call and back.
+        /// </summary>
+        static nuint GetStatusChange(nuint hContext, nuint dwTimeout, READERSTATE32[] ReaderStates, nuint cReaders)
+        {
+            if (OperatingSystem.IsWindows() || !HelperClass.Is64BitRuntime())
+            {
+                return SCardGetStatusChange(hContext, dwTimeout, ReaderStates, cReaders);
+            }
+            READERSTATE64[] RS64 = new READERSTATE64[ReaderStates.Length];
+            for (int i = 0; i < ReaderStates.Length; i++)
+            {
+                RS64[i].szReader = ReaderStates[i].szReader;
+                RS64[i].dwCurrentState = ReaderStates[i].dwCurrentState;
+            }
+            nuint Ret = SCardGetStatusChange(hContext, dwTimeout, RS64, cReaders);
+            for (int i = 0; i < ReaderStates.Length; i++)
+            {
+                ReaderStates[i].dwEventState = (uint)RS64[i].dwEventState;
+                ReaderStates[i].cbAtr = (uint)RS64[i].cbAtr;
+                ReaderStates[i].rgbAtr = RS64[i].rgbAtr;
+            }
+            return Ret;
+        }
+
+        /// <summary>
         /// Helper method that returns a casted Reader State for either 64 or 32bit variant depending on System version to be passed on to C# function calls.
         /// As readerState is an internal structure that must not be used outside, it has been casted into object, so that the cast can be performed within this class.
         /// Hence, those two read/writeach access functions getReaderState and setReaderState are kind of inversely typed.
@@ -407,7 +433,7 @@ namespace libPCSC.pcscWrapper
             myLogger.LogAsHex("Context : ", hContext, LogLevel.Debug);
             myLogger.Log("Reader : ", sReader, LogLevel.Debug);
             // Fill the ReaderStates Struct for For Single call - this is the first part of a poll call
-            if (HelperClass.IsRunningOnMono() && HelperClass.Is64BitRuntime())
+            if (!OperatingSystem.IsWindows() && HelperClass.Is64BitRuntime())
             {
                 // build the struct for first call 64 bit
                 READERSTATE64[] ReaderStates = new READERSTATE64[1];
@@ -457,7 +483,7 @@ namespace libPCSC.pcscWrapper
             myLogger.LogSep("Entering ...", LogLevel.Debug);
             myLogger.LogAsHex("Context : ", hContext, LogLevel.Debug);
             myLogger.Log("Reader : ", sReader, LogLevel.Debug);
-            if (HelperClass.IsRunningOnMono() && HelperClass.Is64BitRuntime())
+            if (!OperatingSystem.IsWindows() && HelperClass.Is64BitRuntime())
             {
                 READERSTATE64 RS64;
                 RS64 = (READERSTATE64)getReaderState(hContext, sReader);
@@ -506,7 +532,7 @@ namespace libPCSC.pcscWrapper
             myLogger.Log("Reader : ", sReader, LogLevel.Debug);
             // A card counts as valid only when it is present and not mute, meaning it did not give
             // an unusable answer to reset.
-            if (HelperClass.IsRunningOnMono() && HelperClass.Is64BitRuntime())
+            if (!OperatingSystem.IsWindows() && HelperClass.Is64BitRuntime())
             {
                 READERSTATE64 RS64;
                 RS64 = (READERSTATE64)getReaderState(hContext, sReader);

@@ -387,10 +387,10 @@ namespace libPCSC.pcscWrapper
 
 		public object getReaderState(nuint hContext, string sReader)
 		{
-            // Mono on a 64-bit runtime needs the 64-bit reader-state layout, and everything else
-            // gets the 32-bit one. When the context or name does not match, an empty structure is
+            // A 64-bit runtime outside Windows (pcsc-lite) needs the 64-bit reader-state layout,
+            // and everything else gets the 32-bit one. When the context or name does not match, an empty structure is
             // returned, not null.
-            if (HelperClass.IsRunningOnMono() && HelperClass.Is64BitRuntime())
+            if (!OperatingSystem.IsWindows() && HelperClass.Is64BitRuntime())
             {
                 READERSTATE64 r = new READERSTATE64();
                 if (hContext == myContextHandle && sReader == myConfig.MyName)
