@@ -7,7 +7,5 @@ global using System.Diagnostics;
 global using System.Linq;
 global using System.Threading.Tasks;
 global using System.Windows.Input;
-global using UraniumUI.Icons.MaterialIcons;
 global using UraniumUI.Material.Controls;
-global using UraniumUI.Pages;
 global using System.Text;

@@ -1,13 +1,8 @@
 using System.Diagnostics.CodeAnalysis;
-using CardManager.Models;
-using CardManager.Resources.Localization;
-using CardManager.Services;
+using CardManager.Classes;
 using CardManager.ViewModels;
-using CommunityToolkit.Maui.Alerts;
 using CommunityToolkit.Maui.Converters;
-using CommunityToolkit.Maui.Core;
-using Microsoft.Maui.Controls.Xaml;
-using UraniumUI.Icons.FontAwesome;
+using libSmartCard.UI;
 
 namespace CardManager.Views;
 
@@ -20,8 +15,48 @@ public partial class MainPage : BasePage
 private CollectionView ReadersCollectionView;
 private CollectionView EmptyReadersCollectionView;
 
+public MainPageViewModel Model { get; private set; }
+
 public MainPage()
 {InitializeComponent();
+LoadBaseLayout(Content);
+BindingContext = this;
+ReInit();
+}
+
+/// <summary>
+/// Lists the readers again (those with a card, then the empty ones) and shows the card in use.
+/// Global calls it after a card was put in or taken out.
+/// </summary>
+public void ReInit()
+{GlobalIni = Global.Instance;
+ReaderListItem[] readers = GlobalIni.MyFactory.ListReaders();
+var model = new MainPageViewModel
+{GlobalIni = GlobalIni,
+Readers = readers.Where(r => r.IsAvailable).ToList(),
+EmptyReaders = readers.Where(r => !r.IsAvailable).ToList()
+};
+model.SelectedReader = model.Readers.FirstOrDefault(r => GlobalIni.MyCard != null && r.ReaderName == GlobalIni.MyCard.Reader);
+try
+{model.UpdateCardInfo();
+}
+catch (Exception ex)
+{Console.WriteLine("Exception: {0}", ex.Message);
+}
+Model = model;
+OnPropertyChanged(nameof(Model));
+}
+
+protected override bool OnBackButtonPressed()
+{// Avoid Disconnect on Back Buttom
+ExitRequest();
+// Returning true consumes the back press so the page is not popped; leaving is left to
+// ExitRequest.
+return true;
+}
+
+private static void ExitRequest()
+{Application.Current?.Quit();
 }
 
 [MemberNotNull(nameof(ReadersGrid))]
@@ -72,7 +107,7 @@ ReadersCollectionView.SetBinding(SelectableItemsView.SelectedItemProperty, new B
 ReadersCollectionView.SelectionMode = SelectionMode.Single;
 ReadersCollectionView.SelectionChanged += SelectedReader_Changed;
 ReadersCollectionView.ItemsLayout = new LinearItemsLayout(ItemsLayoutOrientation.Vertical) { ItemSpacing = 6 };
-ReadersCollectionView.ItemTemplate = new DataTemplate(LoadReaderTemplate);
+ReadersCollectionView.ItemTemplate = CreateReaderItemTemplate();
 ReadersGrid.Children.Add(ReadersCollectionView);
 
 EmptyReadersCollectionView = new CollectionView();
@@ -187,26 +222,54 @@ if (Application.Current != null && Application.Current.Resources.TryGetValue(key
 return null;
 }
 
-private void ReloadMain_Clicked(object? sender, EventArgs e)
-{Application.Current?.Quit();
-// Quit is requested first; if no new instance starts, a long toast reports the failure.
-if (!WindowsHelper.StartNewInstance(true))
-{// show alert that the reload failed
-var toast = Toast.Make("Failed to start a new instance of the application", CommunityToolkit.Maui.Core.ToastDuration.Long);
-#pragma warning disable CA1416
-_ = toast.Show();
-#pragma warning restore CA1416
-}
+private DataTemplate CreateReaderItemTemplate()
+{return new DataTemplate(() =>
+{var stack = new VerticalStackLayout
+{Style = FindResource("CollectionViewMenuStack") as Style
+};
+// Binding IsTCOS on both stack and label greys out the whole entry.
+stack.SetBinding(VisualElement.IsEnabledProperty, "IsTCOS");
+
+var label = new Label();
+label.SetBinding(Label.TextProperty, "ReaderName");
+label.Style = FindResource("CollectionViewMenuItemLabel") as Style;
+label.SetBinding(VisualElement.IsEnabledProperty, "IsTCOS");
+
+stack.Children.Add(label);
+return stack;
+});
 }
 
-private async void SelectedReader_Changed(object? sender, SelectionChangedEventArgs e)
-{if (e.CurrentSelection != null && e.CurrentSelection.FirstOrDefault() is ReaderModel rm)
-{if (BindingContext is MainViewModel mainViewModel && mainViewModel.CurrentCardInformation.Closing == false)
-{// this can be null if we are in the settings view
-// Skipped while card information is closing; otherwise the ini data is read again, reloading when
-// ReloadModified is set.
-await mainViewModel.Model.Ini.Read(reload: mainViewModel.Model.Ini.ReloadModified);
+private object LoadEmptyReaderTemplate()
+{VerticalStackLayout stack = new VerticalStackLayout();
+// Dynamic lookup, so the row follows a style resource replaced at runtime instead of
+// keeping the one found at creation.
+stack.SetDynamicResource(VisualElement.StyleProperty, "CollectionViewMenuStack");
+stack.IsEnabled = false;
+
+Label l = new Label();
+// Resolved against each item's BindingContext; an item without ReaderName shows no
+// text.
+l.SetBinding(Label.TextProperty, new Binding("ReaderName"));
+l.SetDynamicResource(VisualElement.StyleProperty, "CollectionViewMenuItemLabel");
+l.IsEnabled = false;
+
+stack.Children.Add(l);
+return stack;
 }
+
+/// <summary>
+/// Reloads the readers and the card from the start.
+/// </summary>
+private void ReloadMain_Clicked(object? sender, EventArgs e)
+{Global.ReInit();
+ReInit();
+}
+
+private void SelectedReader_Changed(object? sender, SelectionChangedEventArgs e)
+{if (e.CurrentSelection != null && e.CurrentSelection.FirstOrDefault() is ReaderListItem reader)
+{Model.SelectedReader = reader;
+Model.ChangeReader();
 }
 }
 }

@@ -12,6 +12,8 @@ public class CardFactory
 {
     private readonly IpcscWrapper wrapper;
     private readonly nuint context;
+    /// <summary>The watcher has a context of its own: pcsc-lite lets no other call through a context while it waits.</summary>
+    private readonly nuint watchContext;
     private readonly Thread watcher;
     private volatile bool stopped;
 
@@ -22,6 +24,7 @@ public class CardFactory
     {
         wrapper = new pcscWrapperLocal();
         context = wrapper.EstablishContext();
+        watchContext = wrapper.EstablishContext();
         watcher = new Thread(Watch) { IsBackground = true, Name = "ReaderWatcher" };
         watcher.Start();
     }
@@ -42,12 +45,12 @@ public class CardFactory
     public SmartCard Connect(string reader) => new SmartCard(wrapper, context, reader);
 
     /// <summary>
-    /// Ends the watcher: releasing the context cancels its wait.
+    /// Ends the watcher: releasing its context cancels its wait.
     /// </summary>
     public void StopThread()
     {
         stopped = true;
-        wrapper.ReleaseContext(context);
+        wrapper.ReleaseContext(watchContext);
     }
 
     private void Watch()
@@ -57,7 +60,7 @@ public class CardFactory
             readerChange[] changes;
             try
             {
-                changes = wrapper.watchReaders(context);
+                changes = wrapper.watchReaders(watchContext);
             }
             catch
             {

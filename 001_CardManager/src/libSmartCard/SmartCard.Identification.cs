@@ -10,7 +10,7 @@ namespace libSmartCard;
 public partial class SmartCard
 {
     /// <summary>GET DATA tag of the system data object; its inner tags follow.</summary>
-    internal const ushort SystemDataTag = 0xDF20;
+    internal const int SystemDataTag = 0xBF20;
     internal const byte CardTypeTag = 0x80, ChipTypeTag = 0x81, VersionTag = 0x82, FreeMemoryTag = 0x83, MemorySizeTag = 0x84;
 
     /// <summary>Applications the card may hold without listing them in EF.DIR, with their names.</summary>
@@ -23,13 +23,13 @@ public partial class SmartCard
     public string getATRAsString()
     {
         object state = wrapper.getReaderState(context, Reader);
-        (uint length, byte[] atr) = state switch
+        (int length, byte[] atr) = state switch
         {
-            READERSTATE64 s => (s.cbAtr, s.rgbAtr),
-            READERSTATE32 s => (s.cbAtr, s.rgbAtr),
-            _ => (0u, Array.Empty<byte>())
+            READERSTATE64 s => ((int)s.cbAtr, s.rgbAtr),
+            READERSTATE32 s => ((int)s.cbAtr, s.rgbAtr),
+            _ => (0, Array.Empty<byte>())
         };
-        return Convert.ToHexString(atr, 0, (int)length);
+        return Convert.ToHexString(atr, 0, length);
     }
 
     /// <summary>
@@ -40,8 +40,10 @@ public partial class SmartCard
     {
         Check(Send(0xA4, 0x00, 0x0C, new byte[] { 0x3F, 0x00 }));
         Check(Send(0xA4, 0x02, 0x0C, new byte[] { 0x2F, 0x02 }));
-        byte[] gdo = Check(Send(0xB0, 0x00, 0x00, le: 0));
-        return Convert.ToHexString(FindTag(gdo, 0x5A) ?? throw new InvalidDataException("EF.GDO holds no card number."));
+        // The file is shorter than the 256 bytes asked for: 6282 is the usual answer.
+        CardResponse gdo = Send(0xB0, 0x00, 0x00, le: 0);
+        var number = new TLVObject(gdo.SW == 0x6282 ? gdo.Response : Check(gdo));
+        return number.Tag == 0x5A ? Convert.ToHexString(number.Value) : throw new InvalidDataException("EF.GDO holds no card number.");
     }
 
     public string getCardType() => Encoding.ASCII.GetString(SystemData(CardTypeTag));
@@ -80,10 +82,10 @@ public partial class SmartCard
             CardResponse answer = Send(0xB2, record, 0x04, le: 0);
             if (!answer.Success || answer.Response == null)
                 break;
-            byte[] template = FindTag(answer.Response, 0x61) ?? answer.Response;
-            byte[] aid = FindTag(template, 0x4F);
-            if (aid != null)
-                apps.Add(new Applications(Convert.ToHexString(aid), Encoding.ASCII.GetString(FindTag(template, 0x50) ?? Array.Empty<byte>())));
+            var template = new TLVObject(answer.Response);
+            if (template.hasSubObject(0x4F))
+                apps.Add(new Applications(Convert.ToHexString(template.getSubObject(0x4F).Value),
+                    Encoding.ASCII.GetString(template.getSubObject(0x50)?.Value ?? Array.Empty<byte>())));
         }
         return apps.ToArray();
     }
@@ -101,34 +103,9 @@ public partial class SmartCard
     }
 
     private byte[] SystemData(byte tag) =>
-        FindTag(Check(Send(0xCA, SystemDataTag >> 8, SystemDataTag & 0xFF, le: 0)), tag)
+        new TLVObject(Check(Send(0xCA, SystemDataTag >> 8, SystemDataTag & 0xFF, le: 0))).getSubObject(tag)?.Value
             ?? throw new InvalidDataException($"The system data hold no tag {tag:X2}.");
 
     private static byte[] Check(CardResponse answer) =>
         answer.Success ? answer.Response ?? Array.Empty<byte>() : throw new InvalidOperationException($"{answer.Method}: the card answered {answer.Message}.");
-
-    /// <summary>
-    /// The value of the first object with the given one-byte tag among simple BER-TLV objects (lengths up to 0x82).
-    /// </summary>
-    internal static byte[] FindTag(byte[] data, byte tag)
-    {
-        for (int i = 0; i + 1 < data.Length;)
-        {
-            byte t = data[i++];
-            int length = data[i++];
-            if (length == 0x81)
-                length = data[i++];
-            else if (length == 0x82)
-            {
-                length = data[i] << 8 | data[i + 1];
-                i += 2;
-            }
-            if (i + length > data.Length)
-                return null;
-            if (t == tag)
-                return data[i..(i + length)];
-            i += length;
-        }
-        return null;
-    }
 }

@@ -26,6 +26,12 @@ public partial class SmartCard
 
     public bool Connected { get; private set; }
 
+    /// <summary>The reader verifies a PIN on its own pin pad (PC/SC part 10 FEATURE_VERIFY_PIN_DIRECT).</summary>
+    public bool SupportsVerifyPinPad => wrapper.getTerminalFeatures(card).Features.ContainsKey(0x06);
+
+    /// <summary>The reader runs PACE itself (FEATURE_EXECUTE_PACE).</summary>
+    public bool PaceTunnel => wrapper.getTerminalFeatures(card).Features.ContainsKey(0x20);
+
     public void DisConnect()
     {
         if (!Connected)
