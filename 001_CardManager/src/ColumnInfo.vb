@@ -331,7 +331,7 @@ Public Class DbColumnInfoArray
     End Function
 
     ''' <summary>
-    ''' Builds OleDbParameter objects whatever the Command's provider is. OLE DB binds parameters by
+    ''' Builds the parameters through the Command's own provider. OLE DB binds parameters by
     ''' position, so this order must match the placeholders in the SQL text. If Source is Nothing,
     ''' or its value is Nothing for a column that does not allow nulls, the parameter's Value is
     ''' left unset.
@@ -340,13 +340,13 @@ Public Class DbColumnInfoArray
     ByVal Command As System.Data.Common.DbCommand, _
     ByVal Source As System.Data.DataRow) As System.Data.Common.DbCommand
 
-        Dim param As System.Data.OleDb.OleDbParameter
+        Dim param As System.Data.Common.DbParameter
         Dim paraValue As Object = Nothing
 
         With Command.Parameters
             For Each p In mItems
                 If Not String.IsNullOrEmpty(p.ParameterName) Then
-                    param = New System.Data.OleDb.OleDbParameter
+                    param = Command.CreateParameter()
                     param.ParameterName = p.ParameterName
                     param.DbType = p.DbType
                     If p.Size > 0 Then param.Size = p.Size

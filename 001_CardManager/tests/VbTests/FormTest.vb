@@ -1,0 +1,99 @@
+Imports System.IO
+Imports Mono.Data.Sqlite
+
+''' <summary>
+''' Each test starts on a fresh Card.mdb made from Card.sql beside CardManager.exe, as the start
+''' command does, and reaches the forms' controls by name. Modal dialogs that a test opens are
+''' answered by the handlers it queues with OnDialog; any other one fails the test.
+''' </summary>
+<Collection("forms")>
+Public MustInherit Class FormTest
+    Implements IDisposable
+
+    Protected ReadOnly DbPath As String = Path.Combine(Global.CardManager.Environment.ModuleDirectory, "Card.mdb")
+    Private ReadOnly mDialogs As New Queue(Of Action(Of Form))
+    Private ReadOnly mTimer As New Timer With {.Interval = 50}
+    Private mMain As Global.CardManager.formMain
+    Protected UnexpectedDialog As String
+
+    Protected Sub New()
+        File.Delete(DbPath)
+        Using Connection As New SqliteConnection("Data Source=" & DbPath)
+            Connection.Open()
+            Using Command = Connection.CreateCommand()
+                Command.CommandText = File.ReadAllText(Path.Combine(Path.GetDirectoryName(DbPath), "Card.sql"))
+                Command.ExecuteNonQuery()
+            End Using
+        End Using
+        AddHandler mTimer.Tick, AddressOf AnswerDialog
+        mTimer.Start()
+    End Sub
+
+    ''' <summary>
+    ''' formMain, opened on the database as the program opens it.
+    ''' </summary>
+    Protected ReadOnly Property Main As Global.CardManager.formMain
+        Get
+            If mMain Is Nothing Then
+                mMain = New Global.CardManager.formMain()
+                mMain.Show()
+                Application.DoEvents()
+            End If
+            Return mMain
+        End Get
+    End Property
+
+    Protected Shared Function Ctl(Of T As Control)(ByVal Form As Form, ByVal Name As String) As T
+        Return CType(Form.Controls.Find(Name, True)(0), T)
+    End Function
+
+    Protected Function Grid(ByVal Name As String) As DataGridView
+        Return Ctl(Of DataGridView)(Main, Name)
+    End Function
+
+    ''' <summary>
+    ''' The next modal dialog (formCardEditor, or the message box of MsgBox) is handed to Answer.
+    ''' </summary>
+    Protected Sub OnDialog(ByVal Answer As Action(Of Form))
+        mDialogs.Enqueue(Answer)
+    End Sub
+
+    Private Sub AnswerDialog(ByVal sender As Object, ByVal e As EventArgs)
+        For Each Form As Form In Application.OpenForms
+            If Form.Modal AndAlso Form.Visible AndAlso Form.Tag Is Nothing Then
+                Form.Tag = "answered"
+                If mDialogs.Count > 0 Then
+                    mDialogs.Dequeue()(Form)
+                Else
+                    UnexpectedDialog = String.Join(" ", Form.Controls.Cast(Of Control).Select(Function(c) c.Text))
+                    Form.Close()
+                End If
+                Return
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Clicks the button of a message box that shows Text.
+    ''' </summary>
+    Protected Shared Sub Press(ByVal Dialog As Form, ByVal Text As String)
+        Dialog.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = Text).PerformClick()
+    End Sub
+
+    Protected Function Query(ByVal Sql As String) As Object
+        Using Connection As New SqliteConnection("Data Source=" & DbPath)
+            Connection.Open()
+            Using Command = Connection.CreateCommand()
+                Command.CommandText = Sql
+                Return Command.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mTimer.Dispose()
+        If mMain IsNot Nothing Then mMain.Dispose()
+        Assert.Null(UnexpectedDialog)
+    End Sub
+
+End Class
