@@ -39,7 +39,7 @@ card_start() {
 cards_stop() {
   local pid
   for pid in "${CARD_PIDS[@]}" $PCSCD_PID; do
-    kill -TERM "$pid" 2>/dev/null && wait "$pid" 2>/dev/null
+    kill -TERM "$pid" 2>/dev/null && wait "$pid" 2>/dev/null || true
   done
   CARD_PIDS=(); PCSCD_PID=
 }
