@@ -41,9 +41,25 @@ public class Host : IPlatformApplication
     public List<Question> Questions { get; } = new();
     public Shell Shell => window.Page as Shell;
 
-    /// <summary>The page of the shell's current item; the shell creates it when it is first shown.</summary>
-    public Page CurrentPage =>
-        Shell?.CurrentPage ?? (Shell?.CurrentItem?.CurrentItem?.CurrentItem as IShellContentController)?.GetOrCreateContent();
+    /// <summary>The page of the shell's current item, which the shell creates when it is first shown; null when it has none.</summary>
+    public Page CurrentPage
+    {
+        get
+        {
+            try
+            {
+                Page page = Shell?.CurrentPage ?? (Shell?.CurrentItem?.CurrentItem?.CurrentItem as IShellContentController)?.GetOrCreateContent();
+                // A page with a handler is "platform enabled": its alerts reach the window.
+                if (page != null && page.Handler == null)
+                    page.Handler = new HostHandler(context);
+                return page;
+            }
+            catch (InvalidOperationException)
+            {
+                return null;
+            }
+        }
+    }
 
     /// <summary>Starts the app on the host's UI thread and waits until its first page has settled.</summary>
     public static Host Start(string preferencesFile = null)
@@ -68,6 +84,8 @@ public class Host : IPlatformApplication
         Application = Services.GetRequiredService<IApplication>();
         window = (Window)Application.CreateWindow(new ActivationState(context));
         window.Handler = new HostHandler(context);
+        // The window listens for alerts once its page (the shell) has a handler.
+        window.Page.Handler = new HostHandler(context);
     }
 
     /// <summary>Waits until the UI thread has had nothing to do and no page was busy for a moment.</summary>
@@ -199,12 +217,10 @@ public class Host : IPlatformApplication
         refs.Clear();
         var text = new StringBuilder();
         Page page = CurrentPage;
-        if (page != null && page.Handler == null)
-            page.Handler = new HostHandler(context);
         List<ShellContent> menu = MenuItems().ToList();
         text.AppendLine("Menu: " + string.Join("  ", menu.Select((c, i) =>
             $"{i + 1} {c.Title}{(Shell.CurrentItem?.CurrentItem?.CurrentItem == c ? "*" : "")}")));
-        text.AppendLine($"== {(string.IsNullOrEmpty(page?.Title) ? page?.GetType().Name : page.Title)} ==");
+        text.AppendLine($"== {(page == null ? "(no page)" : string.IsNullOrEmpty(page.Title) ? page.GetType().Name : page.Title)} ==");
         if (page is ContentPage contentPage && contentPage.Content != null)
             Walk(contentPage.Content, text, 0);
         foreach (Popup popup in Popup.Open.ToList())

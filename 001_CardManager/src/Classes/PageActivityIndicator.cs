@@ -15,7 +15,7 @@ public class PageActivityIndicator
 }
 
 /// <summary>
-/// The line at the bottom of a page: the program's name and version and the reader in use.
+/// The line at the bottom of a page: the program's name and version.
 /// </summary>
 public class StatusBar
 {
@@ -24,7 +24,6 @@ public class StatusBar
     public void SetValues(Global global)
     {
         VersionInformation version = global.MyVersion;
-        UiElement.Text = $"{version.VersionName} {version.MajorVersion}.{version.MinorVersion}"
-            + (global.MyCard != null && global.MyCard.Connected ? " | " + global.MyCard.Reader : "");
+        UiElement.Text = $"{version.VersionName} {version.MajorVersion}.{version.MinorVersion}";
     }
 }

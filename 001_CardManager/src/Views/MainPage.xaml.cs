@@ -29,7 +29,11 @@ ReInit();
 /// Global calls it after a card was put in or taken out.
 /// </summary>
 public void ReInit()
-{GlobalIni = Global.Instance;
+{if (Dispatcher.IsDispatchRequired)
+{Dispatcher.Dispatch(ReInit);
+return;
+}
+GlobalIni = Global.Instance;
 ReaderListItem[] readers = GlobalIni.MyFactory.ListReaders();
 var model = new MainPageViewModel
 {GlobalIni = GlobalIni,
