@@ -39,9 +39,18 @@ namespace libSmartCard
 
             if ((data[offset] & 0x20) != 0)
             {
-                for (int sub = 0; sub < Value.Length; sub += subObjects.Last().LenTLV)
+                try
                 {
-                    subObjects.Add(new TLVObject(Value, sub));
+                    for (int sub = 0; sub < Value.Length; sub += subObjects.Last().LenTLV)
+                    {
+                        subObjects.Add(new TLVObject(Value, sub));
+                    }
+                }
+                catch (IndexOutOfRangeException)
+                {
+                    // A constructed tag around a value that is no list of objects (the PKCS#15 script
+                    // writes pinReference as A0 01 00) keeps only its value.
+                    subObjects.Clear();
                 }
             }
         }
