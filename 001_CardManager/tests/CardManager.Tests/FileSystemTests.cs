@@ -33,9 +33,9 @@ public class FileSystemTests
     public void TheListingNamesTheTreeAndSelectAnswersTheFcpOfEachFile() => InTransaction(AppFixture.Tcos3Reader, card =>
     {
         Assert.True(card.SelectMF().Success);
-        Assert.Subset(new HashSet<string> { "2F02", "2F00", "0012" }, card.ListFiles().ToHashSet());
-        Assert.Subset(new HashSet<string> { "DF15", "DF01" }, card.ListDirectories().ToHashSet());
-        Assert.DoesNotContain("DF15", card.ListFiles());
+        Assert.Superset(new HashSet<string> { "2F02", "2F00", "0012" }, card.ListFiles().ToHashSet());
+        Assert.Superset(new HashSet<string> { "DF01", "DF07" }, card.ListDirectories().ToHashSet());
+        Assert.DoesNotContain("DF01", card.ListFiles());
 
         FCP dir = card.getFCPFromData(card.SelectFilebyID("2F00", eFileInfo.Response).Response);
         Assert.Equal(("2F00", "1E", InternalFileType.Notset), (dir.FileIDAsString, dir.ShortEFAsString, dir.FileType));
@@ -44,8 +44,8 @@ public class FileSystemTests
         Assert.Equal("Operational, activated", dir.LifeCycleAsString);
         Assert.Null(dir.AccessRules);
 
-        FCP app = card.getFCPFromData(card.SelectApplicationbyFileID("DF15", eFileInfo.AllInfos).Response);
-        Assert.Equal((Pkcs15Aid, "DF"), (app.AIDAsString, app.FileTypeAsString));
+        FCP app = card.getFCPFromData(card.SelectApplicationbyFileID("DF01", eFileInfo.AllInfos).Response);
+        Assert.Equal(("4D534350", "DF"), (app.AIDAsString, app.FileTypeAsString));
         Assert.False(card.FileExists("2F00"));
         Assert.True(card.SelectFilePath("3F002F02", eFileInfo.None).Success);
         Assert.Null(card.getFCPFromData(card.SelectFilebyID("4711", eFileInfo.FCP).Response));
@@ -98,7 +98,7 @@ public class FileSystemTests
     public void RecordsAreAppendedSearchedUpdatedErasedAndProtectedOnceActivated() => InTransaction(AppFixture.Tcos3Reader, card =>
     {
         byte[] keyD = { 0xA0, 0x06, 0x83, 0x01, 0x05, 0x90, 0x01, 0x00 }, free = { 0xA0, 0x03, 0x83, 0x01, 0xFE };
-        Assert.True(card.SelectApplicationbyAppID(Pkcs15Aid).Success);
+        Assert.True(card.SelectMF().Success && card.SelectApplicationbyFileID("DF07").Success);
         FCP template = card.createRecordFCP(528, 0x4712, 0x0102, 6, 0x00, (FileDescriptor)0x14, LifeCycleStatus.Initialisation,
             InternalFileType.EF, true, false, new ACL(new byte[] { 0x84, 0x01, 0xB2, 0x84, 0x01, 0xE4, 0x90, 0x00 }));
         Assert.True(card.createFile(template).Success);
