@@ -1,5 +1,4 @@
 using CardManager.Classes;
-using CardManager.IniFiles;
 namespace CardManager.Views;
 
 public partial class Settings : BasePage

@@ -1,0 +1,43 @@
+using System.Diagnostics;
+using Xunit;
+
+namespace CardManager.Tests;
+
+/// <summary>
+/// The Settings page keeps its choices as preferences: the host program is started twice with the same
+/// preferences folder, as a user would restart the app.
+/// </summary>
+public class SettingsTests
+{
+    [Fact]
+    public void ChangedSettingsAreShownAgainAfterARestart()
+    {
+        string folder = Directory.CreateTempSubdirectory("cardmanager-settings").FullName;
+        string before = RunHost(folder, "menu Settings");
+        Assert.Contains("Lock menu\n[2] CheckBox [ ]", before);
+        Assert.Contains("Online certificate check\n[4] CheckBox [x]", before);
+
+        RunHost(folder, "menu Settings", "check 2", "check 4");
+
+        string after = RunHost(folder, "menu Settings");
+        Assert.Contains("Lock menu\n[2] CheckBox [x]", after);
+        Assert.Contains("Online certificate check\n[4] CheckBox [ ]", after);
+    }
+
+    /// <summary>Runs the host program with its preferences under the folder, sends the commands and quit, and returns the last screen.</summary>
+    private static string RunHost(string configFolder, params string[] commands)
+    {
+        var start = new ProcessStartInfo("dotnet", Path.Combine(AppContext.BaseDirectory, "MauiHost.dll"))
+        {
+            RedirectStandardInput = true, RedirectStandardOutput = true, WorkingDirectory = configFolder
+        };
+        start.Environment["XDG_CONFIG_HOME"] = configFolder;
+        using Process host = Process.Start(start);
+        foreach (string command in commands)
+            host.StandardInput.WriteLine(command);
+        host.StandardInput.WriteLine("quit");
+        string output = host.StandardOutput.ReadToEnd();
+        Assert.True(host.WaitForExit(60000));
+        return output[output.LastIndexOf("Menu:", StringComparison.Ordinal)..];
+    }
+}
