@@ -18,7 +18,8 @@ public class Host : IPlatformApplication
     public const string Help = """
         Commands (<ref> is the [number] shown before an element, its name or its text):
           menu <n|title>           open a page of the flyout menu
-          tap <ref>                tap a button
+          tap <ref>                tap a button (or an item of the open context menu)
+          context <ref>            open the context menu of an element (a right click)
           type <ref> <text>        type into an entry (replaces its text)
           pick <ref> <n|text>      choose an item of a picker
           select <ref> <n|text>    select an item of a list
@@ -31,6 +32,7 @@ public class Host : IPlatformApplication
         """;
 
     private readonly List<Element> refs = new();
+    private MenuFlyout contextMenu;
     private MauiContext context;
     private Window window;
 
@@ -126,9 +128,14 @@ public class Host : IPlatformApplication
         string[] words = line.Split(' ', 2, StringSplitOptions.RemoveEmptyEntries);
         string verb = words.Length > 0 ? words[0] : "show";
         string rest = words.Length > 1 ? words[1] : "";
+        if (verb != "show")
+            contextMenu = null;
         switch (verb)
         {
             case "show":
+                return;
+            case "context":
+                contextMenu = FlyoutBase.GetContextFlyout(Find(rest)) as MenuFlyout ?? throw new ArgumentException("No context menu: " + rest);
                 return;
             case "menu":
                 ShellContent content = Pick(MenuItems().ToList(), rest, c => c.Title);
@@ -138,6 +145,7 @@ public class Host : IPlatformApplication
                 switch (Find(rest))
                 {
                     case IButtonController button: button.SendClicked(); return;
+                    case MenuItem { IsEnabled: true } item: ((IMenuItemController)item).Activate(); return;
                     default: throw new ArgumentException("Not a button: " + rest);
                 }
             case "type":
@@ -229,6 +237,11 @@ public class Host : IPlatformApplication
             if (popup.Content != null)
                 Walk(popup.Content, text, 1);
         }
+        if (contextMenu != null)
+        {
+            text.AppendLine("-- Context menu --");
+            MenuItems(contextMenu, text, "  ");
+        }
         foreach (Question question in Questions)
             text.AppendLine($"-- Alert: {question.Title} -- {question.Message} " +
                 (question.TakesText ? "(answer <text>) " : "") + string.Join(" ", question.Answers.Select((a, i) => $"[{i + 1}] {a}")));
@@ -241,6 +254,20 @@ public class Host : IPlatformApplication
         if (FilePicker.Pending != null)
             text.AppendLine($"-- File picker: {FilePicker.Options?.PickerTitle} -- (file <path> | cancel)");
         return text.ToString();
+    }
+
+    private void MenuItems(IEnumerable<IMenuElement> items, StringBuilder text, string indent)
+    {
+        foreach (var item in items)
+        {
+            if (item is MenuFlyoutSubItem sub)
+            {
+                text.AppendLine(indent + sub.Text + ":");
+                MenuItems(sub, text, indent + "  ");
+            }
+            else if (item is MenuItem menuItem && item is not MenuFlyoutSeparator)
+                text.AppendLine($"{indent}{Ref(menuItem)} {menuItem.Text}{(menuItem.IsEnabled ? "" : " (disabled)")}");
+        }
     }
 
     private void Walk(Element element, StringBuilder text, int depth)
@@ -265,8 +292,8 @@ public class Host : IPlatformApplication
                     text.AppendLine($"{indent}  {++n}{(selected ? "*" : ".")} {Flat(ItemView(list, item), text, depth + 2)}");
                 }
                 return;
-            case Grid grid when grid.Children.All(c => c is Label || c is Button || c is BoxView || !((VisualElement)c).IsVisible):
-                // A grid of labels and buttons: one line a row.
+            case Grid grid when grid.Children.All(c => Cell(c) != null || c is BoxView || !((VisualElement)c).IsVisible):
+                // A grid of labels and buttons (or of cells holding one of them): one line a row.
                 foreach (var row in grid.Children.OfType<View>().Where(v => v.IsVisible && v is not BoxView).GroupBy(Grid.GetRow).OrderBy(g => g.Key))
                     text.AppendLine(indent + string.Join(" | ", row.OrderBy(Grid.GetColumn).Select(Inline)));
                 return;
@@ -283,7 +310,7 @@ public class Host : IPlatformApplication
         return e switch
         {
             Label label => LabelText(label) + disabled,
-            Button button => $"{Ref(e)} Button{name} \"{Icons(button.Text)}\"{disabled}",
+            Button button => $"{Ref(e)} Button{name} \"{Icons(button.Text)}\"{disabled}{(FlyoutBase.GetContextFlyout(button) != null ? " (menu)" : "")}",
             Entry entry => $"{Ref(e)} Entry{name} \"{(entry.IsPassword ? new string('*', entry.Text?.Length ?? 0) : entry.Text)}\" ({entry.Placeholder}){disabled}",
             Editor editor => $"{Ref(e)} Editor{name} \"{editor.Text}\"{disabled}",
             CheckBox box => $"{Ref(e)} CheckBox{name} [{(box.IsChecked ? "x" : " ")}]{disabled}",
@@ -296,11 +323,19 @@ public class Host : IPlatformApplication
         };
     }
 
-    private string Inline(View view) => view switch
+    private string Inline(View view) => Cell(view) switch
     {
         Label label => LabelText(label),
-        Button button => $"{Ref(button)} \"{Icons(button.Text)}\"",
+        Button button => $"{Ref(button)} \"{Icons(button.Text)}\"{(FlyoutBase.GetContextFlyout(button) != null ? " (menu)" : "")}",
         _ => ""
+    };
+
+    /// <summary>A label or button, or a layout that holds just one (a table cell); else null.</summary>
+    private static View Cell(IView view) => view switch
+    {
+        Label or Button => (View)view,
+        Layout { Count: 1 } layout => Cell(layout[0]),
+        _ => null
     };
 
     /// <summary>The text of an item's view on one line; interactive elements in it get their references.</summary>
@@ -362,6 +397,7 @@ public class Host : IPlatformApplication
             return refs[n - 1];
         return refs.FirstOrDefault(e => Name(e) == "#" + reference)
             ?? refs.FirstOrDefault(e => Describe(e)?.Contains($"\"{reference}\"") == true)
+            ?? refs.OfType<MenuItem>().FirstOrDefault(m => m.Text == reference)
             ?? throw new ArgumentException("No element " + reference);
     }
 
