@@ -91,6 +91,11 @@ namespace CardManager.Classes
         CymeVosReg = "Software\\T-Systems\\CardMiniDriverRO";
         CymeVosRegWOW = "Software\\Wow6432Node\\T-Systems\\CardMiniDriverRO";
       }
+      // The driver's registry values and files exist only on Windows.
+      if (!Util.IsWindows())
+      {
+        return;
+      }
       ReadRegistry();
       AddDriverFileInfo();
     }

@@ -50,6 +50,9 @@ namespace CardManager.Classes
     /// </summary>
     public void LoadData()
     {
+      // The containers are read from the card again, so the rows show what create, delete and
+      // mark as default changed. If they cannot be read, the last ones stay.
+      MyContainer = ContainerInfo.readContainerInfo(MyCard) ?? MyContainer;
       ContainerData.Clear();
       // Null entries are skipped, so the grid may have fewer rows than the array.
       foreach (ContainerInfo ci in MyContainer)

@@ -1,4 +1,3 @@
-using CardManager.BaseClasses;
 using CardManager.Classes;
 using CardManager.ViewModels;
 using CardManager.Views.Popups;
@@ -15,6 +14,7 @@ using System.Xml;
 using UraniumUI.Material.Controls;
 using iOS = Microsoft.Maui.Controls.PlatformConfiguration.iOS;
 using static Microsoft.Maui.Controls.PlatformConfiguration.iOSSpecific.Picker;
+using Switch = Microsoft.Maui.Controls.Switch;
 
 namespace CardManager.Views;
 
@@ -86,14 +86,13 @@ public partial class BaseCSP : BasePage {
     protected void AfterLoad() {
         Model.Submenu = new List<BaseCSPViewModel.SubmenuItem>();
 
-        // The CSP configuration entry exists only on Windows. The container overview is always
-        // present.
-        if (Util.IsWindows()) {
-            Model.Submenu.Add(new BaseCSPViewModel.SubmenuItem {
-                Id = "CSPConfig",
-                Name = LocalizationResourceManager.Instance["MiniDriverTCOSInfo"].ToString()
-            });
-        }
+        // The CSP configuration entry holds the reset of the minidriver application, so it is
+        // present everywhere; its registry and driver file values exist only on Windows
+        // (BaseCSPConfig.Refresh). The container overview is always present.
+        Model.Submenu.Add(new BaseCSPViewModel.SubmenuItem {
+            Id = "CSPConfig",
+            Name = LocalizationResourceManager.Instance["MiniDriverTCOSInfo"].ToString()
+        });
 
         Model.Submenu.Add(new BaseCSPViewModel.SubmenuItem {
             Id = "MapFile",
@@ -152,9 +151,9 @@ public partial class BaseCSP : BasePage {
 
         int gridPosition = 0;
 
-        // The registry-backed controls are shown only to an elevated process. Without elevation
+        // The registry-backed controls are shown only to an elevated process on Windows. Elsewhere
         // only Reset and Protocol appear.
-        if (Util.IsProcessElevated()) {
+        if (Util.IsWindows() && Util.IsProcessElevated()) {
             buttonGrid.AddColumnDefinition(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
             Button logButton = new Button();
             // The button carries the target state in BindingContext: false when the PIN pad is on,
@@ -981,6 +980,7 @@ public partial class BaseCSP : BasePage {
             Color primaryColor = primary as Color;
             container.RowColor = primaryColor;
 
+#if WINDOWS
             // Attach an event handler to reset the color when the flyout closes
             var platformView = (((sender as View).Handler as ViewHandler).PlatformView) as Microsoft.UI.Xaml.FrameworkElement;
             // The highlight stays on until the flyout closes, then the row goes back to the
@@ -991,6 +991,7 @@ public partial class BaseCSP : BasePage {
 
             // Open the flyout
             platformView.ContextFlyout.ShowAt(platformView, new Microsoft.UI.Xaml.Controls.Primitives.FlyoutShowOptions { Placement = Microsoft.UI.Xaml.Controls.Primitives.FlyoutPlacementMode.Bottom });
+#endif
         }
     }
 
@@ -1084,9 +1085,13 @@ public partial class BaseCSP : BasePage {
         X509Certificate2? myCert = CertificateManager.LoadCert(GlobalIni.MyCard, containerInfo.AIDAsString, containerInfo.FileIDCertAsString);
         try {
             if (myCert != null) {
+#if WINDOWS
                 if (Util.IsWindows()) {
                     X509Certificate2UI.DisplayCertificate(myCert);
                 } else {
+#else
+                {
+#endif
                     var popup = new CertPopup(new CertInfo(myCert));
                     this.ShowPopup(popup);
                 }
