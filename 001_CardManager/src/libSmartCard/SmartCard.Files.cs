@@ -89,10 +89,10 @@ public partial class SmartCard
     }
 
     /// <summary>READ BINARY of the whole current EF, 256 bytes a command, until the card reports its end.</summary>
-    public CardResponse readBinaryFile() => ReadBinary(-1);
+    public CardResponse readBinaryFile() => InTransaction(() => ReadBinary(-1));
 
     /// <summary>READ BINARY of the first length bytes of the current EF.</summary>
-    public CardResponse readBinaryFile(int length) => ReadBinary(length);
+    public CardResponse readBinaryFile(int length) => InTransaction(() => ReadBinary(length));
 
     /// <summary>
     /// Reads from offset 0: length bytes, or the whole file when length is negative. The card ends a file with 6282
@@ -118,7 +118,9 @@ public partial class SmartCard
     public CardResponse writeBinaryFile(byte[] data) => updateBinaryFile(data, 0);
 
     /// <summary>UPDATE BINARY of the current EF from offset on, 255 bytes a command (the offset goes in P1 P2).</summary>
-    public CardResponse updateBinaryFile(byte[] data, int offset)
+    public CardResponse updateBinaryFile(byte[] data, int offset) => InTransaction(() => UpdateBinary(data, offset));
+
+    private CardResponse UpdateBinary(byte[] data, int offset)
     {
         CardResponse answer;
         int done = 0;
@@ -136,7 +138,9 @@ public partial class SmartCard
     /// Gives the EF fid of the current DF the size of data (RESIZE FILE 00 D4 00 00 with 62 { 80 size, 83 FID }),
     /// which selects it, and writes data.
     /// </summary>
-    public CardResponse writeBinaryFileResize(byte[] data, byte[] fid)
+    public CardResponse writeBinaryFileResize(byte[] data, byte[] fid) => InTransaction(() => ResizeAndWrite(data, fid));
+
+    private CardResponse ResizeAndWrite(byte[] data, byte[] fid)
     {
         byte[] template = TLVObject.generateTLVObject(0x62, SBConvert.Combine(
             TLVObject.generateTLVObject(0x80, new[] { (byte)(data.Length >> 8), (byte)data.Length }),
@@ -169,7 +173,9 @@ public partial class SmartCard
     /// Clears the EF fid of the current DF and leaves it selected: a transparent EF is overwritten with zeros, the records
     /// of a record EF are erased (ERASE RECORD 00 0C 01 05: from record 1 to the last).
     /// </summary>
-    public CardResponse emptyFile(string fid)
+    public CardResponse emptyFile(string fid) => InTransaction(() => Empty(fid));
+
+    private CardResponse Empty(string fid)
     {
         CardResponse selected = SelectFilebyID(fid, eFileInfo.FCP);
         FCP fcp = getFCPFromData(selected.Response);

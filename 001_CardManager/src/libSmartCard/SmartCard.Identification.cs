@@ -36,7 +36,9 @@ public partial class SmartCard
     /// The card's serial number (tag 5A of EF.GDO 2F02 under the MF) as hex. It throws when the card
     /// does not answer, so it also tells whether the card is still there.
     /// </summary>
-    public string getCardNumber()
+    public string getCardNumber() => InTransaction(ReadCardNumber);
+
+    private string ReadCardNumber()
     {
         Check(Send(0xA4, 0x00, 0x0C, new byte[] { 0x3F, 0x00 }));
         Check(Send(0xA4, 0x02, 0x0C, new byte[] { 0x2F, 0x02 }));
@@ -71,7 +73,9 @@ public partial class SmartCard
     /// The applications of EF.DIR (2F00): one record per application, 61 { 4F AID, 50 label }.
     /// Null when the card has no EF.DIR.
     /// </summary>
-    public Applications[] ListApplications()
+    public Applications[] ListApplications() => InTransaction(ReadApplications);
+
+    private Applications[] ReadApplications()
     {
         Check(Send(0xA4, 0x00, 0x0C, new byte[] { 0x3F, 0x00 }));
         if (!Send(0xA4, 0x02, 0x0C, new byte[] { 0x2F, 0x00 }).Success)

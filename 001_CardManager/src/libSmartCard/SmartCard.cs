@@ -58,6 +58,22 @@ public partial class SmartCard
     }
 
     /// <summary>
+    /// Runs commands that rely on the file they select, so that no other connection selects another in between.
+    /// </summary>
+    private T InTransaction<T>(Func<T> commands)
+    {
+        BeginTransaction();
+        try
+        {
+            return commands();
+        }
+        finally
+        {
+            EndTransaction();
+        }
+    }
+
+    /// <summary>
     /// Sends a command APDU and gets the whole answer: 61xx is followed by GET RESPONSE, 6Cxx repeats the
     /// command with the length the card named. A lost connection throws.
     /// </summary>
