@@ -31,7 +31,7 @@ public class CardFactory
 
     public event EventHandler<ReaderChangedArgs> ReaderChanged;
 
-    public bool validContext => wrapper.IsValidContext(context, 0) == 0;
+    public bool validContext => wrapper.IsValidContext(context, 0) != 0;
 
     public bool ReaderExists(string reader) => wrapper.ReaderExists(context, reader);
 
