@@ -12,7 +12,7 @@ namespace libSmartCard.Utility;
 /// <item>cmapfile: 86-byte CONTAINER_MAP_RECORDs: the container name (40 UTF-16 characters, zero-padded), flags
 /// (1 = valid, 2 = default), a reserved byte, then the signature and the key exchange key size in bits (2 bytes
 /// each, little endian).</item>
-/// <item>cardcf: version, PIN freshness, container freshness and file freshness (2 bytes each, little endian).</item>
+/// <item>cardcf: version and PIN freshness (a byte each), container and file freshness (2 bytes each, little endian).</item>
 /// <item>cardapps: the 8-byte names of the applications ("mscp").</item>
 /// <item>container assignment: one 32-byte entry per key of the card: the container (FF = none), the TCOS secret
 /// ID (2 bytes; high byte 09 TCKey, 06 ExternalKey, 08 NetKeyPlus), the key spec (1 AT_KEYEXCHANGE, 2 AT_SIGNATURE,
@@ -44,7 +44,7 @@ public static class CSP
     /// Gives the key of assignment entry index a free container of the map file, with a new name and its key size
     /// as signature or key exchange key. Returns the container's number, or -1.
     /// </summary>
-    public static int activateContainer(int index, SmartCard card, short keySize, bool signatureKey)
+    public static int activateContainer(int index, SmartCard card, short keySize, bool signatureKey) => Transaction(card, () =>
     {
         byte[] cmap = ReadFile(card, CMAPFILE), assignment = ReadFile(card, ZENREREX);
         int entry = HeaderSize + index * EntrySize;
@@ -64,13 +64,13 @@ public static class CSP
         SetLength(cmap, Math.Max(Length(cmap), (id + 1) * RecordSize));
         assignment[entry] = (byte)id;
         return WriteFile(card, CMAPFILE, cmap) && WriteFile(card, ZENREREX, assignment) && updateCacheFile(card) ? id : -1;
-    }
+    });
 
     /// <summary>
     /// Writes the link file of a container: the AID of the key application and the FID of the certificate. An
     /// existing link file is overwritten.
     /// </summary>
-    public static bool createLinkFile(SmartCard card, ushort fileIDLink, byte[] aid, ushort fileIDCert)
+    public static bool createLinkFile(SmartCard card, ushort fileIDLink, byte[] aid, ushort fileIDCert) => Transaction(card, () =>
     {
         byte[] content = SBConvert.Combine(new[] { (byte)aid.Length }, aid, new[] { (byte)(fileIDCert >> 8), (byte)fileIDCert });
         byte[] file = SBConvert.Combine(new byte[] { 0, (byte)content.Length, 0x04, 0x3D, 0 }, content);
@@ -80,7 +80,7 @@ public static class CSP
             && !card.createFile(card.createBinaryFCP((short)file.Length, fileIDLink, 0, LifeCycleStatus.Activated, InternalFileType.Notset, false, false, ACL.TCOS3_ALL)).Success)
             return false;
         return card.writeBinaryFile(file).Success;
-    }
+    });
 
     public static bool invalidateContainer(int id, SmartCard card) => invalidateContainer(id, card, false);
 
@@ -88,7 +88,7 @@ public static class CSP
     /// Empties container id of the map file (all: every container from id on) and takes it from the keys it was
     /// assigned to.
     /// </summary>
-    public static bool invalidateContainer(int id, SmartCard card, bool all)
+    public static bool invalidateContainer(int id, SmartCard card, bool all) => Transaction(card, () =>
     {
         byte[] cmap = ReadFile(card, CMAPFILE), assignment = ReadFile(card, ZENREREX);
         if (cmap == null || assignment == null || id < 0 || (!all && Record(id) + RecordSize > cmap.Length))
@@ -101,10 +101,10 @@ public static class CSP
                 assignment[entry] = 0xFF;
         }
         return WriteFile(card, CMAPFILE, cmap) && WriteFile(card, ZENREREX, assignment) && updateCacheFile(card);
-    }
+    });
 
     /// <summary>Makes the valid container id the only default container.</summary>
-    public static bool setDefaultContainer(int id, SmartCard card)
+    public static bool setDefaultContainer(int id, SmartCard card) => Transaction(card, () =>
     {
         byte[] cmap = ReadFile(card, CMAPFILE);
         if (cmap == null || id < 0 || id * RecordSize >= Length(cmap) || (cmap[Record(id) + 80] & 1) == 0)
@@ -113,10 +113,10 @@ public static class CSP
             cmap[Record(i) + 80] &= 0xFD;
         cmap[Record(id) + 80] |= 2;
         return WriteFile(card, CMAPFILE, cmap) && updateCacheFile(card);
-    }
+    });
 
     /// <summary>Counts the container and file freshness of cardcf up, so that the minidriver reads the card anew.</summary>
-    public static bool updateCacheFile(SmartCard card)
+    public static bool updateCacheFile(SmartCard card) => Transaction(card, () =>
     {
         byte[] cardcf = ReadFile(card, CARDCF);
         if (cardcf == null || Length(cardcf) < 6)
@@ -124,7 +124,7 @@ public static class CSP
         for (int offset = HeaderSize + 2; offset < HeaderSize + 6; offset += 2)
             BitConverter.TryWriteBytes(cardcf.AsSpan(offset), (ushort)(BitConverter.ToUInt16(cardcf, offset) + 1));
         return WriteFile(card, CARDCF, cardcf);
-    }
+    });
 
     /// <summary>The files of the minidriver application other than its own (link files and the minidriver's files).</summary>
     public static string[] ListDeleteableCSPFiles(SmartCard card)
@@ -156,15 +156,29 @@ public static class CSP
     private static bool SelectApplication(SmartCard card) => card.SelectMF().Success && card.SelectApplicationbyAppID(AIDCSP).Success;
 
     /// <summary>A whole file of the minidriver application, or null when it is missing or has no whole header.</summary>
-    internal static byte[] ReadFile(SmartCard card, string fid)
+    internal static byte[] ReadFile(SmartCard card, string fid) => Transaction(card, () =>
     {
         if (!SelectApplication(card) || !card.SelectFilebyID(fid).Success)
             return null;
         CardResponse response = card.readBinaryFile();
         byte[] file = response.Response;
         return response.Success && file != null && file.Length >= HeaderSize && HeaderSize + Length(file) <= file.Length ? file : null;
-    }
+    });
 
     private static bool WriteFile(SmartCard card, string fid, byte[] file) =>
-        SelectApplication(card) && card.SelectFilebyID(fid).Success && card.writeBinaryFile(file).Success;
+        Transaction(card, () => SelectApplication(card) && card.SelectFilebyID(fid).Success && card.writeBinaryFile(file).Success);
+
+    /// <summary>Runs work in one transaction, so that no other connection selects a file in between.</summary>
+    private static T Transaction<T>(SmartCard card, Func<T> work)
+    {
+        card.BeginTransaction();
+        try
+        {
+            return work();
+        }
+        finally
+        {
+            card.EndTransaction();
+        }
+    }
 }
