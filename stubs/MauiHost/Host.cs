@@ -293,7 +293,7 @@ public class Host : IPlatformApplication
                 }
                 return;
             case Grid grid when grid.Children.All(c => Cell(c) != null || c is BoxView || !((VisualElement)c).IsVisible):
-                // A grid of labels and buttons (or of cells holding one of them): one line a row.
+                // A grid of labels, buttons and pickers (or of cells holding one of them): one line a row.
                 foreach (var row in grid.Children.OfType<View>().Where(v => v.IsVisible && v is not BoxView).GroupBy(Grid.GetRow).OrderBy(g => g.Key))
                     text.AppendLine(indent + string.Join(" | ", row.OrderBy(Grid.GetColumn).Select(Inline)));
                 return;
@@ -326,15 +326,18 @@ public class Host : IPlatformApplication
     private string Inline(View view) => Cell(view) switch
     {
         Label label => LabelText(label),
-        Button button => $"{Ref(button)} \"{Icons(button.Text)}\"{(FlyoutBase.GetContextFlyout(button) != null ? " (menu)" : "")}",
+        Button button => $"{Ref(button)} \"{Icons(button.Text)}\"{(button.IsEnabled ? "" : " (disabled)")}{(FlyoutBase.GetContextFlyout(button) != null ? " (menu)" : "")}",
+        Picker picker => Describe(picker),
+        Layout layout => string.Join(" ", layout.OfType<View>().Where(v => v.IsVisible).Select(Inline)),
         _ => ""
     };
 
-    /// <summary>A label or button, or a layout that holds just one (a table cell); else null.</summary>
+    /// <summary>A label, button or picker, or a layout that holds only such (a table cell); else null.</summary>
     private static View Cell(IView view) => view switch
     {
-        Label or Button => (View)view,
+        Label or Button or Picker => (View)view,
         Layout { Count: 1 } layout => Cell(layout[0]),
+        Layout layout when layout.Count > 1 && layout.All(c => Cell(c) != null) => (View)layout,
         _ => null
     };
 

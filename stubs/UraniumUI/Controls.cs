@@ -57,7 +57,8 @@ public class DataGrid : ContentView
                 else
                 {
                     cell = new Label();
-                    if (columns[c].ValueBinding != null) cell.SetBinding(Label.TextProperty, columns[c].ValueBinding);
+                    // A binding serves one target, so each cell gets its own copy of the column's.
+                    if (columns[c].ValueBinding is Binding b) cell.SetBinding(Label.TextProperty, new Binding(b.Path, b.Mode, b.Converter, b.ConverterParameter, b.StringFormat));
                 }
                 cell.BindingContext = items[r];
                 grid.Add(cell, c, r + 1);
