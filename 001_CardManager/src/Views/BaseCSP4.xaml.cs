@@ -1112,6 +1112,7 @@ public partial class BaseCSP4 : BasePage
             Application.Current.Resources.TryGetValue("Primary", out object tmp);
             var color3 = (tmp as Color);
             container.RowColor = color3; // Change color of the touched row
+#if WINDOWS
             var nativeView = ((button.Handler as Microsoft.Maui.Handlers.ViewHandler).PlatformView as Microsoft.UI.Xaml.FrameworkElement);
             // A new Closed handler is added on every click and none is ever removed, so each old
             // handler also runs when the flyout closes.
@@ -1120,6 +1121,7 @@ public partial class BaseCSP4 : BasePage
                 container.RowColor = defaultColor; // Change back the color if nothing happened
             };
             nativeView.ContextFlyout.ShowAt(nativeView, new Microsoft.UI.Xaml.Controls.Primitives.FlyoutShowOptions { Placement = Microsoft.UI.Xaml.Controls.Primitives.FlyoutPlacementMode.Bottom });
+#endif
         }
     }
     /// <summary>

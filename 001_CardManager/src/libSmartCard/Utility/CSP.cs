@@ -143,6 +143,25 @@ public static class CSP
             card.deleteFile(fid);
     }
 
+    /// <summary>
+    /// Resets the minidriver application of a TCOS 4 card (see tcosVFS): empties its container map and frees every
+    /// container assignment of ZENREREX_System.
+    /// </summary>
+    public static bool cleanUp(SmartCard card)
+    {
+        if (!CSPUniCard.invalidateContainer(0, card, true))
+            return false;
+        if (!card.SelectApplicationbyAppID(AIDCSP11).Success || !card.SelectFilebyID(tcosVFS.ZENREREX_System).Success)
+            return false;
+        CardResponse read = card.readBinaryFile();
+        if (!read.Success || read.Response == null)
+            return false;
+        var assignments = new serializedCardCSPData(read.Response, card);
+        for (int i = 0; i < assignments.cci.Count; i++)
+            assignments.DeleteEntry(i);
+        return card.writeBinaryFile(assignments.Serialize()).Success;
+    }
+
     private static int Record(int id) => HeaderSize + id * RecordSize;
 
     internal static int Length(byte[] file) => file[0] << 8 | file[1];

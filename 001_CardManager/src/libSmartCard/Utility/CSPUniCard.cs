@@ -20,67 +20,49 @@ public static class CSPUniCard
     public static byte[] DeactivateGAKP() => Configuration(0x00);
 
     /// <summary>
-    /// Counts up the freshness of cardcf (PINs, containers and files), so that the minidriver reads the card anew.
-    /// Layout: version, PIN freshness, container freshness and file freshness (2 bytes each, little-endian).
+    /// Counts the container and file freshness of cardcf up, so that the minidriver reads the card anew. Layout:
+    /// version, PIN freshness, container freshness and file freshness (2 bytes each, little-endian).
     /// </summary>
     public static void updateCacheFile(SmartCard card)
     {
         byte[] cardcf = tcosVFS.readFile(card, "", "cardcf");
         if (cardcf.Length < 6)
             return;
-        cardcf[1]++;
-        for (int i = 2; i < 6; i += 2)
-        {
-            ushort freshness = (ushort)(BitConverter.ToUInt16(cardcf, i) + 1);
-            cardcf[i] = (byte)freshness;
-            cardcf[i + 1] = (byte)(freshness >> 8);
-        }
+        for (int offset = 2; offset < 6; offset += 2)
+            BitConverter.TryWriteBytes(cardcf.AsSpan(offset), (ushort)(BitConverter.ToUInt16(cardcf, offset) + 1));
         tcosVFS.writeFile(card, "", "cardcf", cardcf);
     }
 
-    /// <summary>
-    /// Takes the container out of the container map (its record no longer valid, nor default); with
-    /// freeAssignment also frees its slot in ZENREREX_System.
-    /// </summary>
-    public static bool invalidateContainer(int index, SmartCard card, bool freeAssignment)
+    /// <summary>Empties container index of the container map (all: every container from index on).</summary>
+    public static bool invalidateContainer(int index, SmartCard card, bool all)
     {
-        card.BeginTransaction();
-        try
-        {
-            byte[] cmap = tcosVFS.readCMAPFile(card);
-            if (cmap == null || index < 0 || (index + 1) * CMAPRecord.Size > cmap.Length)
-                return false;
-            cmap[index * CMAPRecord.Size + CMAPRecord.FlagsOffset] = 0;
-            if (!tcosVFS.writeFile(card, tcosVFS.CMAPDir, tcosVFS.CMAPName, cmap))
-                return false;
-            if (!freeAssignment)
-                return true;
-            // Reading ZENREREX_System leaves it selected for the write.
-            byte[] assignments = tcosVFS.ReadZENREREX(card);
-            if (assignments == null)
-                return false;
-            var data = new serializedCardCSPData(assignments, card);
-            data.DeleteEntry(index);
-            return card.writeBinaryFile(data.Serialize()).Success;
-        }
-        finally
-        {
-            card.EndTransaction();
-        }
+        byte[] cmap = tcosVFS.readCMAPFile(card);
+        if (cmap == null || index < 0 || (!all && (index + 1) * CMAPRecord.Size > cmap.Length))
+            return false;
+        for (int i = index; (i + 1) * CMAPRecord.Size <= cmap.Length && (all || i == index); i++)
+            Array.Clear(cmap, i * CMAPRecord.Size, CMAPRecord.Size);
+        return WriteCMAP(card, cmap);
     }
 
-    /// <summary>Makes a valid container the default one and the others not.</summary>
+    /// <summary>Makes the valid container index the only default container.</summary>
     public static bool setDefaultContainer(int index, SmartCard card)
     {
         byte[] cmap = tcosVFS.readCMAPFile(card);
-        if (cmap == null || index < 0 || (index + 1) * CMAPRecord.Size > cmap.Length)
+        int flags = index * CMAPRecord.Size + CMAPRecord.FlagsOffset;
+        if (cmap == null || index < 0 || (index + 1) * CMAPRecord.Size > cmap.Length || (cmap[flags] & CMAPRecord.ValidFlag) == 0)
             return false;
-        if ((cmap[index * CMAPRecord.Size + CMAPRecord.FlagsOffset] & CMAPRecord.ValidFlag) == 0)
+        for (int i = CMAPRecord.FlagsOffset; i < cmap.Length; i += CMAPRecord.Size)
+            cmap[i] &= unchecked((byte)~CMAPRecord.DefaultFlag);
+        cmap[flags] |= CMAPRecord.DefaultFlag;
+        return WriteCMAP(card, cmap);
+    }
+
+    private static bool WriteCMAP(SmartCard card, byte[] cmap)
+    {
+        if (!tcosVFS.writeFile(card, tcosVFS.CMAPDir, tcosVFS.CMAPName, cmap))
             return false;
-        for (int flags = CMAPRecord.FlagsOffset; flags < cmap.Length; flags += CMAPRecord.Size)
-            cmap[flags] &= unchecked((byte)~CMAPRecord.DefaultFlag);
-        cmap[index * CMAPRecord.Size + CMAPRecord.FlagsOffset] |= CMAPRecord.DefaultFlag;
-        return tcosVFS.writeFile(card, tcosVFS.CMAPDir, tcosVFS.CMAPName, cmap);
+        updateCacheFile(card);
+        return true;
     }
 
     private static byte[] Configuration(byte keyGeneration)

@@ -132,7 +132,7 @@ public static class tcosVFS
             .ToArray();
     }
 
-    internal static byte[] ReadZENREREX(SmartCard card)
+    private static byte[] ReadZENREREX(SmartCard card)
     {
         card.BeginTransaction();
         try
