@@ -426,11 +426,11 @@ namespace CardManager.ViewModels
 
         public PinVerifyReturn DoPinVerify(byte[] pinNew,out PinRuleReturnValue retval)
         {
-            // An elevated process skips every PIN rule and always gets OK.
+            // An elevated process skips every PIN rule and always gets Success.
             if (Util.IsProcessElevated())
             {
-                retval = new PinRuleReturnValue(null, PinVerifyReturn.OK);
-                return PinVerifyReturn.OK;
+                retval = new PinRuleReturnValue(null, PinVerifyReturn.Success);
+                return PinVerifyReturn.Success;
             }
 
             // ASCII decoding turns each byte above 0x7F into '?', so the rules see '?' instead of
@@ -441,10 +441,9 @@ namespace CardManager.ViewModels
             PinVerify pinVerify = new PinVerify();
             if (pinVerify.Init(PinVerifyRules) == false)
             {
-                // Callers get NotPassed as the return value, and only retval carries
-                // ParameterError.
-                retval = new PinRuleReturnValue(null, PinVerifyReturn.ParameterError);
-                return PinVerifyReturn.NotPassed;
+                // Without rules the PIN is not passed: callers and retval get NoRules.
+                retval = new PinRuleReturnValue(null, PinVerifyReturn.NoRules);
+                return PinVerifyReturn.NoRules;
             }
 
             // SelectedPin must not be null. Its MaxLen may already have been changed by ChangePin

@@ -1,5 +1,4 @@
 using CardManager.Classes;
-using CardManager.Services;
 using CardManager.ViewModels;
 using CardManager.Views.Popups;
 using CommunityToolkit.Maui.Core;
