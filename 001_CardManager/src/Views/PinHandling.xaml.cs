@@ -1,8 +1,8 @@
 using CardManager.Classes;
-using CardManager.Resources.Strings;
 using CardManager.ViewModels;
 using CardManager.Views.Popups;
 using CommunityToolkit.Maui;
+using CommunityToolkit.Maui.Converters;
 using CommunityToolkit.Maui.Core;
 using CommunityToolkit.Maui.Views;
 using libSmartCard;
@@ -311,7 +311,7 @@ public partial class PinHandling : BasePage
             {
                 return;
             }
-            else if (popupResponse.Login == LoginReturn.Success)
+            else if (popupResponse.Login == LoginReturn.LoggedIn)
             {
                 // When the model reports a PUK file, success is reported with the PUK text instead
                 // of the general one.
@@ -460,7 +460,7 @@ public partial class PinHandling : BasePage
             {
                 return;
             }
-            else if (popupResponse.Login == LoginReturn.Success)
+            else if (popupResponse.Login == LoginReturn.LoggedIn)
             { 
                 notification = new Notification(LocalizationResourceManager.Instance["ResetRetryCounterSuccess_Message"].ToString(), true, NotificationType.Success);
             }
@@ -596,7 +596,7 @@ public partial class PinHandling : BasePage
             {
                 return;
             }
-            else if (popupResponse.Login == LoginReturn.Success)
+            else if (popupResponse.Login == LoginReturn.LoggedIn)
             {
                 notification = new Notification(LocalizationResourceManager.Instance["InitializePinSuccess_Message"].ToString(), true, NotificationType.Success);
             }
@@ -672,5 +672,578 @@ public partial class PinHandling : BasePage
             SelectedPinOrCrKey_Changed(this, e);
             NotificationView.Show(notification);
         }
+    }
+
+    private async void PickerPinUnlock_Changed(object sender, EventArgs e)
+    {
+        Picker selector = (Picker)sender;
+        int itemIndex = selector.SelectedIndex;
+        // Resetting to index 0 right away puts the picker back on its caption entry, so the same
+        // reset option can be chosen again and fires this handler anew. The chosen index is read
+        // first because the reset itself raises this handler again with index 0, which returns
+        // below.
+        selector.SelectedIndex = 0;
+
+        string resetByName;
+
+        // Index 0 is a caption and -1 means nothing is selected, so only indexes of 1 or more name
+        // a reset method.
+        if (itemIndex > 0) //vermeide falschen Value (-1). Außerdem Index 0 ausschließen, weil als Text verwendet ("Unlock with"/"Entsperren mit")
+        {
+            resetByName = (string)selector.ItemsSource[itemIndex]; //ItemsSource ist ok, da Ddd reinen Text auflistet.
+        }
+        else
+        {
+            return; //Wenn 0 gewählt, dann war es nur der Default-Eintrag.
+        }
+
+        if (GlobalIni.MyCard is not null && GlobalIni.MyCard.Connected)
+        {
+            // The chosen caption is matched against the selected PIN's key name first and its
+            // reset PIN name second. If it matches neither, nothing happens.
+            if (Model.SelectedPin.ResetbyCRName == resetByName)
+            {
+
+                // The reset key must be authenticated before the reset popup is shown. Any result
+                // other than Success or Cancelled ends here with a failure notification.
+                AuthenticateCRPopup popup = new AuthenticateCRPopup(Model, useResetCR: true);         //Für Unblock: Card-Reset-Auth
+                PinPopupReturn popupResponse = (PinPopupReturn)await this.ShowPopupAsync(popup);
+
+                if (popupResponse == null || popupResponse.Login == LoginReturn.Cancelled)
+                {
+                    return;
+                }
+                else if (popupResponse.Login == LoginReturn.LoggedIn) //Abfrage aufgrund Pop-Up-Anzeige
+                {
+                }
+                else
+                {
+                    Notification notification = new(LocalizationResourceManager.Instance["AuthenticationFailed"].ToString(), true, NotificationType.Fail, null);
+                    NotificationView.Show(notification);
+                    return; //Return sorgt dafür, dass es nicht weitergeht.
+                }
+
+                //Wenn hier, dann Authentication beim Card-Reset erfolgreich. Jetzt Reset-Popup Card-Reset
+                ResetPinCRPopup resetPopup = new ResetPinCRPopup(Model);
+
+                PinPopupReturn response = (PinPopupReturn)await this.ShowPopupAsync(resetPopup);
+                if (response == null || response.Login == LoginReturn.Cancelled) //Abfrage aufgrund Pop-Up-Anzeige
+                {
+                }
+                else
+                {
+
+                    Notification notification = null;
+
+                    if (response.Login == LoginReturn.LoggedIn) //Abfrage aufgrund Pop-Up-Anzeige
+                    {
+                        notification = new(LocalizationResourceManager.Instance["UnlockPinSuccess_Message"].ToString(), true, NotificationType.Success, null);
+                    }
+                    else
+                    {
+                        notification = new(LocalizationResourceManager.Instance["UnlockPinFail_Message"].ToString(), true, NotificationType.Fail, null);
+                    }
+                    // This refreshes the selected PIN's display, so a changed counter or state
+                    // shows up before the notification.
+                    SelectedPinOrCrKey_Changed(this, e);
+                    NotificationView.Show(notification);
+                }
+            }
+            else if (Model.SelectedPin.ResetbyName == resetByName)
+            {
+                PinPopupReturn popupResponse = null;
+
+                // Global PINs need no application selection. Any other PIN's application must be
+                // selected on the card before the reset talks to it.
+                if (Model.SelectedPin.GlobalPin == false) //Bei Globalen PINs keine Applikationswahl notwendig.
+                    GlobalIni.MyCard.SelectApplicationbyAppID(Model.SelectedPin.AID);
+
+                if (GlobalIni.MyVersion.UsePinPad && GlobalIni.MyCard.SupportsVerifyPinPad)
+                {
+                    ResetPinPinPadPopup popup = new ResetPinPinPadPopup(Model);
+                    // The popup is shown without awaiting it, so it stays open while the worker
+                    // thread waits for input on the card reader's pin pad.
+                    this.ShowPopup(popup);
+
+                    // The pin pad call blocks until the user finishes on the device, so it runs
+                    // off the UI thread to keep the page responsive.
+                    Thread workerThread = new Thread(ctx =>
+                    {
+                        popupResponse = popup.ResetPinPinPad();
+
+                        // The popup close and the notification touch UI elements, so they are sent
+                        // back to the dispatcher instead of running on the worker thread.
+                        Microsoft.Maui.Controls.Application.Current.Dispatcher.Dispatch(() =>
+                        {
+                            popup.Close(null);
+                            CheckPinResetResponse(popupResponse, e);
+                        });
+                    });
+                    workerThread.Start();
+                }
+                else
+                {
+                    // For these PINs the user is advised to use a pin pad and may cancel. Choosing
+                    // OK continues with entry on screen.
+                    if (Model.SelectedPin.isSigG) //Bei reinen Lesegeräten muss das Gerät selbst die PIN abfragen.
+                    {
+                        if (!await DisplayAlert(Model.SelectedPin.Name, LocalizationResourceManager.Instance["PinPadRecommended_Message"].ToString(), LocalizationResourceManager.Instance["OK"].ToString(), LocalizationResourceManager.Instance["Cancel"].ToString()))
+                        {
+                            return;
+                        }
+                    }
+                    PinInfo pinInfo = Model.GetPinInfoByName(resetByName);
+                    // If the reset PIN is not found by name, the length limits fall back to 6
+                    // through 24.
+                    int minLength = 6;
+                    int maxLength = 24;
+                    if (pinInfo is not null)
+                    {
+                        minLength = pinInfo.MinLen;
+                        maxLength = pinInfo.MaxLen;
+                    }
+                    ResetPinPopup popup = new ResetPinPopup(Model, minLength, maxLength);
+                    Object returnObject = await this.ShowPopupAsync(popup);
+
+                    popupResponse = (PinPopupReturn)returnObject;
+                    CheckPinResetResponse(popupResponse, e);
+                }
+            }
+        }
+    }
+
+    /// <summary>
+    /// Only a popup result that is not null, Cancelled or CardRemoved leads to a refresh and a
+    /// notification. A PinVerifyError without a Rule also returns with no notification.
+    /// </summary>
+    private void CheckPinResetResponse(PinPopupReturn popupResponse, EventArgs e)
+    {
+        if (popupResponse == null)
+        {
+            return;
+        }
+
+        Notification notification = null;
+
+        // Cancelling or removing the card is not reported as a failure, and the display is not
+        // refreshed.
+        if (popupResponse.Login == LoginReturn.Cancelled || popupResponse.Login == LoginReturn.CardRemoved) //Abbruch abfangen.
+        {   
+            return;
+        }
+        else if (popupResponse.Login == LoginReturn.LoggedIn)
+        {
+            notification = new(LocalizationResourceManager.Instance["ChangeSuccessful"].ToString(), true, NotificationType.Success, null);
+            
+        }
+        else if (popupResponse.Login == LoginReturn.PinVerifyError)
+        {
+            if (popupResponse.Rule == null)
+                return;
+
+            switch (popupResponse.Rule.Value)
+            {
+                // A PinVerifyError that carries a Success rule leaves the notification null, which
+                // is passed on to NotificationView.Show as it is.
+                case PinVerifyReturn.Success:
+                    break;
+                case PinVerifyReturn.PinTooShort:
+                    notification = new(LocalizationResourceManager.Instance["ChangeFailed"].ToString(), true, NotificationType.Fail, LocalizationResourceManager.Instance["PinRuleTooShort_Message"].ToString());
+                    break;
+                case PinVerifyReturn.PinTooLong:
+                    notification = new(LocalizationResourceManager.Instance["ChangeFailed"].ToString(), true, NotificationType.Fail, LocalizationResourceManager.Instance["PinRuleTooLong_Message"].ToString());
+                    break;
+                case PinVerifyReturn.RuleVerificationError:
+                    String msg = LocalizationResourceManager.Instance["PinRuleRuledOut_Message"].ToString() + "\n";
+                    // The rule-specific text is added only when a rule type is set. Ids other than
+                    // 1 and 2 get the general message alone.
+                    if (popupResponse.Rule.Rule.RuleType != default(PinRuleType))
+                    {
+                        switch (popupResponse.Rule.Rule.Id)
+                        {
+                            case 1:
+                                msg += LocalizationResourceManager.Instance["PinRuleRuledOutId1_Message"].ToString() ;
+                                break;
+                            case 2:
+                                msg += LocalizationResourceManager.Instance["PinRuleRuledOutId2_Message"].ToString();
+                                break;
+                            default:
+                                break;
+                        }
+                    }
+                    notification = new(LocalizationResourceManager.Instance["ChangeFailed"].ToString(), true, NotificationType.Fail, msg);
+                    break;
+                case PinVerifyReturn.UnknownError:
+                    notification = new(LocalizationResourceManager.Instance["ChangeFailed"].ToString(), true, NotificationType.Fail, LocalizationResourceManager.Instance["PinRuleUnknownError_Message"].ToString());
+                    break;
+                case PinVerifyReturn.PinNotInitialized:
+                    notification = new(LocalizationResourceManager.Instance["ChangeFailed"].ToString(), true, NotificationType.Fail, LocalizationResourceManager.Instance["PinRuleUnknownError_Message"].ToString());
+                    break;
+                case PinVerifyReturn.NoRules:
+                    notification = new(LocalizationResourceManager.Instance["ChangeFailed"].ToString(), true, NotificationType.Fail, LocalizationResourceManager.Instance["PinRuleNoRules_Message"].ToString());
+                    break;
+                case PinVerifyReturn.Wrong:
+                    notification = new(LocalizationResourceManager.Instance["ChangeFailed"].ToString(), true, NotificationType.Fail, LocalizationResourceManager.Instance["PinRuleUnknownError_Message"].ToString());
+                    break;
+                default:
+                    break;
+            }
+        }
+        else
+        {
+            // Any other login result shows the message the popup returned as the notification
+            // detail.
+            notification = new(LocalizationResourceManager.Instance["ChangeFailed"].ToString(), true, NotificationType.Fail, popupResponse.Message);
+        }
+
+
+        SelectedPinOrCrKey_Changed(this, e); //Aufruf um Zähler zu aktualisieren.
+        NotificationView.Show(notification);
+    }
+
+    private async void ButtonCrKeyEnter_Clicked(object sender, EventArgs e)
+    {
+        if (GlobalIni.MyCard is not null && GlobalIni.MyCard.Connected)
+        {
+            // useResetCR false authenticates with the selected key itself, not with the key used
+            // for unlocking.
+            AuthenticateCRPopup popup = new AuthenticateCRPopup(Model, useResetCR: false); 
+            PinPopupReturn popupResponse = (PinPopupReturn)await this.ShowPopupAsync(popup);
+            CheckCrKeyEnterResponse(popupResponse, e);
+        }
+    }
+
+    private void CheckCrKeyEnterResponse(PinPopupReturn popupResponse, EventArgs e)
+    {
+        if (popupResponse == null)
+        {
+            return;
+        }
+
+        Notification notification = null;
+
+        // As with PIN reset, cancelling or removing the card ends without a notification or
+        // refresh.
+        if (popupResponse.Login == LoginReturn.Cancelled || popupResponse.Login == LoginReturn.CardRemoved) //Abbruch abfangen.
+        {
+            return;
+        }
+        else if (popupResponse.Login == LoginReturn.LoggedIn) //Abfrage aufgrund Pop-Up-Anzeige
+        {
+            notification = new(LocalizationResourceManager.Instance["AuthenticationSuccessful"].ToString(), true, NotificationType.Success, null);
+        }
+        else
+        {
+            notification = new(LocalizationResourceManager.Instance["AuthenticationFailed"].ToString(), true, NotificationType.Fail, null);
+        }
+
+        SelectedPinOrCrKey_Changed(this, e);
+        NotificationView.Show(notification);
+    }
+
+    private async void ButtonCrKeyChange_Clicked(object sender, EventArgs e)
+    {
+        if (GlobalIni.MyCard is not null && GlobalIni.MyCard.Connected)
+        {
+            // The key can only be changed after it has been authenticated in the same flow. The
+            // change popup is reached only on Success.
+            AuthenticateCRPopup authCRPopup = new AuthenticateCRPopup(Model, useResetCR: false);
+            PinPopupReturn popupResponse = (PinPopupReturn)await this.ShowPopupAsync(authCRPopup);
+
+            if (popupResponse == null || popupResponse.Login == LoginReturn.Cancelled)
+            {
+                return;
+            }
+            else if (popupResponse.Login == LoginReturn.LoggedIn) //Abfrage aufgrund Pop-Up-Anzeige
+            { }
+            else
+            {
+                Notification notification = new(LocalizationResourceManager.Instance["AuthenticationFailed"].ToString(), true, NotificationType.Fail, null);
+                NotificationView.Show(notification);
+                return; //Return sorgt dafür, dass es nicht weitergeht.
+            }
+
+            ChangeCrKeyPopup popup = new ChangeCrKeyPopup(Model);
+            // This popup returns a bool, unlike the other popups that return PinPopupReturn. A
+            // null result would make this unboxing throw.
+            bool returnObject = (bool)await this.ShowPopupAsync(popup);
+            CheckCrKeyChangeResponse(returnObject, e);
+        }
+    }
+
+    private void CheckCrKeyChangeResponse(bool popupResponse, EventArgs e)
+    {
+
+        Notification notification = null;
+
+        if (popupResponse == true)
+        {
+            notification= new(LocalizationResourceManager.Instance["ChangeKeySuccessful"].ToString(), true, NotificationType.Success, null);
+        }
+        else
+        {
+                notification = new(LocalizationResourceManager.Instance["ChangeKeyFailed"].ToString(), true, NotificationType.Fail, null);
+        }
+
+        SelectedPinOrCrKey_Changed(this, e); //Aufruf um Zähler zu aktualisieren.
+        NotificationView.Show(notification);
+    }
+
+    protected override void OnAppearing()
+    {
+        base.OnAppearing();
+        // The handler is added on appearing and removed on disappearing, so it is attached only
+        // while the page is shown and is never added twice.
+        SizeChanged += OnPageSizeChanged;
+    }
+
+    protected override void OnDisappearing()
+    {
+        base.OnDisappearing();
+        SizeChanged -= OnPageSizeChanged;
+    }
+    private void OnPageSizeChanged(object sender, System.EventArgs e)
+    {
+        // The activity indicator's width follows the page width whenever the page is resized.
+        if(PageActivityIndicator != null)
+            PageActivityIndicator.SetWidth(this.Width);
+    }
+
+    private CollectionView PinAndCrKeyCollectionView;
+    private Picker PinUnlockPicker;
+
+    private void InitializeComponent ()
+    {
+        var isNotNullConverter = new IsNotNullConverter ();
+        var invertedBoolConverter = new InvertedBoolConverter ();
+        // The converters are created once and shared by every binding that uses them on this
+        // page.
+        Resources = new ResourceDictionary
+        {
+            { "IsNotNullConverter", isNotNullConverter },
+            { "InvertedBoolConverter", invertedBoolConverter }
+        };
+
+        // Throws if the application or the named style is missing; the page is built only
+        // after the application resources have been loaded.
+        static Style StyleOf (string key) => (Style) Application.Current!.Resources [key];
+
+        // The translate extension is resolved once here into a binding, so labels follow later
+        // language changes through that binding rather than keeping a fixed string.
+        static BindingBase Translate (string name) =>
+            ((IMarkupExtension<BindingBase>) new TranslateExtension { Name = name }).ProvideValue (null!);
+
+        // Passing 0 for rows or columns leaves that definition collection empty, and the grid
+        // then uses its implicit single row or column.
+        static Grid AutoGrid (int rows, int columns)
+        {
+            var grid = new Grid ();
+            for (int i = 0; i < rows; i++)
+                grid.RowDefinitions.Add (new RowDefinition (GridLength.Auto));
+            for (int i = 0; i < columns; i++)
+                grid.ColumnDefinitions.Add (new ColumnDefinition (GridLength.Auto));
+            return grid;
+        }
+
+        static Label TextLabel (BindingBase text)
+        {
+            var label = new Label ();
+            label.SetBinding (Label.TextProperty, text);
+            return label;
+        }
+
+        // Enablement comes from a model property path, so the buttons enable and disable with
+        // the model's state and not in these handlers.
+        static Button ActionButton (string isEnabledPath, string textName, EventHandler clicked)
+        {
+            var button = new Button { VerticalOptions = LayoutOptions.Center, HorizontalOptions = LayoutOptions.Center };
+            button.SetBinding (VisualElement.IsEnabledProperty, new Binding (isEnabledPath));
+            button.SetBinding (Button.TextProperty, Translate (textName));
+            button.Clicked += clicked;
+            return button;
+        }
+
+        // Three columns: the list, a one-pixel divider, and the detail area that takes the
+        // remaining width.
+        var mainGrid = new Grid { Style = StyleOf ("MainGrid") };
+        mainGrid.RowDefinitions.Add (new RowDefinition (GridLength.Star));
+        mainGrid.ColumnDefinitions.Add (new ColumnDefinition (GridLength.Auto));
+        mainGrid.ColumnDefinitions.Add (new ColumnDefinition (GridLength.Auto));
+        mainGrid.ColumnDefinitions.Add (new ColumnDefinition (GridLength.Star));
+
+        // List of PINs and cryptographic keys
+        var listScroll = new ScrollView { Orientation = ScrollOrientation.Both };
+        var listStack = new VerticalStackLayout ();
+        var pinsHeader = TextLabel (Translate ("Pins"));
+        pinsHeader.Style = StyleOf ("HeaderLabel");
+        listStack.Children.Add (pinsHeader);
+
+        PinAndCrKeyCollectionView = new CollectionView
+        {
+            Margin = new Thickness (0, 12, 0, 0),
+            HorizontalOptions = LayoutOptions.Start,
+            SelectionMode = SelectionMode.Single,
+            ItemsLayout = new LinearItemsLayout (ItemsLayoutOrientation.Vertical) { ItemSpacing = 6 },
+            ItemTemplate = CreatePinItemTemplate ()
+        };
+        PinAndCrKeyCollectionView.SetBinding (ItemsView.ItemsSourceProperty, new Binding ("Model.PinAndCrKeyInfos"));
+        PinAndCrKeyCollectionView.SetBinding (SelectableItemsView.SelectedItemProperty, new Binding ("Model.SelectedPinOrCrKey"));
+        PinAndCrKeyCollectionView.SelectionChanged += SelectedPinOrCrKey_Changed;
+        listStack.Children.Add (PinAndCrKeyCollectionView);
+        listScroll.Content = listStack;
+        mainGrid.Add (listScroll, 0, 0);
+
+        mainGrid.Add (new BoxView { WidthRequest = 1, HorizontalOptions = LayoutOptions.Fill }, 1, 0);
+
+        // Details of the selected PIN
+        var pinScroll = new ScrollView { Orientation = ScrollOrientation.Both };
+        // The PIN panel and the key panel share column 2 of the main grid; each is shown only
+        // while its selected item is non-null, so the model is expected to keep at most one of
+        // SelectedPin and SelectedCrKey set.
+        pinScroll.SetBinding (VisualElement.IsVisibleProperty, new Binding ("Model.SelectedPin", converter: isNotNullConverter));
+        var pinGrid = AutoGrid (3, 0);
+
+        var pinHeader = TextLabel (new Binding ("Model.SelectedPin.Name"));
+        pinHeader.Style = StyleOf ("HeaderLabel");
+        pinGrid.Add (pinHeader, 0, 0);
+
+        var pinButtons = AutoGrid (0, 5);
+        pinButtons.ColumnSpacing = 6;
+        pinButtons.Margin = new Thickness (0, 12, 0, 0);
+        pinButtons.Add (ActionButton ("Model.IsEnabledPinEnter", "EnterPin", ButtonPinEnter_Clicked), 0, 0);
+        pinButtons.Add (ActionButton ("Model.IsEnabledPinChange", "ChangePin", ButtonPinChange_Clicked), 1, 0);
+        pinButtons.Add (ActionButton ("Model.IsEnabledResetCount", "ResetRetryCounter", ButtonResetCount_Clicked), 2, 0);
+        var pinInitButton = ActionButton ("Model.IsEnabledPinInit", "InitializePin", ButtonPinInit_Clicked);
+        // The init button can be hidden on its own while its column stays in place, so the
+        // picker keeps column 4.
+        pinInitButton.SetBinding (VisualElement.IsVisibleProperty, new Binding ("Model.IsVisiblePinInit"));
+        pinButtons.Add (pinInitButton, 3, 0);
+
+        PinUnlockPicker = new Picker ();
+        // The same flag drives both visibility and enablement, so the picker is never shown in
+        // a disabled state.
+        PinUnlockPicker.SetBinding (VisualElement.IsVisibleProperty, new Binding ("Model.IsEnabledPinUnlock"));
+        PinUnlockPicker.SetBinding (VisualElement.IsEnabledProperty, new Binding ("Model.IsEnabledPinUnlock"));
+        PinUnlockPicker.SelectedIndexChanged += PickerPinUnlock_Changed;
+        // On iOS the picker reports a new selection only when the user finishes with it, not
+        // while scrolling, so the model's SelectedPin changes once per choice.
+        PinUnlockPicker.SetValue (Microsoft.Maui.Controls.PlatformConfiguration.iOSSpecific.Picker.UpdateModeProperty,
+            Microsoft.Maui.Controls.PlatformConfiguration.iOSSpecific.UpdateMode.WhenFinished);
+        pinButtons.Add (PinUnlockPicker, 4, 0);
+        pinGrid.Add (pinButtons, 0, 1);
+
+        var pinInfo = AutoGrid (8, 2);
+        pinInfo.RowSpacing = 3;
+        pinInfo.ColumnSpacing = 6;
+        pinInfo.Add (TextLabel (Translate ("Name_Label")), 0, 0);
+        pinInfo.Add (TextLabel (new Binding ("Model.SelectedPin.Name")), 1, 0);
+        pinInfo.Add (TextLabel (Translate ("ApplicationID_Label")), 0, 1);
+        // The global label and the AID label sit in the same cell with opposite visibility
+        // bindings on GlobalPin, so exactly one of them is shown.
+        var globalPinLabel = TextLabel (Translate ("GlobalPin"));
+        globalPinLabel.SetBinding (VisualElement.IsVisibleProperty, new Binding ("Model.SelectedPin.GlobalPin"));
+        pinInfo.Add (globalPinLabel, 1, 1);
+        var pinAidLabel = TextLabel (new Binding ("Model.SelectedPin.AID"));
+        pinAidLabel.SetBinding (VisualElement.IsVisibleProperty, new Binding ("Model.SelectedPin.GlobalPin", converter: invertedBoolConverter));
+        pinInfo.Add (pinAidLabel, 1, 1);
+        pinInfo.Add (TextLabel (Translate ("PinID_Label")), 0, 2);
+        pinInfo.Add (TextLabel (new Binding ("Model.SelectedPin.ID")), 1, 2);
+        pinInfo.Add (TextLabel (Translate ("ResetPin_Label")), 0, 3);
+        pinInfo.Add (TextLabel (new Binding ("Model.SelectedPin.ResetbyName")), 1, 3);
+        pinInfo.Add (TextLabel (Translate ("ResetKey_Label")), 0, 4);
+        pinInfo.Add (TextLabel (new Binding ("Model.SelectedPin.ResetbyCRName")), 1, 4);
+        pinInfo.Add (TextLabel (Translate ("MinLength_Label")), 0, 5);
+        pinInfo.Add (TextLabel (new Binding ("Model.SelectedPin.MinLen")), 1, 5);
+        pinInfo.Add (TextLabel (Translate ("MaxLength_Label")), 0, 6);
+        pinInfo.Add (TextLabel (new Binding ("Model.SelectedPin.MaxLen")), 1, 6);
+        pinInfo.Add (TextLabel (Translate ("RetryCounter_Label")), 0, 7);
+        // The retry count comes from Model.PinStatus rather than from the selected PIN, so it
+        // shows whatever status the model last loaded.
+        pinInfo.Add (TextLabel (new Binding ("Model.PinStatus.RetryCount")), 1, 7);
+
+        var pinDetails = AutoGrid (1, 1);
+        pinDetails.Margin = new Thickness (0, 12, 0, 0);
+        pinDetails.Add (new Border { Style = StyleOf ("ContentView"), Content = pinInfo }, 0, 0);
+        pinGrid.Add (pinDetails, 0, 2);
+        pinScroll.Content = pinGrid;
+        mainGrid.Add (pinScroll, 2, 0);
+
+        // Details of the selected cryptographic key
+        var keyScroll = new ScrollView { Orientation = ScrollOrientation.Both };
+        keyScroll.SetBinding (VisualElement.IsVisibleProperty, new Binding ("Model.SelectedCrKey", converter: isNotNullConverter));
+        var keyGrid = AutoGrid (3, 0);
+        keyGrid.RowSpacing = 3;
+
+        var keyHeader = TextLabel (new Binding ("Model.SelectedCrKey.Name"));
+        keyHeader.Style = StyleOf ("HeaderLabel");
+        keyGrid.Add (keyHeader, 0, 0);
+
+        var keyButtons = AutoGrid (0, 2);
+        keyButtons.ColumnSpacing = 6;
+        keyButtons.Margin = new Thickness (0, 12, 0, 0);
+        keyButtons.Add (ActionButton ("Model.IsEnabledCrKeyEnter", "EnterKey", ButtonCrKeyEnter_Clicked), 0, 0);
+        keyButtons.Add (ActionButton ("Model.IsEnabledCrKeyChange", "ChangeKey", ButtonCrKeyChange_Clicked), 1, 0);
+        keyGrid.Add (keyButtons, 0, 1);
+
+        var keyInfo = AutoGrid (7, 2);
+        keyInfo.RowSpacing = 3;
+        keyInfo.ColumnSpacing = 6;
+        keyInfo.Add (TextLabel (Translate ("Name_Label")), 0, 0);
+        keyInfo.Add (TextLabel (new Binding ("Model.SelectedCrKey.Name")), 1, 0);
+        keyInfo.Add (TextLabel (Translate ("ApplicationID_Label")), 0, 1);
+        // Same pairing as for PINs: GlobalKey picks which of the two labels in this cell is
+        // visible.
+        var globalKeyLabel = TextLabel (Translate ("GlobalKey"));
+        globalKeyLabel.SetBinding (VisualElement.IsVisibleProperty, new Binding ("Model.SelectedCrKey.GlobalKey"));
+        keyInfo.Add (globalKeyLabel, 1, 1);
+        var keyAidLabel = TextLabel (new Binding ("Model.SelectedCrKey.AID"));
+        keyAidLabel.SetBinding (VisualElement.IsVisibleProperty, new Binding ("Model.SelectedCrKey.GlobalKey", converter: invertedBoolConverter));
+        keyInfo.Add (keyAidLabel, 1, 1);
+        keyInfo.Add (TextLabel (Translate ("KeyID_Label")), 0, 2);
+        keyInfo.Add (TextLabel (new Binding ("Model.SelectedCrKey.ID")), 1, 2);
+        keyInfo.Add (TextLabel (Translate ("KeyDFile_Label")), 0, 3);
+        // F0 prints the number with no decimals after the literal "0x" prefix; it is not a
+        // hexadecimal format, so 32 is shown as "0x32".
+        keyInfo.Add (TextLabel (new Binding ("Model.SelectedCrKey.KeyDFile", stringFormat: "0x{0:F0}")), 1, 3);
+        keyInfo.Add (TextLabel (Translate ("KeyFile_Label")), 0, 4);
+        keyInfo.Add (TextLabel (new Binding ("Model.SelectedCrKey.KeyFile", stringFormat: "0x{0:F0}")), 1, 4);
+        keyInfo.Add (TextLabel (Translate ("KeyLength_Label")), 0, 5);
+        keyInfo.Add (TextLabel (new Binding ("Model.SelectedCrKey.Keylen")), 1, 5);
+
+        var keyDetails = AutoGrid (1, 1);
+        keyDetails.Margin = new Thickness (0, 12, 0, 0);
+        keyDetails.Add (new Border { Style = StyleOf ("ContentView"), Content = keyInfo }, 0, 0);
+        keyGrid.Add (keyDetails, 0, 2);
+        keyScroll.Content = keyGrid;
+        // Added to the same cell as the PIN panel; visibility bindings, not layout, decide
+        // which of the two is seen.
+        mainGrid.Add (keyScroll, 2, 0);
+
+        Content = mainGrid;
+    }
+
+    private DataTemplate CreatePinItemTemplate()
+    {
+        // The factory builds a new layout for each item, and its label shows that item's Name.
+        return new DataTemplate(() =>
+        {
+            var layout = new VerticalStackLayout { Style = FindStyle("CollectionViewMenuStack") };
+            var label = new Label();
+            label.SetBinding(Label.TextProperty, "Name");
+            label.Style = FindStyle("CollectionViewMenuItemLabel");
+            layout.Children.Add(label);
+            return layout;
+        });
+    }
+
+    private Style FindStyle(string key)
+    {
+        // Page resources win over application resources with the same key; a missing key, or a
+        // value that is not a Style, gives null.
+        if (Resources.TryGetValue(key, out var value))
+            return value as Style;
+        if (Application.Current != null && Application.Current.Resources.TryGetValue(key, out value))
+            return value as Style;
+        return null;
     }
 }

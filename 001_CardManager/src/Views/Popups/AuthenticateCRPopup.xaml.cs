@@ -10,12 +10,12 @@ public partial class AuthenticateCRPopup : BasePopup
     public PinHandlingViewModel Model { get; set; }
     public bool IsResetByCr { get; set; }
 
-    public AuthenticateCRPopup(PinHandlingViewModel m, bool isResetByCr = false)
+    public AuthenticateCRPopup(PinHandlingViewModel m, bool useResetCR = false)
     {
         InitializeComponent();
         Opened += Loaded;
         Model = m;
-        IsResetByCr = isResetByCr;
+        IsResetByCr = useResetCR;
         if (IsResetByCr)
         {
             CREntry.Placeholder = Model.SelectedPin.ResetbyCRName;

@@ -1,3 +1,4 @@
+using CardManager.Classes;
 using CommunityToolkit.Maui.Core;
 using libSmartCard;
 

@@ -44,15 +44,14 @@ public partial class ChangePinPopup : BasePopup
                 return;
             }
 
-            PinRuleReturnValue ruleResult = new PinRuleReturnValue(null, PinVerifyReturn.NotChecked);
-            // The new PIN is checked against the card's PIN rules before anything is sent. Only Ok
-            // or NoRule reach the card, so a rule failure costs no retry counter.
+            PinRuleReturnValue ruleResult = new PinRuleReturnValue(null, PinVerifyReturn.UnknownError);
+            // The new PIN is checked against the card's PIN rules before anything is sent. Only Success
+            // reaches the card, so a rule failure costs no retry counter.
             PinVerifyReturn verifyResult = Model.DoPinVerify(HelperClass.StringToHexValues(newPin), out ruleResult);
             result.Rule = ruleResult;
             switch (verifyResult)
             {
-                case PinVerifyReturn.Ok:
-                case PinVerifyReturn.NoRule:
+                case PinVerifyReturn.Success:
                     CardResponse response = Model.GlobalIni.MyCard.ChangePin(Model.SelectedPin.IDAsByte, HelperClass.StringToHexValues(oldPin), HelperClass.StringToHexValues(newPin));
                     // The status word is kept as four hex digits, for example 0x63C1 becomes
                     // "63C1", so the caller can show it whatever the outcome.

@@ -6,7 +6,7 @@ using libPCSC;
 using libSmartCard;
 using Microsoft.Maui.Controls;
 using System;
-using static libSmartCard.Utility;
+using libSmartCard.Utility;
 
 namespace CardManager.Views.Popups;
 
@@ -48,17 +48,16 @@ public partial class InitPinPopup :BasePopup
             // MaxLen is already capped by the entries' MaxLength.
             if ((p1 == null) || (p1.Length < Model.SelectedPin.MinLen) || (p1 != p2)) { return; }
 
-            PinRuleReturnValue dummy = new PinRuleReturnValue(null, PinVerifyReturn.ERR_NOT_VERIFIED);
-            // The rule check runs before the card is touched; any outcome other than NO_ERROR or
-            // NOT_INITIALIZED closes with PinVerifyError and sends no command.
+            PinRuleReturnValue dummy = new PinRuleReturnValue(null, PinVerifyReturn.UnknownError);
+            // The rule check runs before the card is touched; any outcome other than Success
+            // closes with PinVerifyError and sends no command.
             var VerifyResult = Model.DoPinVerify(HelperClass.StringToHexValues(p1), out dummy);
             tmp.Rule = dummy;
 
             switch (VerifyResult)
             {
                 
-                case PinVerifyReturn.NO_ERROR:
-                case PinVerifyReturn.NOT_INITIALIZED:
+                case PinVerifyReturn.Success:
 
 
                     CardResponse r;

@@ -57,8 +57,7 @@ public partial class ResetPinCRPopup : BasePopup
 
             switch (rslt)
             {
-                case PinVerifyReturn.NoError:
-                case PinVerifyReturn.IsAlreadyAuthenticated:
+                case PinVerifyReturn.Success:
                     // Reset PIN
                     CardResponse resp = Model.GlobalIni.MyCard.resetPin(SBConvert.HexStringToByte(Model.SelectedPin.ID)[0], null, HelperClass.StringToHexValues(newpin));
                     // The status word is formatted as four hex digits, e.g. 0x63C2 becomes "63C2".

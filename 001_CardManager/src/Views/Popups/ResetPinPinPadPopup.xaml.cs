@@ -1,7 +1,6 @@
 using CardManager.Classes;
 using CardManager.ViewModels;
 using libSmartCard;
-using UraniumUI.Dialogs;
 
 namespace CardManager.Views.Popups;
 

@@ -61,8 +61,8 @@ public partial class ResetPinPopup : BasePopup
 
 
             libSmartCard.Utility.PinRuleReturnValue PinRuleReturn = new ();
-            // The new PIN is checked against the PIN rules before the card is contacted; only Ok
-            // or NoVerify reach resetPin, and any other result is reported as PinVerifyError
+            // The new PIN is checked against the PIN rules before the card is contacted; only Success
+            // reaches resetPin, and any other result is reported as PinVerifyError
             // without sending anything.
             libSmartCard.Utility.PinVerifyReturn iRet = Model.DoPinVerify(libPCSC.HelperClass.StringToHexValues(sNewPin1), out PinRuleReturn);
             // The rule result is returned even when the reset is never sent, so the caller can
@@ -70,8 +70,7 @@ public partial class ResetPinPopup : BasePopup
             ret.Rule = PinRuleReturn;
             switch (iRet)
             {
-                case libSmartCard.Utility.PinVerifyReturn.Ok:
-                case libSmartCard.Utility.PinVerifyReturn.NoVerify:
+                case libSmartCard.Utility.PinVerifyReturn.Success:
                     libSmartCard.CardResponse cr = Model.GlobalIni.MyCard.resetPin(Model.SelectedPin.IDAsByte, libPCSC.HelperClass.StringToHexValues(sResetCode), libPCSC.HelperClass.StringToHexValues(sNewPin1));
 
                     // The status word is always passed back as four hex digits, e.g. 0x63C1
