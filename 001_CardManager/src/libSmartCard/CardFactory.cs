@@ -31,7 +31,8 @@ public class CardFactory
 
     public event EventHandler<ReaderChangedArgs> ReaderChanged;
 
-    public bool validContext => wrapper.IsValidContext(context, 0) == 0;
+    /// <summary>IsValidContext answers the context itself when it is valid.</summary>
+    public bool validContext => wrapper.IsValidContext(context, 0) == context;
 
     public bool ReaderExists(string reader) => wrapper.ReaderExists(context, reader);
 
