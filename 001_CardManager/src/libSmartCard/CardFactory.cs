@@ -31,8 +31,7 @@ public class CardFactory
 
     public event EventHandler<ReaderChangedArgs> ReaderChanged;
 
-    /// <summary>IsValidContext answers the context itself when it is valid.</summary>
-    public bool validContext => wrapper.IsValidContext(context, 0) == context;
+    public bool validContext => wrapper.IsValidContext(context, 0) != 0;
 
     public bool ReaderExists(string reader) => wrapper.ReaderExists(context, reader);
 
