@@ -30,7 +30,9 @@ CREATE TABLE CardTable (
   Skill13 BIT NOT NULL DEFAULT 0, Skill14 BIT NOT NULL DEFAULT 0, Skill15 BIT NOT NULL DEFAULT 0,
   Skill16 BIT NOT NULL DEFAULT 0);
 -- The grade steps of a card: CardTable's CurrentGrade, TargetGrade and FinalGrade are Index values.
-CREATE TABLE GradeIndexTable (CardId INT NOT NULL, [Index] SMALLINT NOT NULL, GradeId INT NOT NULL,
+-- Index is INT: the editor selects its grade combos (GradeIndexList) with Integer values, and Mono's
+-- ComboBox.SelectedValue matches an item only when the types are equal.
+CREATE TABLE GradeIndexTable (CardId INT NOT NULL, [Index] INT NOT NULL, GradeId INT NOT NULL,
   PRIMARY KEY (CardId, [Index]));
 -- The materials that a card needs to evolve from the step Index to the next.
 CREATE TABLE MaterialTable (CardId INT NOT NULL, [Index] SMALLINT NOT NULL, MaterialId INT NOT NULL,

@@ -1,0 +1,126 @@
+Namespace CardManager
+''' <summary>
+''' Under Mono a data-bound DataGridView mishandles its new-row placeholder: entering it adds an
+''' item to the list at once and removes the placeholder while it holds the current cell, so that
+''' committing the new row and moving on cancels the row or fails with ArgumentOutOfRangeException;
+''' its cells cannot be committed, a committed new item is listed twice, DefaultValuesNeeded is
+''' never raised, and Rows.Remove leaves the bound item in the list. This grid adds the item when
+''' an edit of the placeholder begins, fills it through DefaultValuesNeeded and edits it in its own
+''' row, drops it again when it is left unchanged, drops the second listing, and commits the item
+''' when the grid is left. Rows.Remove deletes the bound item.
+''' </summary>
+Public Class BoundDataGridView
+    Inherits DataGridView
+
+    Private mList As DataView
+    ''' <summary>
+    ''' The item added from the placeholder, until a value of it is changed.
+    ''' </summary>
+    Private mAdded As DataRowView
+
+    Private ReadOnly Property Manager As CurrencyManager
+        Get
+            Return CType(BindingContext(DataSource, DataMember), CurrencyManager)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Mono sets the list's position to the placeholder's index, which the list lacks, and so moves
+    ''' the current cell to the last item: it is put back. It also skips EditOnEnter there, which is
+    ''' done when the user, not a reset of the list, brings the current cell there.
+    ''' </summary>
+    Protected Overrides Sub OnUserAddedRow(ByVal e As DataGridViewRowEventArgs)
+        If CurrentCellAddress.Y <> NewRowIndex Then
+            Dim Column As Integer = CurrentCellAddress.X
+            CancelEdit()
+            CurrentCell = Rows(NewRowIndex).Cells(Column)
+        ElseIf EditMode = DataGridViewEditMode.EditOnEnter AndAlso (ContainsFocus OrElse MouseButtons <> MouseButtons.None) Then
+            Focus()
+            BeginEdit(True)
+        End If
+    End Sub
+
+    Protected Overrides Sub OnCellBeginEdit(ByVal e As DataGridViewCellCancelEventArgs)
+        If DataSource IsNot Nothing AndAlso e.RowIndex = NewRowIndex Then
+            e.Cancel = True
+            Manager.AddNew()
+            CurrentCell = Rows(NewRowIndex - 1).Cells(e.ColumnIndex)
+            OnDefaultValuesNeeded(New DataGridViewRowEventArgs(CurrentRow))
+            mAdded = CType(CurrentRow.DataBoundItem, DataRowView)
+            BeginEdit(True)
+        Else
+            MyBase.OnCellBeginEdit(e)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Mono commits an untouched empty cell as a change to "".
+    ''' </summary>
+    Protected Overrides Sub OnCellValueChanged(ByVal e As DataGridViewCellEventArgs)
+        If e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 AndAlso mAdded IsNot Nothing AndAlso Rows(e.RowIndex).DataBoundItem Is mAdded Then
+            If Rows(e.RowIndex).Cells(e.ColumnIndex).FormattedValue.ToString() <> "" Then mAdded = Nothing
+        End If
+        MyBase.OnCellValueChanged(e)
+    End Sub
+
+    Protected Overrides Sub OnRowLeave(ByVal e As DataGridViewCellEventArgs)
+        DropUnchanged()
+        MyBase.OnRowLeave(e)
+    End Sub
+
+    Private Sub DropUnchanged()
+        If mAdded IsNot Nothing Then
+            Dim Item As DataRowView = mAdded
+            mAdded = Nothing
+            BeginInvoke(New MethodInvoker(AddressOf Item.Delete))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The grid rows past the end of the list, but the placeholder, stand for no item.
+    ''' </summary>
+    Private Sub List_ListChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ListChangedEventArgs)
+        If e.ListChangedType = System.ComponentModel.ListChangedType.ItemAdded Then
+            For Index As Integer = Rows.Count - 1 - If(AllowUserToAddRows, 1, 0) To mList.Count Step -1
+                Rows.RemoveAt(Index)
+            Next
+        End If
+    End Sub
+
+    Protected Overrides Sub OnDataBindingComplete(ByVal e As DataGridViewBindingCompleteEventArgs)
+        If mList IsNot Nothing Then RemoveHandler mList.ListChanged, AddressOf List_ListChanged
+        mList = TryCast(ListBindingHelper.GetList(DataSource, DataMember), DataView)
+        If mList IsNot Nothing Then AddHandler mList.ListChanged, AddressOf List_ListChanged
+        MyBase.OnDataBindingComplete(e)
+    End Sub
+
+    Protected Overrides Sub OnLeave(ByVal e As EventArgs)
+        DropUnchanged()
+        If DataSource IsNot Nothing AndAlso EndEdit() Then Manager.EndCurrentEdit()
+        MyBase.OnLeave(e)
+    End Sub
+
+    Protected Overrides Function CreateRowsInstance() As DataGridViewRowCollection
+        Return New BoundRowCollection(Me)
+    End Function
+
+    Private Class BoundRowCollection
+        Inherits DataGridViewRowCollection
+
+        Public Sub New(ByVal Grid As DataGridView)
+            MyBase.New(Grid)
+        End Sub
+
+        Public Overrides Sub Remove(ByVal dataGridViewRow As DataGridViewRow)
+            Dim Item = TryCast(dataGridViewRow.DataBoundItem, DataRowView)
+            If Item IsNot Nothing Then
+                Item.Delete()
+            Else
+                MyBase.Remove(dataGridViewRow)
+            End If
+        End Sub
+
+    End Class
+
+End Class
+End Namespace
