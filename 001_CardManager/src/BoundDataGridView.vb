@@ -32,22 +32,33 @@ Public Class BoundDataGridView
     Protected Overrides Sub OnUserAddedRow(ByVal e As DataGridViewRowEventArgs)
         If CurrentCellAddress.Y <> NewRowIndex Then
             Dim Column As Integer = CurrentCellAddress.X
+            Dim HadFocus As Boolean = ContainsFocus
             CancelEdit()
+            If HadFocus Then Focus()
             CurrentCell = Rows(NewRowIndex).Cells(Column)
-        ElseIf EditMode = DataGridViewEditMode.EditOnEnter AndAlso (ContainsFocus OrElse MouseButtons <> MouseButtons.None) Then
-            Focus()
+        ElseIf EditMode = DataGridViewEditMode.EditOnEnter AndAlso ContainsFocus AndAlso MouseButtons <> MouseButtons.None Then
             BeginEdit(True)
         End If
     End Sub
 
+    ''' <summary>
+    ''' An edit begins only while the grid has the focus: Mono begins one on EditOnEnter whenever
+    ''' the current cell is set, and when the list is filtered anew it commits that edit to a row
+    ''' that is gone.
+    ''' </summary>
     Protected Overrides Sub OnCellBeginEdit(ByVal e As DataGridViewCellCancelEventArgs)
-        If DataSource IsNot Nothing AndAlso e.RowIndex = NewRowIndex Then
+        If Not ContainsFocus Then
+            e.Cancel = True
+        ElseIf DataSource IsNot Nothing AndAlso e.RowIndex >= Manager.Count Then
             e.Cancel = True
             Manager.AddNew()
-            CurrentCell = Rows(NewRowIndex - 1).Cells(e.ColumnIndex)
-            OnDefaultValuesNeeded(New DataGridViewRowEventArgs(CurrentRow))
-            mAdded = CType(CurrentRow.DataBoundItem, DataRowView)
+            Dim Added As DataGridViewRow = Rows(NewRowIndex - 1)
+            OnDefaultValuesNeeded(New DataGridViewRowEventArgs(Added))
+            mAdded = CType(Added.DataBoundItem, DataRowView)
+            CurrentCell = Added.Cells(e.ColumnIndex)
             BeginEdit(True)
+            Dim List As ComboBox = TryCast(EditingControl, ComboBox)
+            If List IsNot Nothing Then List.SelectedIndex = List.FindStringExact(CStr(CurrentCell.FormattedValue))
         Else
             MyBase.OnCellBeginEdit(e)
         End If

@@ -84,6 +84,8 @@ Public Class ValueMemberComboBoxCell
                                                   ByVal valueTypeConverter As System.ComponentModel.TypeConverter) As Object
         Dim Value = Lookup(DisplayMember, formattedValue, ValueMember)
         If Value IsNot Nothing Then Return Value
+        ' A list with no item chosen keeps the value.
+        If CStr(formattedValue) = "" Then Return Me.Value
         Return MyBase.ParseFormattedValue(formattedValue, cellStyle, formattedValueTypeConverter, valueTypeConverter)
     End Function
 

@@ -52,6 +52,42 @@ Public MustInherit Class FormTest
     End Function
 
     ''' <summary>
+    ''' Calls a protected On... method of a control, as Windows Forms does for a user's action.
+    ''' </summary>
+    Protected Shared Sub Raise(ByVal Target As Object, ByVal Method As String, ByVal ParamArray Args() As Object)
+        Dim Info = Target.GetType().GetMethods(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+            First(Function(m) m.Name = Method AndAlso m.GetParameters().Length = Args.Length)
+        Info.Invoke(Target, Args)
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
+    ''' The values of one column of a grid as shown, row by row, the new-row placeholder left out.
+    ''' </summary>
+    Protected Shared Function Column(ByVal View As DataGridView, ByVal Name As String) As String()
+        Return View.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).
+            Select(Function(r) CStr(r.Cells(Name).FormattedValue)).ToArray()
+    End Function
+
+    ''' <summary>
+    ''' Sets a cell through its editing control, as typing or choosing from a list does. A row of
+    ''' -1 is the new-row placeholder.
+    ''' </summary>
+    Protected Shared Sub EditCell(ByVal View As DataGridView, ByVal Row As Integer, ByVal ColumnName As String, ByVal Text As String)
+        View.Focus()
+        View.CurrentCell = View.Rows(If(Row < 0, View.NewRowIndex, Row)).Cells(ColumnName)
+        View.BeginEdit(True)
+        Dim List = TryCast(View.EditingControl, ComboBox)
+        If List IsNot Nothing Then
+            List.SelectedIndex = List.FindStringExact(Text)
+        Else
+            View.EditingControl.Text = Text
+        End If
+        View.EndEdit()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>
     ''' The next modal dialog (formCardEditor, or the message box of MsgBox) is handed to Answer.
     ''' </summary>
     Protected Sub OnDialog(ByVal Answer As Action(Of Form))
@@ -60,7 +96,7 @@ Public MustInherit Class FormTest
 
     Private Sub AnswerDialog(ByVal sender As Object, ByVal e As EventArgs)
         For Each Form As Form In Application.OpenForms
-            If Form.Modal AndAlso Form.Visible AndAlso Form.Tag Is Nothing Then
+            If Form IsNot mMain AndAlso Form.Visible AndAlso Form.Tag Is Nothing Then
                 Form.Tag = "answered"
                 If mDialogs.Count > 0 Then
                     mDialogs.Dequeue()(Form)
@@ -78,6 +114,16 @@ Public MustInherit Class FormTest
     ''' </summary>
     Protected Shared Sub Press(ByVal Dialog As Form, ByVal Text As String)
         Dialog.Controls.OfType(Of Button).First(Function(b) b.Text.Replace("&", "") = Text).PerformClick()
+    End Sub
+
+    ''' <summary>
+    ''' Clicks a button as a user does: the focus moves to it first, so the control it leaves is
+    ''' validated and left.
+    ''' </summary>
+    Protected Shared Sub Click(ByVal Button As Button)
+        Button.Focus()
+        Application.DoEvents()
+        Button.PerformClick()
     End Sub
 
     Protected Function Query(ByVal Sql As String) As Object
