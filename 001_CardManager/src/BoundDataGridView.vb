@@ -7,7 +7,8 @@ Namespace CardManager
 ''' never raised, and Rows.Remove leaves the bound item in the list. This grid adds the item when
 ''' an edit of the placeholder begins, fills it through DefaultValuesNeeded and edits it in its own
 ''' row, drops it again when it is left unchanged, drops the second listing, and commits the item
-''' when the grid is left. Rows.Remove deletes the bound item.
+''' when the grid is left. Edits of listed items are committed at once. Rows.Remove deletes the
+''' bound item.
 ''' </summary>
 Public Class BoundDataGridView
     Inherits DataGridView
@@ -62,6 +63,16 @@ Public Class BoundDataGridView
         Else
             MyBase.OnCellBeginEdit(e)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' A changed value of a listed item is committed to its row at once: Mono commits the row only
+    ''' when the list's position moves, not when the grid is left for a tab or closed.
+    ''' </summary>
+    Protected Overrides Sub OnCellEndEdit(ByVal e As DataGridViewCellEventArgs)
+        Dim Item As DataRowView = TryCast(Rows(e.RowIndex).DataBoundItem, DataRowView)
+        If Item IsNot Nothing AndAlso Not Item.IsNew Then Item.EndEdit()
+        MyBase.OnCellEndEdit(e)
     End Sub
 
     ''' <summary>

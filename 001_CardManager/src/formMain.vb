@@ -355,7 +355,7 @@ Public Class formMain
                 .Visible = False
             End With
 
-            View = New DataGridView()
+            View = New BoundDataGridView()
             With View
                 .AllowUserToAddRows = False
                 .AllowUserToDeleteRows = False
