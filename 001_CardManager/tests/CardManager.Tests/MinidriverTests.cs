@@ -72,7 +72,7 @@ public class MinidriverTests : IDisposable
     }
 
     [Fact]
-    public void ResettingAllContainersFreesEveryKeyAndOnlyTheMinidriversOwnFilesStay()
+    public void ResettingFreesEveryKeyAndOnlyTheFilesTheMinidriverAddedAreDeletable()
     {
         Assert.True(CSP.createLinkFile(card, 0xB002, Convert.FromHexString("D2760000030D01"), 0xC002));
         Assert.Equal("000A043D0007D2760000030D01C002", Convert.ToHexString(Read("B002")));
