@@ -57,7 +57,9 @@ public class DataGrid : ContentView
                 else
                 {
                     cell = new Label();
-                    if (columns[c].ValueBinding != null) cell.SetBinding(Label.TextProperty, columns[c].ValueBinding);
+                    // A binding serves one target only: each cell gets its own copy.
+                    if (columns[c].ValueBinding is Binding b) cell.SetBinding(Label.TextProperty, new Binding(b.Path, b.Mode, b.Converter, b.ConverterParameter, b.StringFormat));
+                    else if (columns[c].ValueBinding != null) cell.SetBinding(Label.TextProperty, columns[c].ValueBinding);
                 }
                 cell.BindingContext = items[r];
                 grid.Add(cell, c, r + 1);
@@ -100,7 +102,10 @@ public class TabView : ContentView
     }
 
     public ObservableCollection<TabItem> Items { get; } = new();
-    public DataTemplate? TabHeaderItemTemplate { get; set; }
+    public static readonly BindableProperty TabHeaderItemTemplateProperty = BindableProperty.Create(nameof(TabHeaderItemTemplate), typeof(DataTemplate), typeof(TabView),
+        propertyChanged: (b, o, n) => ((TabView)b).Build());
+
+    public DataTemplate? TabHeaderItemTemplate { get => (DataTemplate?)GetValue(TabHeaderItemTemplateProperty); set => SetValue(TabHeaderItemTemplateProperty, value); }
     public TabItem? SelectedTab { get => (TabItem?)GetValue(SelectedTabProperty); set => SetValue(SelectedTabProperty, value); }
 
     internal void Select(TabItem item) => SelectedTab = item;
