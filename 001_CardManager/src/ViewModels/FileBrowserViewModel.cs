@@ -8,7 +8,6 @@ using System.ComponentModel;
 using System.Runtime.CompilerServices;
 using System;
 using System.Collections.Generic;
-using static CardManager.Views.BaseCSP.KeyListPopup;
 
 namespace CardManager.ViewModels
 {
