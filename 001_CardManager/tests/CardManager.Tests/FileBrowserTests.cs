@@ -14,14 +14,14 @@ public class FileBrowserTests(AppFixture app)
     public void TheMasterFileListsFoldersByApplicationNameAndFilesAndAFolderOpens()
     {
         string screen = app.Host.Command("menu File browser");
-        Assert.Matches(@"Virtual PCD 00 0\d\\MasterFile\\\n\[1\] Button ""icon-F07B (MSCP|TCOS PKCS15)""", screen);
-        Assert.Contains("Button \"icon-F1C6 Internal EF (records)\"", screen);
-        Assert.Contains("Button \"icon-F15C 2F00\"", screen);
-        Assert.Contains("Button \"icon-F15B 2F02\"", screen);
+        Assert.Matches(@"Virtual PCD 00 0\d\\MasterFile\\\n\[1\] ""icon-F07B (MSCP|TCOS PKCS15)""", screen);
+        Assert.Contains("\"icon-F1C6 Internal EF (records)\"", screen);
+        Assert.Contains("\"icon-F15C 2F00\"", screen);
+        Assert.Contains("\"icon-F15B 2F02\"", screen);
 
         screen = app.Host.Command("tap 1");
-        Assert.Matches(@"\\MasterFile\\DF\w\w\n\[1\] Button ""...""\n\[2\] Button ""icon-F15B \w{4}""", screen);
-        Assert.Contains("Button \"icon-F15B 2F02\"", app.Host.Command("tap ..."));
+        Assert.Matches(@"\\MasterFile\\DF\w\w\n\[1\] ""\.\.\."" \[2\] ""icon-F15B \w{4}""", screen);
+        Assert.Contains("\"icon-F15B 2F02\"", app.Host.Command("tap ..."));
     }
 
     [Fact]
@@ -73,6 +73,6 @@ public class FileBrowserTests(AppFixture app)
         string screen = app.Host.Command("menu File browser");
         if (!screen.Contains("\\MasterFile\\\n"))
             screen = app.Host.Command("tap ...");
-        return app.Host.Command("tap " + Regex.Match(screen, @"\[(\d+)\] Button """ + Regex.Escape(button) + @"""").Groups[1].Value);
+        return app.Host.Command("tap " + Regex.Match(screen, @"\[(\d+)\] """ + Regex.Escape(button) + @"""").Groups[1].Value);
     }
 }
