@@ -325,6 +325,7 @@ public class Host : IPlatformApplication
 
     private string Inline(View view) => Cell(view) switch
     {
+        { IsVisible: false } => "",
         Label label => LabelText(label),
         Button button => $"{Ref(button)} \"{Icons(button.Text)}\"{(button.IsEnabled ? "" : " (disabled)")}{(FlyoutBase.GetContextFlyout(button) != null ? " (menu)" : "")}",
         Picker picker => Describe(picker),

@@ -55,6 +55,9 @@ namespace CardManager.Classes
         /// </summary>
         public void LoadData()
         {
+            // The containers are read from the card again, so the rows show what delete and mark as
+            // default changed. If they cannot be read, the last ones stay.
+            MyContainer = tcosVFS.readContainerInfo(MyCard) ?? MyContainer;
             // ContainerData gets one entry per slot of MyContainer, including empty ones, so an
             // entry's Index equals its container index, which Delete and MarkDefault expect.
             ContainerData.Clear();

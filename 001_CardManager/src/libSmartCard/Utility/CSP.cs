@@ -147,7 +147,7 @@ public static class CSP
     /// Resets the minidriver application of a TCOS 4 card (see tcosVFS): empties its container map and frees every
     /// container assignment of ZENREREX_System.
     /// </summary>
-    public static bool cleanUp(SmartCard card)
+    public static bool cleanUp(SmartCard card) => Transaction(card, () =>
     {
         if (!CSPUniCard.invalidateContainer(0, card, true))
             return false;
@@ -160,7 +160,7 @@ public static class CSP
         for (int i = 0; i < assignments.cci.Count; i++)
             assignments.DeleteEntry(i);
         return card.writeBinaryFile(assignments.Serialize()).Success;
-    }
+    });
 
     private static int Record(int id) => HeaderSize + id * RecordSize;
 

@@ -34,7 +34,7 @@ public static class CSPUniCard
     }
 
     /// <summary>Empties container index of the container map (all: every container from index on).</summary>
-    public static bool invalidateContainer(int index, SmartCard card, bool all)
+    public static bool invalidateContainer(int index, SmartCard card, bool all) => tcosVFS.Transaction(card, () =>
     {
         byte[] cmap = tcosVFS.readCMAPFile(card);
         if (cmap == null || index < 0 || (!all && (index + 1) * CMAPRecord.Size > cmap.Length))
@@ -42,10 +42,10 @@ public static class CSPUniCard
         for (int i = index; (i + 1) * CMAPRecord.Size <= cmap.Length && (all || i == index); i++)
             Array.Clear(cmap, i * CMAPRecord.Size, CMAPRecord.Size);
         return WriteCMAP(card, cmap);
-    }
+    });
 
     /// <summary>Makes the valid container index the only default container.</summary>
-    public static bool setDefaultContainer(int index, SmartCard card)
+    public static bool setDefaultContainer(int index, SmartCard card) => tcosVFS.Transaction(card, () =>
     {
         byte[] cmap = tcosVFS.readCMAPFile(card);
         int flags = index * CMAPRecord.Size + CMAPRecord.FlagsOffset;
@@ -55,7 +55,7 @@ public static class CSPUniCard
             cmap[i] &= unchecked((byte)~CMAPRecord.DefaultFlag);
         cmap[flags] |= CMAPRecord.DefaultFlag;
         return WriteCMAP(card, cmap);
-    }
+    });
 
     private static bool WriteCMAP(SmartCard card, byte[] cmap)
     {

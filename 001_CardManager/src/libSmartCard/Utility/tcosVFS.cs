@@ -21,81 +21,54 @@ public static class tcosVFS
     /// The files of the directory, each directory named once before its first file. Empty when the application or
     /// its directory cannot be selected.
     /// </summary>
-    public static List<FileEntry> ListAllFileEntries(SmartCard card)
+    public static List<FileEntry> ListAllFileEntries(SmartCard card) => Transaction(card, () =>
     {
         var entries = new List<FileEntry>();
-        card.BeginTransaction();
-        try
+        if (!card.SelectApplicationbyAppID(AIDCSP).Success || !card.SelectFilebyID(DirectoryFile).Success)
+            return entries;
+        for (int nr = 1; ; nr++)
         {
-            if (!card.SelectApplicationbyAppID(AIDCSP).Success || !card.SelectFilebyID(DirectoryFile).Success)
+            CardResponse record = card.readRecord(nr);
+            if (!record.Success || record.Response == null)
                 return entries;
-            for (int nr = 1; ; nr++)
-            {
-                CardResponse record = card.readRecord(nr);
-                if (!record.Success || record.Response == null)
-                    return entries;
-                FileEntry file = new(record.Response, nr);
-                if (file.Deleted)
-                    continue;
-                if (file.Dirname != "" && !entries.Any(e => e.isDirectory && e.Filename == file.Dirname))
-                    entries.Add(FileEntry.Directory(file.Dirname));
-                entries.Add(file);
-            }
+            FileEntry file = new(record.Response, nr);
+            if (file.Deleted)
+                continue;
+            if (file.Dirname != "" && !entries.Any(e => e.isDirectory && e.Filename == file.Dirname))
+                entries.Add(FileEntry.Directory(file.Dirname));
+            entries.Add(file);
         }
-        finally
-        {
-            card.EndTransaction();
-        }
-    }
+    });
 
     /// <summary>The content of a file; empty when there is no such file.</summary>
-    public static byte[] readFile(SmartCard card, string dir, string file)
+    public static byte[] readFile(SmartCard card, string dir, string file) => Transaction(card, () =>
     {
         FileEntry entry = Find(card, dir, file);
         return entry == null ? Array.Empty<byte>() : readFile(card, entry) ?? Array.Empty<byte>();
-    }
+    });
 
     /// <summary>The content of a file entry: the first FileSize bytes of its EF; null when it cannot be read.</summary>
-    public static byte[] readFile(SmartCard card, FileEntry file)
+    public static byte[] readFile(SmartCard card, FileEntry file) => Transaction(card, () =>
     {
-        card.BeginTransaction();
-        try
-        {
-            if (file.RecordNr == 0 || !card.SelectApplicationbyAppID(AIDCSP).Success || !card.SelectFilebyID(ContentFile(file)).Success)
-                return null;
-            CardResponse content = card.readBinaryFile();
-            return content.Success ? (content.Response ?? Array.Empty<byte>()).Take(file.FileSize).ToArray() : null;
-        }
-        finally
-        {
-            card.EndTransaction();
-        }
-    }
+        if (file.RecordNr == 0 || !card.SelectApplicationbyAppID(AIDCSP).Success || !card.SelectFilebyID(ContentFile(file)).Success)
+            return null;
+        CardResponse content = card.readBinaryFile();
+        return content.Success ? (content.Response ?? Array.Empty<byte>()).Take(file.FileSize).ToArray() : null;
+    });
 
     /// <summary>Marks the file's directory record deleted; a directory, or a name that is not there, changes nothing.</summary>
-    public static void deleteFile(SmartCard card, string dir, string file)
+    public static void deleteFile(SmartCard card, string dir, string file) => Transaction(card, () =>
     {
         FileEntry entry = Find(card, dir, file);
-        if (entry == null)
-            return;
-        card.BeginTransaction();
-        try
-        {
-            if (card.SelectApplicationbyAppID(AIDCSP).Success && card.SelectFilebyID(DirectoryFile).Success)
-                card.updateRecord(entry.RecordNr, new byte[] { FileEntry.DeletedFlag });
-        }
-        finally
-        {
-            card.EndTransaction();
-        }
-    }
+        return entry != null && card.SelectFilebyID(DirectoryFile).Success && card.updateRecord(entry.RecordNr, new byte[] { FileEntry.DeletedFlag }).Success;
+    });
 
     /// <summary>The container map mscp/cmapfile (CONTAINER_MAP_RECORDs, see CMAPRecord); null when it cannot be read.</summary>
-    public static byte[] readCMAPFile(SmartCard card)
+    public static byte[] readCMAPFile(SmartCard card) => Transaction(card, () =>
     {
         FileEntry entry = Find(card, CMAPDir, CMAPName);
         return entry == null ? null : readFile(card, entry);
-    }
+    });
 
     public static void writeCMAPFile(SmartCard card, byte[] data)
     {
@@ -106,7 +79,7 @@ public static class tcosVFS
     /// One entry a container: the assignments of ZENREREX_System give the count, the container map the records;
     /// a container the map does not reach has no data. Null when either file cannot be read.
     /// </summary>
-    public static List<CMAPEntry> readCMAPEntries(SmartCard card)
+    public static List<CMAPEntry> readCMAPEntries(SmartCard card) => Transaction(card, () =>
     {
         MiniDriverContainerInfo[] containers = readContainerInfo(card);
         byte[] cmap = readCMAPFile(card);
@@ -114,56 +87,44 @@ public static class tcosVFS
             return null;
         var records = new serializedCardCMAPData(cmap).Records;
         return containers.Select(c => new CMAPEntry(c.Id, c.Id < records.Count ? records[c.Id].Data : null)).ToList();
-    }
+    });
 
     /// <summary>
     /// The containers of ZENREREX_System, each with its record of the container map (an empty record past the
     /// map's end). Null when either file cannot be read.
     /// </summary>
-    public static MiniDriverContainerInfo[] readContainerInfo(SmartCard card)
+    public static MiniDriverContainerInfo[] readContainerInfo(SmartCard card) => Transaction(card, () =>
     {
         byte[] cmap = readCMAPFile(card);
-        byte[] assignments = ReadZENREREX(card);
-        if (cmap == null || assignments == null)
+        if (cmap == null || !card.SelectFilebyID(ZENREREX_System).Success)
+            return null;
+        CardResponse assignments = card.readBinaryFile();
+        if (!assignments.Success || assignments.Response == null)
             return null;
         var records = new serializedCardCMAPData(cmap).Records;
-        return new serializedCardCSPData(assignments, card).cci
+        return new serializedCardCSPData(assignments.Response, card).cci
             .Select((info, i) => new MiniDriverContainerInfo(i, i < records.Count ? records[i] : new CMAPRecord(new byte[CMAPRecord.Size]), info))
             .ToArray();
-    }
-
-    private static byte[] ReadZENREREX(SmartCard card)
-    {
-        card.BeginTransaction();
-        try
-        {
-            if (!card.SelectApplicationbyAppID(AIDCSP).Success || !card.SelectFilebyID(ZENREREX_System).Success)
-                return null;
-            CardResponse content = card.readBinaryFile();
-            return content.Success ? content.Response : null;
-        }
-        finally
-        {
-            card.EndTransaction();
-        }
-    }
+    });
 
     /// <summary>
     /// Writes a file's content into its EF and its new size into its directory record. False when the file is not
     /// there or the EF is too small.
     /// </summary>
-    internal static bool writeFile(SmartCard card, string dir, string file, byte[] data)
+    internal static bool writeFile(SmartCard card, string dir, string file, byte[] data) => Transaction(card, () =>
     {
         FileEntry entry = Find(card, dir, file);
-        if (entry == null)
-            return false;
+        return entry != null && card.SelectFilebyID(ContentFile(entry)).Success && card.writeBinaryFile(data).Success
+            && card.SelectFilebyID(DirectoryFile).Success && card.updateRecord(entry.RecordNr, entry.WithSize(data.Length)).Success;
+    });
+
+    /// <summary>Runs the steps in one card transaction, so that no other connection selects in between.</summary>
+    internal static T Transaction<T>(SmartCard card, Func<T> steps)
+    {
         card.BeginTransaction();
         try
         {
-            if (!card.SelectApplicationbyAppID(AIDCSP).Success || !card.SelectFilebyID(ContentFile(entry)).Success
-                || !card.writeBinaryFile(data).Success || !card.SelectFilebyID(DirectoryFile).Success)
-                return false;
-            return card.updateRecord(entry.RecordNr, entry.WithSize(data.Length)).Success;
+            return steps();
         }
         finally
         {
@@ -171,6 +132,7 @@ public static class tcosVFS
         }
     }
 
+    /// <summary>The file's entry; the minidriver application stays selected.</summary>
     private static FileEntry Find(SmartCard card, string dir, string file) =>
         ListAllFileEntries(card).FirstOrDefault(f => !f.isDirectory && f.Dirname == dir && f.Filename == file);
 
