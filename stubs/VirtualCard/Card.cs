@@ -97,6 +97,7 @@ namespace VirtualCard
         static readonly Dictionary<string, MethodInfo> Loaders = Marked<LineAttribute>().ToDictionary(m => m.a.Word, m => m.m);
 
         public byte[] Atr;
+        readonly List<byte> chained = new List<byte>();
 
         public Card(string dataFile)
         {
@@ -130,8 +131,16 @@ namespace VirtualCard
             try
             {
                 Apdu apdu = new Apdu(command);
+                if (apdu.Cla == 0x10)
+                {
+                    // Command chaining: the parts before the last are kept and put in front of the last one's data.
+                    chained.AddRange(apdu.Data);
+                    return Sw(0x9000);
+                }
                 if (apdu.Cla != 0x00)
                     return Sw(0x6E00);
+                apdu.Data = chained.Concat(apdu.Data).ToArray();
+                chained.Clear();
                 if (!Commands.TryGetValue(apdu.Ins, out MethodInfo handler))
                     return Sw(0x6D00);
                 return (byte[])handler.Invoke(this, new object[] { apdu });

@@ -84,10 +84,17 @@ public partial class SmartCard
 
     /// <summary>
     /// Builds a short APDU: header, then Lc and data when there is data, then Le when le is not negative.
+    /// Data longer than 255 bytes goes by command chaining: parts of 255 bytes with CLA bit 10, then the rest.
     /// </summary>
     internal CardResponse Send(byte ins, byte p1, byte p2, byte[] data = null, int le = -1, byte cla = 0x00,
         [System.Runtime.CompilerServices.CallerMemberName] string method = "")
     {
+        for (; data != null && data.Length > 255; data = data[255..])
+        {
+            CardResponse part = Send(ins, p1, p2, data[..255], -1, (byte)(cla | 0x10), method);
+            if (!part.Success)
+                return part;
+        }
         var apdu = new List<byte> { cla, ins, p1, p2 };
         if (data != null && data.Length > 0)
         {
