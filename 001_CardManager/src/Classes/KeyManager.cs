@@ -234,7 +234,7 @@ namespace CardManager.Classes
 
 			// The curve parameters follow the same two-way choice: nistP256, or brainpoolP256r1
 			// for anything else.
-			if ((Res = MyCard.ImportPublicKeyData(bOID, pKeyData.bPublicKey, (eCCAlgo.Equals(ECCurve.NamedCurves.nistP256)) ? libSmartCard.Utility.ECParams.secp256r1 : libSmartCard.Utility.ECParams.brainpoolP256r1, myKeyInfo.PublicKeyRecord)).Success == false)
+			if ((Res = MyCard.ImportPublicKeyData(bOID, pKeyData.bPublicKey, (eCCAlgo.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value) ? libSmartCard.Utility.ECParams.secp256r1 : libSmartCard.Utility.ECParams.brainpoolP256r1, myKeyInfo.PublicKeyRecord)).Success == false)
 			{
 				MyCard.EndTransaction();
 				return bRet;
@@ -901,7 +901,7 @@ namespace CardManager.Classes
 				r = MyCard.searchRecord(bRSID);
 				// A template slot is reused only when the search returns status 9000 and at least
 				// one record number.
-				if ((r.Success) && ((r.SW & 0xFFFF) == 0x9000) && (r.Response.Length >= 1))
+				if ((r.Success) && ((r.SW & 0xFFFF) == 0x9000) && (r.Response?.Length >= 1))
 				{
 					bool b = MyCard.updateRecord(r.Response[0], keyDRecord).Success; // write over template record
 					MyCard.EndTransaction();
@@ -943,11 +943,11 @@ namespace CardManager.Classes
 			// Bytes 12 and 13 of the record template are patched for the two known 256-bit curves.
 			// Any other curve keeps the template bytes unchanged.
 			byte[] keyDRecord = k.KeyDRecordECC;
-			if (eCCAlgo.Equals(ECCurve.NamedCurves.nistP256))
+			if (eCCAlgo.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value)
 			{
 				keyDRecord[12] = 0x00;
 			}
-			else if (eCCAlgo.Equals(ECCurve.NamedCurves.brainpoolP256r1))
+			else if (eCCAlgo.Oid.Value == ECCurve.NamedCurves.brainpoolP256r1.Oid.Value)
 			{
 				keyDRecord[12] = 0x00;
 				keyDRecord[13] = 0x04;

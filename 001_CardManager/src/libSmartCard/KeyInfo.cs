@@ -55,7 +55,7 @@ public class KeyInfo
                 PublicKeyFile = publicKey[0],
                 PublicKeyRecord = publicKey.Length > 1 ? publicKey[1] : "",
                 PrivateKeyFile = privateKey[0],
-                PrivateKeyRecordOffset = privateKey.Length > 1 ? privateKey[1] : "",
+                PrivateKeyRecordOffset = privateKey.Length > 1 ? privateKey[1] : "0",
                 KeyDFile = Get("keyd"),
                 PintoUse = Get("pin"),
                 Deletable = Flag("deletable"),
