@@ -40,7 +40,7 @@ public class FileSystemTests
         FCP dir = card.getFCPFromData(card.SelectFilebyID("2F00", eFileInfo.Response).Response);
         Assert.Equal(("2F00", "1E", InternalFileType.Notset), (dir.FileIDAsString, dir.ShortEFAsString, dir.FileType));
         Assert.True(dir.isRecord && !dir.isBinaryFile);
-        Assert.Equal((1, 0x23), (dir.RecordCount, dir.RecordSize));
+        Assert.Equal((2, 0x23), (dir.RecordCount, dir.RecordSize));
         Assert.Equal("Operational, activated", dir.LifeCycleAsString);
         Assert.Null(dir.AccessRules);
 

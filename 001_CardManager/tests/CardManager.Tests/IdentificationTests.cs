@@ -20,7 +20,7 @@ public class IdentificationTests
         Assert.False(card.IsTCOS4Card);
         Assert.False(card.IsSignatureCard3);
         Assert.Equal((3, 4), (card.getMajorVersion(), card.getMinorVersion()));
-        Assert.Equal("TCOS PKCS15", Assert.Single(card.ListApplications()).Name);
+        Assert.Equal(new[] { "TCOS PKCS15", "TCKey" }, card.ListApplications().Select(app => app.Name));
         Assert.Equal("4D534350", Assert.Single(card.getAdditionalApplications()).AID);
         Assert.InRange(card.getFreeMem(), 1, card.getMemSize() - 1);
     }
