@@ -101,7 +101,10 @@ public class TabView : ContentView
     }
 
     public ObservableCollection<TabItem> Items { get; } = new();
-    public DataTemplate? TabHeaderItemTemplate { get; set; }
+    public static readonly BindableProperty TabHeaderItemTemplateProperty = BindableProperty.Create(nameof(TabHeaderItemTemplate), typeof(DataTemplate), typeof(TabView),
+        propertyChanged: (b, o, n) => ((TabView)b).Build());
+
+    public DataTemplate? TabHeaderItemTemplate { get => (DataTemplate?)GetValue(TabHeaderItemTemplateProperty); set => SetValue(TabHeaderItemTemplateProperty, value); }
     public TabItem? SelectedTab { get => (TabItem?)GetValue(SelectedTabProperty); set => SetValue(SelectedTabProperty, value); }
 
     internal void Select(TabItem item) => SelectedTab = item;
