@@ -1,6 +1,6 @@
 namespace CardManager.Views.Popups;
 
-public partial class CertCheckPopup : BasePopup
+public partial class CertCheckPopup : Popup
 {
 	public System.Security.Cryptography.X509Certificates.X509Certificate2 Cert { get; set; }
 	public bool OnlineCheck { get; set; }

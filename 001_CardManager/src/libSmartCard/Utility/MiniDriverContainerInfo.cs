@@ -18,4 +18,16 @@ public class MiniDriverContainerInfo
     public int Id { get; }
 
     public int iIndex => Id;
+
+    /// <summary>The application codes of secret IDs (see CardContainerInfo) by the AID of their key application.</summary>
+    private static readonly Dictionary<string, byte> ApplicationCodes = new() { ["D2760000030C01"] = 0x09 };
+
+    /// <summary>
+    /// The container of the key whose certificate is record record (0xFF: the whole file) of file certFile in application aid.
+    /// A TCOS 4 container names its key by the secret ID, the application's code and the certificate record; null when none.
+    /// </summary>
+    public static MiniDriverContainerInfo getContainerByCertFile(string aid, string certFile, byte record, MiniDriverContainerInfo[] containers) =>
+        ApplicationCodes.TryGetValue(aid.ToUpperInvariant(), out byte code)
+            ? containers.FirstOrDefault(c => c != null && c.myInfo.bVersion != 0 && c.myInfo.wTcosSecretID == (code << 8 | record))
+            : null;
 }
