@@ -61,6 +61,38 @@ Public Class CardEditorTests
     End Sub
 
     <Fact>
+    Public Sub TargetBelowTheCurrentGradeIsSavedAsTheCurrentGrade()
+        SelectCard("赤い剣士")
+        OnDialog(Sub(Editor)
+                     Ctl(Of ComboBox)(Editor, "cbGrade").SelectedIndex = 2
+                     Ctl(Of ComboBox)(Editor, "cbTarget").SelectedIndex = 0
+                     Click(Ctl(Of Button)(Editor, "btnOK"))
+                 End Sub)
+        Button("btnMod").PerformClick()
+        Assert.Equal("2|2", Query("SELECT CurrentGrade||'|'||TargetGrade FROM CardTable WHERE Id=2"))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedSaveShowsTheErrorKeepsTheDialogOpenAndSavesNothing()
+        SelectCard("赤い剣士")
+        OnDialog(Sub(Editor)
+                     Ctl(Of ComboBox)(Editor, "cbCategory").Text = "長すぎる種族の名前"
+                     Ctl(Of TextBox)(Editor, "txtHP").Text = "9999"
+                     Dim Shown As Boolean = False
+                     OnDialog(Sub(Box)
+                                  Shown = True
+                                  Press(Box, "OK")
+                              End Sub)
+                     Click(Ctl(Of Button)(Editor, "btnOK"))
+                     Assert.True(Shown)
+                     Assert.True(Editor.Visible)
+                     Click(Ctl(Of Button)(Editor, "btnCancel"))
+                 End Sub)
+        Button("btnMod").PerformClick()
+        Assert.Equal("戦士|1800", Query("SELECT Category||'|'||HP FROM CardTable WHERE Id=2"))
+    End Sub
+
+    <Fact>
     Public Sub RemovingTheLastStepsRemovesTheirMaterials()
         SelectCard("炎の竜")
         OnDialog(Sub(Editor)

@@ -15,6 +15,10 @@ Public MustInherit Class FormTest
     Private ReadOnly mTimer As New Timer With {.Interval = 50}
     Private mMain As Global.CardManager.formMain
     Protected UnexpectedDialog As String
+    ''' <summary>
+    ''' A failed assertion of an answer, reported when the test ends.
+    ''' </summary>
+    Private Failure As Exception
 
     Protected Sub New()
         File.Delete(DbPath)
@@ -99,7 +103,19 @@ Public MustInherit Class FormTest
             If Form IsNot mMain AndAlso Form.Visible AndAlso Form.Tag Is Nothing Then
                 Form.Tag = "answered"
                 If mDialogs.Count > 0 Then
-                    mDialogs.Dequeue()(Form)
+                    ' Run from the message loop, not from this tick, so that the timer answers a
+                    ' dialog that the answer opens.
+                    Dim Answer = mDialogs.Dequeue()
+                    Dim Dialog = Form
+                    Form.BeginInvoke(New MethodInvoker(
+                        Sub()
+                            Try
+                                Answer(Dialog)
+                            Catch ex As Exception
+                                Failure = ex
+                                Dialog.Close()
+                            End Try
+                        End Sub))
                 Else
                     UnexpectedDialog = String.Join(" ", Form.Controls.Cast(Of Control).Select(Function(c) c.Text))
                     Form.Close()
@@ -139,6 +155,7 @@ Public MustInherit Class FormTest
     Public Sub Dispose() Implements IDisposable.Dispose
         mTimer.Dispose()
         If mMain IsNot Nothing Then mMain.Dispose()
+        If Failure IsNot Nothing Then Throw New Exception("In a dialog: " & Failure.Message, Failure)
         Assert.Null(UnexpectedDialog)
     End Sub
 
