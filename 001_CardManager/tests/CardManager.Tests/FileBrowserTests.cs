@@ -50,6 +50,9 @@ public class FileBrowserTests(AppFixture app)
         string folder = Directory.CreateTempSubdirectory("cardmanager-file").FullName;
         app.Host.Command("folder " + folder);
         string screen = app.Host.Command("tap Save");
+        // The file is written off the UI thread: the notification tells that it is done.
+        for (int i = 0; i < 100 && !screen.Contains("Save file success"); i++)
+            screen = app.Host.Command("show");
         app.Host.Command("tap OK");
         string file = Path.Combine(folder, "Content.dat");
         Assert.Contains("Save file success: " + file, screen);

@@ -5,8 +5,10 @@ namespace CardManager.Tests;
 
 /// <summary>
 /// The Settings page keeps its choices as preferences: the host program is started twice with the same
-/// preferences folder, as a user would restart the app.
+/// preferences folder, as a user would restart the app. It runs in the "App" collection: the host it starts reads the
+/// TCOS 3 card too, which must not select files while another test works on the card.
 /// </summary>
+[Collection("App")]
 public class SettingsTests
 {
     [Fact]

@@ -28,6 +28,9 @@ public class SmartApduTests(AppFixture app)
         string folder = Directory.CreateTempSubdirectory("cardmanager-protocol").FullName;
         app.Host.Command("folder " + folder);
         string screen = app.Host.Command($"pick {Ref(app.Host.Command("show"), "Picker : \"Save\"")} Output");
+        // The file is written off the UI thread: the notification tells that it is done.
+        for (int i = 0; i < 100 && !screen.Contains("Save output success"); i++)
+            screen = app.Host.Command("show");
         string protocol = File.ReadAllText(Path.Combine(folder, ".txt"));
         Assert.Contains("Save output success: " + Path.Combine(folder, ".txt"), screen);
         Assert.Contains("-> 00B000000C", protocol);
