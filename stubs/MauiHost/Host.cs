@@ -23,7 +23,7 @@ public class Host : IPlatformApplication
           type <ref> <text>        type into an entry (replaces its text)
           pick <ref> <n|text>      choose an item of a picker
           select <ref> <n|text>    select an item of a list
-          check <ref>              tick or untick a check box or switch
+          check <ref>              tick or untick a check box or switch, choose a radio button
           answer <n|text>          answer the open alert (or type the text a prompt asks for)
           file <path> | cancel     answer the open file picker
           folder <path>            the folder where files are saved
@@ -168,6 +168,7 @@ public class Host : IPlatformApplication
                 {
                     case CheckBox box: box.IsChecked = !box.IsChecked; return;
                     case Switch toggle: toggle.IsToggled = !toggle.IsToggled; return;
+                    case RadioButton radio: radio.IsChecked = true; return;
                     default: throw new ArgumentException("Not a check box: " + rest);
                 }
             case "answer":
@@ -279,7 +280,7 @@ public class Host : IPlatformApplication
         if (line != null)
         {
             text.AppendLine(indent + line);
-            if (element is Picker || element is InputView || element is Label || element is Button || element is CheckBox || element is Switch)
+            if (element is Picker || element is InputView || element is Label || element is Button || element is CheckBox || element is Switch || element is RadioButton)
                 return;
         }
         switch (element)
@@ -315,6 +316,7 @@ public class Host : IPlatformApplication
             Editor editor => $"{Ref(e)} Editor{name} \"{editor.Text}\"{disabled}",
             CheckBox box => $"{Ref(e)} CheckBox{name} [{(box.IsChecked ? "x" : " ")}]{disabled}",
             Switch toggle => $"{Ref(e)} Switch{name} [{(toggle.IsToggled ? "on" : "off")}]{disabled}",
+            RadioButton radio => $"{Ref(e)} RadioButton{name} ({(radio.IsChecked ? "x" : " ")}) \"{radio.Content}\"{disabled}",
             Picker picker => $"{Ref(e)} Picker{name} {picker.Title}: \"{(picker.SelectedIndex >= 0 && picker.SelectedIndex < PickerItems(picker).Count ? PickerItems(picker)[picker.SelectedIndex] : "")}\" of "
                 + string.Join(", ", PickerItems(picker).Select((s, i) => $"{i + 1} {s}")) + disabled,
             ItemsView => $"{Ref(e)} List{name}{disabled}",

@@ -1525,7 +1525,7 @@ namespace CardManager.Classes
 
 		public static byte[] GetCurveOID(SmartCard myCard, KeyInfo kInfo)
 		{
-			byte[] bPublicKey = GetPublicKeyData(myCard, kInfo);
+			byte[] bPublicKey = ReadPublicKeyData(myCard, kInfo);
 			if ((bPublicKey == null) || (bPublicKey.Length < 2))
 				return null;
 

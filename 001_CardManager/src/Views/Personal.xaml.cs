@@ -19,6 +19,8 @@ public partial class Personal : BasePage
 {
     private PersonalViewModel.CertData selectedCert;
 
+    private SmartCard loadedCard;
+
     public PersonalViewModel Model { get; set; }
 
     public PersonalViewModel.CertData SelectedCert
@@ -38,9 +40,8 @@ public partial class Personal : BasePage
             InitializeComponent();
             LoadBaseLayout(Content);
             Model = new PersonalViewModel { GlobalIni = GlobalIni, NotificationView = NotificationView };
-            Model.Init();
             BindingContext = this;
-            Load();
+            Init();
         }
         catch
         {
@@ -48,6 +49,31 @@ public partial class Personal : BasePage
             {
                 MauiProgram.ShellNavigationTo("MainPage");
             }
+        }
+    }
+
+    /// <summary>
+    /// Reads the key configuration and the card in use; again when the page appears with another card.
+    /// </summary>
+    private void Init()
+    {
+        loadedCard = GlobalIni.MyCard;
+        // The minidriver application of a TCOS 4 card, as the Base CSP 4 page sets it (BaseCSP4ViewModel.RefreshData).
+        if (loadedCard?.IsTCOS4Card == true)
+        {
+            tcosVFS.AIDCSP = CSP.AIDCSP11;
+        }
+        Model.GAKP = null;
+        Model.Init();
+        Load();
+    }
+
+    protected override void OnAppearing()
+    {
+        base.OnAppearing();
+        if (GlobalIni.MyCard != loadedCard)
+        {
+            Init();
         }
     }
 
@@ -205,7 +231,8 @@ public partial class Personal : BasePage
     {
         using var stream = new MemoryStream(data);
         var saved = await FileSaver.Default.SaveAsync(name, stream, CancellationToken.None);
-        Show(saved.IsSuccessful ? "SaveFileSuccess_Message" : "SaveFileFail_Message", saved.IsSuccessful ? NotificationType.Success : NotificationType.Fail);
+        string message = LocalizationResourceManager.Instance[saved.IsSuccessful ? "SaveFileSuccess_Message" : "SaveFileFail_Message"].ToString();
+        NotificationView.Show(new Notification(string.Format(message, saved.IsSuccessful ? saved.FilePath : saved.Exception?.Message), true, saved.IsSuccessful ? NotificationType.Success : NotificationType.Fail));
     }
 
     private async void Renew_Clicked(object sender, EventArgs e)
@@ -242,6 +269,9 @@ public partial class Personal : BasePage
 
     private void Register_Clicked(object sender, EventArgs e)
     {
+        CertCache c = Selected;
+        short keySize = (short)(c.K.IsRSA ? c.K.KeysizeinBitsRSA : c.K.KeysizeinBitsECC);
+        Done(CSPUniCard.activateContainer(GlobalIni.MyCard, CertHelper.SetTcosSecretID(c), SBConvert.HexStringToByte(c.K.PintoUse)[0], CertHelper.SetKeySpec(c.K), keySize) >= 0);
     }
 
     private void Deregister_Clicked(object sender, EventArgs e)

@@ -55,12 +55,15 @@ public partial class SmartCard
     /// <summary>The FIDs of the current DF's DFs as hex.</summary>
     public string[] ListDirectories() => List(0x01);
 
-    /// <summary>Reads the FCP of a SELECT answer; null when there is none.</summary>
+    /// <summary>
+    /// Reads the FCP of a SELECT answer; an answer without data (a failed SELECT) gives an FCP without objects, as the
+    /// certificate import takes it; null when the data is no FCP.
+    /// </summary>
     public FCP getFCPFromData(byte[] data)
     {
         try
         {
-            return data == null || data.Length == 0 ? null : new FCP(data);
+            return new FCP(data ?? Array.Empty<byte>());
         }
         catch (Exception)
         {

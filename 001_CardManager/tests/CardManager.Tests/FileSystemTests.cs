@@ -48,7 +48,7 @@ public class FileSystemTests
         Assert.Equal(("4D534350", "DF"), (app.AIDAsString, app.FileTypeAsString));
         Assert.False(card.FileExists("2F00"));
         Assert.True(card.SelectFilePath("3F002F02", eFileInfo.None).Success);
-        Assert.Null(card.getFCPFromData(card.SelectFilebyID("4711", eFileInfo.FCP).Response));
+        Assert.Equal(0, card.getFCPFromData(card.SelectFilebyID("4711", eFileInfo.FCP).Response).FileSize);
     });
 
     [Fact]

@@ -42,10 +42,12 @@ public class FCP
 
     private readonly TLVObject template;
 
-    /// <summary>Reads an FCP template (62) or an FCI template (6F) holding one or the FCP's objects.</summary>
+    /// <summary>Reads an FCP template (62) or an FCI template (6F) holding one or the FCP's objects; no data: no objects.</summary>
     public FCP(byte[] data)
     {
         DATA = data;
+        if (data.Length == 0)
+            return;
         template = new TLVObject(data);
         if (template.Tag == 0x6F && template.hasSubObject(0x62))
             template = template.getSubObject(0x62);
@@ -53,7 +55,7 @@ public class FCP
 
     public byte[] DATA { get; }
 
-    private byte[] Value(int tag) => template.getSubObject(tag)?.Value;
+    private byte[] Value(int tag) => template?.getSubObject(tag)?.Value;
 
     private static int Number(byte[] bytes) => bytes == null ? 0 : bytes.Aggregate(0, (n, b) => n << 8 | b);
 

@@ -57,6 +57,38 @@ public static class CSPUniCard
         return WriteCMAP(card, cmap);
     });
 
+    /// <summary>
+    /// Registers a key as a container, as CSP.activateContainer does on TCOS 3: the container whose assignment names
+    /// the key's secret ID, else the first free slot of ZENREREX_System, gets the assignment (PIN, key spec, no
+    /// associated container) and a valid record of the container map with a new name and the key size as signature
+    /// (key spec 2-5) or key exchange key. Returns the container's index, or -1.
+    /// </summary>
+    public static int activateContainer(SmartCard card, ushort secretID, byte pinID, byte keySpec, short keySize) => tcosVFS.Transaction(card, () =>
+    {
+        byte[] cmap = tcosVFS.readCMAPFile(card);
+        if (cmap == null || !card.SelectApplicationbyAppID(tcosVFS.AIDCSP).Success || !card.SelectFilebyID(tcosVFS.ZENREREX_System).Success)
+            return -1;
+        CardResponse read = card.readBinaryFile();
+        if (!read.Success || read.Response == null)
+            return -1;
+        var assignments = new serializedCardCSPData(read.Response, card);
+        int index = assignments.cci.FindIndex(c => c.bVersion != 0 && c.wTcosSecretID == secretID);
+        if (index < 0)
+            index = assignments.cci.FindIndex(c => c.bVersion == 0);
+        if (index < 0)
+            return -1;
+        assignments.cci[index] = new CardContainerInfo(new byte[] { 0x01, (byte)(secretID >> 8), (byte)secretID, pinID, keySpec, 0xFF });
+        if (!card.writeBinaryFile(assignments.Serialize()).Success)
+            return -1;
+        Array.Resize(ref cmap, Math.Max(cmap.Length, (index + 1) * CMAPRecord.Size));
+        int record = index * CMAPRecord.Size;
+        Array.Clear(cmap, record, CMAPRecord.Size);
+        System.Text.Encoding.Unicode.GetBytes(Guid.NewGuid().ToString("B").ToUpperInvariant()).CopyTo(cmap, record);
+        cmap[record + CMAPRecord.FlagsOffset] = CMAPRecord.ValidFlag;
+        BitConverter.TryWriteBytes(cmap.AsSpan(record + (keySpec is >= 2 and <= 5 ? 82 : 84)), keySize);
+        return WriteCMAP(card, cmap) ? index : -1;
+    });
+
     private static bool WriteCMAP(SmartCard card, byte[] cmap)
     {
         if (!tcosVFS.writeFile(card, tcosVFS.CMAPDir, tcosVFS.CMAPName, cmap))
