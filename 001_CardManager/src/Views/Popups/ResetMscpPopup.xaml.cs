@@ -96,6 +96,7 @@ namespace CardManager.Views.Popups
                     {
                         result.Success = false;
                         result.Message = LocalizationResourceManager.Instance["CleanCMAPFileFail_Message"].ToString();
+                        MyCard.EndTransaction();
                         Close(result);
                         return;
                     }
@@ -109,6 +110,7 @@ namespace CardManager.Views.Popups
                 {
                     result.Success = false;
                     result.Message = LocalizationResourceManager.Instance["InvalidateContainerFail_Message"].ToString();
+                    MyCard.EndTransaction();
                     Close(result);
                     return;
                 }
@@ -130,6 +132,7 @@ namespace CardManager.Views.Popups
                     {
                         result.Success = false;
                         result.Message = LocalizationResourceManager.Instance["SelectFileFail_Message"].ToString();
+                        MyCard.EndTransaction();
                         Close(result);
                         return;
                     }
@@ -147,6 +150,7 @@ namespace CardManager.Views.Popups
                     {
                         result.Success = false;
                         result.Message = LocalizationResourceManager.Instance["SelectFileFail_Message"].ToString();
+                        MyCard.EndTransaction();
                         Close(result);
                         return;
                     }
@@ -156,6 +160,7 @@ namespace CardManager.Views.Popups
             // Deletes the list computed when the dialog opened, so files created since then are
             // not included. This runs only after every enabled write succeeded.
             libSmartCard.Utility.CSP.DeleteCSPFiles(MyCard, DeleteableCSPFiles);
+            MyCard.EndTransaction();
 
             result.Success = true;
             result.Message = LocalizationResourceManager.Instance["Success"].ToString();
