@@ -19,12 +19,13 @@ public partial class AppShell : Shell
         Instance = this;
         Model.FlyoutMode = Preferences.Get("LockMenu", false) ? FlyoutBehavior.Locked : FlyoutBehavior.Flyout;
         InitializeComponent();
-        // Each page comes from the app's services, so pages that take an IFileSaver get one.
+        // Each page comes from the app's services, so pages that take an IFileSaver get one, and is built anew
+        // each time it is shown.
         foreach (ShellContent content in Items.SelectMany(item => item.Items).SelectMany(section => section.Items))
         {
             Type page = typeof(AppShell).Assembly.GetType("CardManager.Views." + content.Route);
             if (page != null)
-                content.ContentTemplate = new DataTemplate(() => IPlatformApplication.Current.Services.GetService(page));
+                content.ContentTemplate = new DataTemplate(page);
         }
         BindingContext = this;
         UpdateMenu(true);

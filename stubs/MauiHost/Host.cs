@@ -35,6 +35,7 @@ public class Host : IPlatformApplication
     private MenuFlyout contextMenu;
     private MauiContext context;
     private Window window;
+    private Page shown;
 
     public UiThread Ui { get; } = new();
     public IServiceProvider Services { get; private set; }
@@ -67,7 +68,7 @@ public class Host : IPlatformApplication
     public static Host Start(string preferencesFile = null)
     {
         var host = new Host();
-        preferencesFile ??= Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "CardManager", "preferences.json");
+        preferencesFile ??= Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData, Environment.SpecialFolderOption.Create), "CardManager", "preferences.json");
         host.Ui.Invoke(() => host.Init(preferencesFile));
         host.WaitIdle();
         return host;
@@ -88,6 +89,13 @@ public class Host : IPlatformApplication
         window.Handler = new HostHandler(context);
         // The window listens for alerts once its page (the shell) has a handler.
         window.Page.Handler = new HostHandler(context);
+        // As on a platform, the page that leaves the screen is unloaded, and the shell drops it.
+        Shell.Navigated += (_, _) =>
+        {
+            if (shown != null && shown != CurrentPage)
+                Internals.Unload(shown);
+            shown = CurrentPage;
+        };
     }
 
     /// <summary>Waits until the UI thread has had nothing to do and no page was busy for a moment.</summary>

@@ -215,4 +215,8 @@ static class Internals
     /// <summary>Hands an implementation to an Essentials API whose setter is internal (the platform's part).</summary>
     public static void SetDefault(Type api, string method, params object[] args) =>
         api.GetMethod(method, BindingFlags.Static | BindingFlags.NonPublic).Invoke(null, args);
+
+    /// <summary>Raises an element's Unloaded event, as a platform does when its view leaves the screen.</summary>
+    public static void Unload(VisualElement element) =>
+        typeof(VisualElement).GetMethod("SendUnloaded", BindingFlags.Instance | BindingFlags.NonPublic, Type.EmptyTypes).Invoke(element, null);
 }
