@@ -1,9 +1,168 @@
+using System.Reflection;
+using System.Runtime.CompilerServices;
 using System.Text;
+using System.Text.RegularExpressions;
+using CardManager.Classes;
+using CardManager.Views;
+using CardManager.Views.Popups;
+using CommunityToolkit.Maui.Views;
 using libSmartCard;
 using libSmartCard.Utility;
 using Xunit;
 
 namespace CardManager.Tests;
+
+/// <summary>
+/// The jobs of the Base CSP 4 page on the virtual TCOS 4 card, through the page as the host shows it. A test that
+/// changes the minidriver files writes them back when it ends.
+/// </summary>
+[Collection("App")]
+public class BaseCSP4PageTests(AppFixture app)
+{
+    private static readonly CardFactory Factory = new(false);
+    private static readonly string[] Sections = { "ZENREREX mapfile viewer", "Container overview", "Filesystem viewer" };
+
+    /// <summary>Chooses the TCOS 4 card on the main page and opens a section of Base CSP 4 (anew, after another one).</summary>
+    private string Open(string section)
+    {
+        app.Host.Command("menu Home");
+        app.Host.Command("select 2 2");
+        app.Host.Command("menu Base CSP 4");
+        app.Host.Command("select 1 " + Sections.First(s => s != section));
+        return app.Host.Command("select 1 " + section);
+    }
+
+    /// <summary>The reference of the n-th button on the first screen line that holds the text.</summary>
+    private static string Ref(string screen, string text, int n = 0) =>
+        Regex.Matches(screen.Split('\n').First(line => line.Contains(text)), @"\[(\d+)\]")[n].Groups[1].Value;
+
+    [Fact]
+    public void ContainerMapListsTheUsedContainersAndShowsTheirRawRecords()
+    {
+        string screen = Open("Container overview");
+
+        Assert.Contains("0 | {AD85BFDB-58B0-4590-9618-B3D5350CEAD3} | 0903 | TCKey | 0 | AT_SIGNATURE | 2048 | 03 | 3 |", screen);
+        Assert.Contains("3 | {969A0B39-06DB-46B3-8967-216F5596CC70} | 0905 | TCKey | 0 | AT_ECDHE_P256 | 256 | 05 | 1 |", screen);
+        screen = app.Host.Command("tap Binary");
+        Assert.Contains("CMAPFILE", screen);
+        Assert.Contains("00: 7B00410044003800350042", screen);
+        Assert.Contains("05: 0000", screen);
+        app.Host.Command("tap OK");
+    }
+
+    [Fact]
+    public void FileSystemListsViewsAndDeletesAFile()
+    {
+        using var saved = new SavedMinidriverFiles();
+        string screen = Open("Filesystem viewer");
+        Assert.Contains(" | mscp | 0 |  |  |  | 0 | -1 |  | False | True |", screen);
+
+        screen = app.Host.Command("tap " + Ref(screen, "| cardapps |"));
+        Assert.Contains("6D73637000000000", screen);
+        screen = app.Host.Command("tap OK");
+        screen = app.Host.Command("tap " + Ref(screen, "| kxc03 |", 1));
+
+        Assert.Contains("mscp | cmapfile |", screen);
+        Assert.DoesNotContain("kxc03", screen);
+    }
+
+    [Fact]
+    public void ZenrerexViewerListsShowsRawAndDeletesAnEntry()
+    {
+        using var saved = new SavedMinidriverFiles();
+        string screen = Open("ZENREREX mapfile viewer");
+        Assert.Contains("1 | 0904 | TCKey | 0 | AT_KEYEXCHANGE | 04 |  |", screen);
+
+        screen = app.Host.Command("tap Binary");
+        Assert.Contains("Version 01, SecretID 0904, PIN 00, KeySpec 01, Associated FF", screen);
+        screen = app.Host.Command("tap OK");
+        screen = app.Host.Command("tap " + Ref(screen, "1 | 0904 |"));
+
+        Assert.DoesNotContain("0904", screen);
+        Assert.Contains("2 | 0802 | NetkeyPlus", screen);
+    }
+
+    [Fact]
+    public void ResetEmptiesTheContainerMapAndFreesTheAssignments()
+    {
+        using var saved = new SavedMinidriverFiles();
+        Open("Container overview");
+        var page = (BaseCSP4)app.Host.CurrentPage;
+        app.Host.Ui.Invoke(() => page.ShowPopupAsync(new ResetMscpPopup(page.GlobalIni.MyCard)));
+
+        Assert.Contains("-- ResetMscpPopup --", app.Host.Command("show"));
+        app.Host.Command("tap Reset");
+
+        Assert.DoesNotContain("TCKey", Open("Container overview"));
+        Assert.DoesNotContain("TCKey", Open("ZENREREX mapfile viewer"));
+    }
+
+    [Fact]
+    public void ShrinkLeavesTheFreeSlotsAtTheEndOfTheContainerMap()
+    {
+        using var saved = new SavedMinidriverFiles();
+        Open("Filesystem viewer");
+        var page = (BaseCSP4)app.Host.CurrentPage;
+
+        app.Host.Ui.Invoke(() => typeof(BaseCSP4).GetMethod("ButtonInitMSCP_Clicked", BindingFlags.Instance | BindingFlags.NonPublic)
+            .Invoke(page, new object[] { null, EventArgs.Empty }));
+
+        Assert.Contains("mscp | cmapfile | 344 |", Open("Filesystem viewer"));
+        Assert.Contains("3 | {969A0B39", Open("Container overview"));
+    }
+
+    [Fact]
+    public void KeyGenerationIsSwitchedOffAndOnAfterThePin()
+    {
+        // BaseCSP4Config reads the registry when it is built, so its card part is taken without that (Windows only).
+        var config = (BaseCSP4Config)RuntimeHelpers.GetUninitializedObject(typeof(BaseCSP4Config));
+        config.MyCard = Factory.Connect(AppFixture.Tcos4Reader);
+        config.MyValues = new List<KeyValuePair<string, string>>();
+        Assert.True(config.MyCard.Login(0x00, "123456"u8.ToArray()).Success);
+
+        config.SetGAKP(false);
+        config.CheckGAKPcfg();
+        Assert.False(config.KeyGen);
+        config.SetGAKP(true);
+        config.CheckGAKPcfg();
+        Assert.True(config.KeyGen);
+        Assert.Contains(new KeyValuePair<string, string>("GAKP config ok", "Ja"), config.MyValues);
+    }
+
+    /// <summary>The minidriver files of the virtual TCOS 4 card as they were; disposing writes them back.</summary>
+    private sealed class SavedMinidriverFiles : IDisposable
+    {
+        private readonly SmartCard card = Factory.Connect(AppFixture.Tcos4Reader);
+        private readonly Dictionary<string, byte[]> files = new();
+        private readonly List<byte[]> directory = new();
+
+        public SavedMinidriverFiles()
+        {
+            card.SelectApplicationbyAppID(CSP.AIDCSP11);
+            foreach (string fid in new[] { tcosVFS.ZENREREX_System, "5602", "5604" })
+            {
+                card.SelectFilebyID(fid);
+                files[fid] = card.readBinaryFile().Response;
+            }
+            card.SelectFilebyID("5600");
+            for (int nr = 1; card.readRecord(nr) is { Success: true } record; nr++)
+                directory.Add(record.Response);
+        }
+
+        public void Dispose()
+        {
+            card.SelectApplicationbyAppID(CSP.AIDCSP11);
+            foreach (var file in files)
+            {
+                card.SelectFilebyID(file.Key);
+                card.writeBinaryFile(file.Value);
+            }
+            card.SelectFilebyID("5600");
+            for (int i = 0; i < directory.Count; i++)
+                card.updateRecord(i + 1, directory[i]);
+        }
+    }
+}
 
 /// <summary>
 /// The formats the Base CSP 4 page rests on: the container map, TSECCFG and the virtual file system of the virtual
@@ -52,6 +211,10 @@ public class BaseCSP4FormatTests
         Assert.Equal((0x0904, 0x01, 0xFF), (containers[1].myInfo.wTcosSecretID, containers[1].myInfo.bKeySpec, containers[1].myInfo.bAssociated));
         Assert.True(containers[7].myCMAP.Empty);
         Assert.Equal(0, containers[7].myInfo.bVersion);
+        // Container 3's certificate file names its key application; the secret ID's low byte names the certificate.
+        Assert.Same(containers[3], MiniDriverContainerInfo.getContainerByCertFile("D2760000030C01", "C005", 0xFF, containers));
+        Assert.Same(containers[3], MiniDriverContainerInfo.getContainerByCertFile("d2760000030c01", "0000", 5, containers));
+        Assert.Null(MiniDriverContainerInfo.getContainerByCertFile("D2760000030C01", "0000", 4, containers));
     }
 
     [Fact]
@@ -97,6 +260,8 @@ public class BaseCSP4FormatTests
         Assert.Equal((true, 0), (mscp.isDirectory, mscp.RecordNr));
         FileEntry cardcf = files[1];
         Assert.Equal((2, 6, "EveryoneReadUserWriteAc", -1, "0000", false), (cardcf.RecordNr, cardcf.FileSize, cardcf.Accessrights, cardcf.ContainerIndex, cardcf.SecretID, cardcf.isSecured));
+        FileEntry certificate = files.Single(f => f.Filename == "kxc03");
+        Assert.Equal(("D2760000030C01", 3, "0905", 406), (certificate.AppID, certificate.ContainerIndex, certificate.SecretID, certificate.FileSize));
         Assert.Equal("6D73637000000000", Convert.ToHexString(tcosVFS.readFile(card, "", "cardapps")));
         Assert.Empty(tcosVFS.readFile(card, "", "nofile"));
         Assert.Null(tcosVFS.readFile(card, mscp));

@@ -1,13 +1,19 @@
 namespace libSmartCard.Utility;
 
-/// <summary>A container of a TCOS 4 card: its record of the container map and its assignment to a TCOS key.</summary>
+/// <summary>
+/// A container of a TCOS 4 card: its record of the container map, its assignment to a TCOS key and the key
+/// application that its files in the virtual file system name.
+/// </summary>
 public class MiniDriverContainerInfo
 {
-    internal MiniDriverContainerInfo(int id, CMAPRecord cmap, CardContainerInfo info)
+    private readonly string aid;
+
+    internal MiniDriverContainerInfo(int id, CMAPRecord cmap, CardContainerInfo info, string aid)
     {
         Id = id;
         myCMAP = cmap;
         myInfo = info;
+        this.aid = aid;
     }
 
     public CMAPRecord myCMAP { get; }
@@ -18,4 +24,15 @@ public class MiniDriverContainerInfo
     public int Id { get; }
 
     public int iIndex => Id;
+
+    /// <summary>
+    /// The assigned container of a key application's certificate, which the low byte of the TCOS secret ID names:
+    /// the record (record FF: the low byte of the certificate file's FID). Null when there is none.
+    /// </summary>
+    public static MiniDriverContainerInfo getContainerByCertFile(string aid, string certFile, byte record, MiniDriverContainerInfo[] containers)
+    {
+        byte certificate = record != 0xFF ? record : Convert.ToByte(certFile.Substring(certFile.Length - 2), 16);
+        return containers?.FirstOrDefault(c => c.myInfo.bVersion != 0 && string.Equals(c.aid, aid, StringComparison.OrdinalIgnoreCase)
+            && (byte)c.myInfo.wTcosSecretID == certificate);
+    }
 }

@@ -91,11 +91,13 @@ public static class tcosVFS
 
     /// <summary>
     /// The containers of ZENREREX_System, each with its record of the container map (an empty record past the
-    /// map's end). Null when either file cannot be read.
+    /// map's end) and the key application of its files. Null when either file cannot be read.
     /// </summary>
     public static MiniDriverContainerInfo[] readContainerInfo(SmartCard card) => Transaction(card, () =>
     {
-        byte[] cmap = readCMAPFile(card);
+        List<FileEntry> files = ListAllFileEntries(card);
+        FileEntry cmapFile = files.FirstOrDefault(f => f.Dirname == CMAPDir && f.Filename == CMAPName);
+        byte[] cmap = cmapFile == null ? null : readFile(card, cmapFile);
         if (cmap == null || !card.SelectFilebyID(ZENREREX_System).Success)
             return null;
         CardResponse assignments = card.readBinaryFile();
@@ -103,7 +105,8 @@ public static class tcosVFS
             return null;
         var records = new serializedCardCMAPData(cmap).Records;
         return new serializedCardCSPData(assignments.Response, card).cci
-            .Select((info, i) => new MiniDriverContainerInfo(i, i < records.Count ? records[i] : new CMAPRecord(new byte[CMAPRecord.Size]), info))
+            .Select((info, i) => new MiniDriverContainerInfo(i, i < records.Count ? records[i] : new CMAPRecord(new byte[CMAPRecord.Size]), info,
+                files.FirstOrDefault(f => f.ContainerIndex == i && f.AppID != "")?.AppID))
             .ToArray();
     });
 
