@@ -67,8 +67,12 @@ namespace CardManager.Classes
             // Their order sets the display order: registry, driver files, cardcf and cardid, then
             // the GAKP setting.
             MyValues.Clear();
-            ReadRegistry();
-            AddDriverFileInfo();
+            // The driver's registry values and files exist only on Windows.
+            if (Util.IsWindows())
+            {
+                ReadRegistry();
+                AddDriverFileInfo();
+            }
             CheckCardCF();
             CheckGAKPcfg();
         }
@@ -574,8 +578,8 @@ namespace CardManager.Classes
         }
 
         /// <summary>
-        /// Follows the same selection path as CheckGAKPcfg. This does not call Refresh, so KeyGen
-        /// keeps its old value until the next Refresh.
+        /// Follows the same selection path as CheckGAKPcfg, then refreshes like every setter, so
+        /// KeyGen shows the state just written.
         /// </summary>
         public void SetGAKP(bool bActive)
         {
@@ -596,6 +600,7 @@ namespace CardManager.Classes
             {
                 MyCard.writeBinaryFile(CSPUniCard.DeactivateGAKP());
             }
+            Refresh();
         }
 
         public void SetPinCacheMode(int Mode)

@@ -96,22 +96,21 @@ public partial class BaseCSP4 : BasePage
     }
 
     /// <summary>
-    /// Builds the submenu from scratch after every load. The driver configuration entry exists only
-    /// on Windows, so submenu positions differ by platform; code must match on Id, never on index.
+    /// Builds the submenu from scratch after every load. The driver configuration entry holds the
+    /// reset, the shrink of the CMAP file and the key generation switch, so it is present everywhere;
+    /// its registry and driver file values exist only on Windows (BaseCSP4Config.Refresh). Code
+    /// matches on Id, never on index.
     /// </summary>
     protected void AfterLoad()
     {
         // A new list is assigned instead of clearing the old one; items added later are shown only
         // if the view model raises a change for Submenu or the list notifies on its own.
         this.Model.Submenu = new List<BaseCSP4ViewModel.SubmenuItem>();
-        if (Util.IsWindows())
+        Model.Submenu.Add(new BaseCSP4ViewModel.SubmenuItem()
         {
-            Model.Submenu.Add(new BaseCSP4ViewModel.SubmenuItem()
-            {
-                Id = "CSPConfig",
-                Name = LocalizationResourceManager.Instance["MiniDriverTCOSInfo"].ToString(),
-            });
-        }
+            Id = "CSPConfig",
+            Name = LocalizationResourceManager.Instance["MiniDriverTCOSInfo"].ToString(),
+        });
         Model.Submenu.Add(new BaseCSP4ViewModel.SubmenuItem()
         {
             Id = "ZENREREXFile",
@@ -219,109 +218,113 @@ public partial class BaseCSP4 : BasePage
             grid.AddColumnDefinition(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
             grid.AddColumnDefinition(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
             grid.AddColumnDefinition(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-            // Buttons for Admins regarding CSP Settings in Regestry
-            Button buttonPinPad = new Button();
-            if (Model.CSPConfig.RegPinPad)
+            // The registry exists only on Windows; key generation below is a setting of the card.
+            if (Util.IsWindows())
             {
-                buttonPinPad.Text = LocalizationResourceManager.Instance["DeactivatePinPad"].ToString();
-                // The button's BindingContext holds the value a click will write, always the
-                // opposite of the current setting. The click handler casts it back to bool.
-                buttonPinPad.BindingContext = false;
-            }
-            else
-            {
-                buttonPinPad.Text = LocalizationResourceManager.Instance["ActivatePinPad"].ToString();
-                buttonPinPad.BindingContext = true;
-            }
-            buttonPinPad.SetValue(Grid.RowProperty, 0);
-            buttonPinPad.SetValue(Grid.ColumnProperty, NrOfButtons);
-            NrOfButtons++;
-            buttonPinPad.VerticalOptions = LayoutOptions.Center;
-            buttonPinPad.HorizontalOptions = LayoutOptions.Center;
-            buttonPinPad.Clicked += ButtonPinPad_Clicked;
-            grid.Add(buttonPinPad);
-
-            Button buttonLog = new Button();
-            if (Model.CSPConfig.RegLogLevel)
-            {
-                buttonLog.Text = LocalizationResourceManager.Instance["DeactivateLogging"].ToString();
-                buttonLog.BindingContext = false;
-            }
-            else
-            {
-                buttonLog.Text = LocalizationResourceManager.Instance["ActivateLogging"].ToString();
-                buttonLog.BindingContext = true;
-            }
-            buttonLog.SetValue(Grid.RowProperty, 0);
-            buttonLog.SetValue(Grid.ColumnProperty, NrOfButtons);
-            NrOfButtons++;
-            buttonLog.VerticalOptions = LayoutOptions.Center;
-            buttonLog.HorizontalOptions = LayoutOptions.Center;
-            buttonLog.Clicked += ButtonLogging_Clicked;
-            grid.Add(buttonLog);
-
-            Button buttonTCOSCache = new Button();
-            if (Model.CSPConfig.RegTCOSCacheMode)
-            {
-                buttonTCOSCache.Text = LocalizationResourceManager.Instance["DeactivateTCOSCache"].ToString();
-                buttonTCOSCache.BindingContext = false;
-            }
-            else
-            {
-                buttonTCOSCache.Text = LocalizationResourceManager.Instance["AactivateTCOSCache"].ToString();
-                buttonTCOSCache.BindingContext = true;
-            }
-            buttonTCOSCache.SetValue(Grid.RowProperty, 0);
-            buttonTCOSCache.SetValue(Grid.ColumnProperty, NrOfButtons);
-            NrOfButtons++;
-            buttonTCOSCache.VerticalOptions = LayoutOptions.Center;
-            buttonTCOSCache.HorizontalOptions = LayoutOptions.Center;
-            buttonTCOSCache.Clicked += ButtonTcosCache_Clicked;
-            grid.Add(buttonTCOSCache);
-
-            // The cache mode picker exists only on non-standard versions and takes one more
-            // column; that is why its column is added inside this branch.
-            if (GlobalIni.MyVersion.Versiontype != VersionType.Standard)
-            {
-                // Buttons for Admins regarding CSP Settings in pView Version
-                grid.AddColumnDefinition(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
-                Picker pickerCacheMode = new Picker();
-                pickerCacheMode.SetValue(Grid.RowProperty, 0);
-                pickerCacheMode.SetValue(Grid.ColumnProperty, NrOfButtons);
-                NrOfButtons++;
-                pickerCacheMode.VerticalOptions = LayoutOptions.Center;
-                pickerCacheMode.HorizontalOptions = LayoutOptions.Center;
-                // Item 0 is a caption showing the current mode, not a choice. Items 1 to 5 are
-                // actions, and PickerCacheMode_Changed maps them by position, so this list and
-                // that switch must change together.
-                switch (Model.CSPConfig.RegCacheMode)
+                // Buttons for Admins regarding CSP Settings in Regestry
+                Button buttonPinPad = new Button();
+                if (Model.CSPConfig.RegPinPad)
                 {
-                    case 0x03:
-                        pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["CacheMode"].ToString() + ": NO_CACHE (0x03)");
-                        break;
-                    case 0x02:
-                        pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["CacheMode"].ToString() + ": SESSION_CACHE (0x02)");
-                        break;
-                    case 0x01:
-                        pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["CacheMode"].ToString() + ": GLOBAL_CACHE (0x01)");
-                        break;
-                    default:
-                        pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["CacheMode"].ToString());
-                        break;
+                    buttonPinPad.Text = LocalizationResourceManager.Instance["DeactivatePinPad"].ToString();
+                    // The button's BindingContext holds the value a click will write, always the
+                    // opposite of the current setting. The click handler casts it back to bool.
+                    buttonPinPad.BindingContext = false;
                 }
-                pickerCacheMode.Items.Add("NO_CACHE (0x03)");
-                pickerCacheMode.Items.Add("SESSION_CACHE (0x02)");
-                pickerCacheMode.Items.Add("GLOBAL_CACHE (0x01)");
-                pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["UpdateCardCF"].ToString());
-                pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["ClearGlobalCache"].ToString());
-                // Setting index 0 before the handler is attached keeps the initial selection from
-                // firing an action.
-                pickerCacheMode.SelectedIndex = 0;
-                pickerCacheMode.SelectedIndexChanged += PickerCacheMode_Changed;
-                // Applies to iOS only: the change fires once the picker is dismissed, not while
-                // the wheel is scrolling.
-                iOSSpecific.Picker.SetUpdateMode(pickerCacheMode.On<iOS>(), iOSSpecific.UpdateMode.WhenFinished);
-                grid.Add(pickerCacheMode);
+                else
+                {
+                    buttonPinPad.Text = LocalizationResourceManager.Instance["ActivatePinPad"].ToString();
+                    buttonPinPad.BindingContext = true;
+                }
+                buttonPinPad.SetValue(Grid.RowProperty, 0);
+                buttonPinPad.SetValue(Grid.ColumnProperty, NrOfButtons);
+                NrOfButtons++;
+                buttonPinPad.VerticalOptions = LayoutOptions.Center;
+                buttonPinPad.HorizontalOptions = LayoutOptions.Center;
+                buttonPinPad.Clicked += ButtonPinPad_Clicked;
+                grid.Add(buttonPinPad);
+
+                Button buttonLog = new Button();
+                if (Model.CSPConfig.RegLogLevel)
+                {
+                    buttonLog.Text = LocalizationResourceManager.Instance["DeactivateLogging"].ToString();
+                    buttonLog.BindingContext = false;
+                }
+                else
+                {
+                    buttonLog.Text = LocalizationResourceManager.Instance["ActivateLogging"].ToString();
+                    buttonLog.BindingContext = true;
+                }
+                buttonLog.SetValue(Grid.RowProperty, 0);
+                buttonLog.SetValue(Grid.ColumnProperty, NrOfButtons);
+                NrOfButtons++;
+                buttonLog.VerticalOptions = LayoutOptions.Center;
+                buttonLog.HorizontalOptions = LayoutOptions.Center;
+                buttonLog.Clicked += ButtonLogging_Clicked;
+                grid.Add(buttonLog);
+
+                Button buttonTCOSCache = new Button();
+                if (Model.CSPConfig.RegTCOSCacheMode)
+                {
+                    buttonTCOSCache.Text = LocalizationResourceManager.Instance["DeactivateTCOSCache"].ToString();
+                    buttonTCOSCache.BindingContext = false;
+                }
+                else
+                {
+                    buttonTCOSCache.Text = LocalizationResourceManager.Instance["AactivateTCOSCache"].ToString();
+                    buttonTCOSCache.BindingContext = true;
+                }
+                buttonTCOSCache.SetValue(Grid.RowProperty, 0);
+                buttonTCOSCache.SetValue(Grid.ColumnProperty, NrOfButtons);
+                NrOfButtons++;
+                buttonTCOSCache.VerticalOptions = LayoutOptions.Center;
+                buttonTCOSCache.HorizontalOptions = LayoutOptions.Center;
+                buttonTCOSCache.Clicked += ButtonTcosCache_Clicked;
+                grid.Add(buttonTCOSCache);
+
+                // The cache mode picker exists only on non-standard versions and takes one more
+                // column; that is why its column is added inside this branch.
+                if (GlobalIni.MyVersion.Versiontype != VersionType.Standard)
+                {
+                    // Buttons for Admins regarding CSP Settings in pView Version
+                    grid.AddColumnDefinition(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
+                    Picker pickerCacheMode = new Picker();
+                    pickerCacheMode.SetValue(Grid.RowProperty, 0);
+                    pickerCacheMode.SetValue(Grid.ColumnProperty, NrOfButtons);
+                    NrOfButtons++;
+                    pickerCacheMode.VerticalOptions = LayoutOptions.Center;
+                    pickerCacheMode.HorizontalOptions = LayoutOptions.Center;
+                    // Item 0 is a caption showing the current mode, not a choice. Items 1 to 5 are
+                    // actions, and PickerCacheMode_Changed maps them by position, so this list and
+                    // that switch must change together.
+                    switch (Model.CSPConfig.RegCacheMode)
+                    {
+                        case 0x03:
+                            pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["CacheMode"].ToString() + ": NO_CACHE (0x03)");
+                            break;
+                        case 0x02:
+                            pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["CacheMode"].ToString() + ": SESSION_CACHE (0x02)");
+                            break;
+                        case 0x01:
+                            pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["CacheMode"].ToString() + ": GLOBAL_CACHE (0x01)");
+                            break;
+                        default:
+                            pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["CacheMode"].ToString());
+                            break;
+                    }
+                    pickerCacheMode.Items.Add("NO_CACHE (0x03)");
+                    pickerCacheMode.Items.Add("SESSION_CACHE (0x02)");
+                    pickerCacheMode.Items.Add("GLOBAL_CACHE (0x01)");
+                    pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["UpdateCardCF"].ToString());
+                    pickerCacheMode.Items.Add(LocalizationResourceManager.Instance["ClearGlobalCache"].ToString());
+                    // Setting index 0 before the handler is attached keeps the initial selection from
+                    // firing an action.
+                    pickerCacheMode.SelectedIndex = 0;
+                    pickerCacheMode.SelectedIndexChanged += PickerCacheMode_Changed;
+                    // Applies to iOS only: the change fires once the picker is dismissed, not while
+                    // the wheel is scrolling.
+                    iOSSpecific.Picker.SetUpdateMode(pickerCacheMode.On<iOS>(), iOSSpecific.UpdateMode.WhenFinished);
+                    grid.Add(pickerCacheMode);
+                }
             }
 
             Button buttonKeyGen = new Button();

@@ -1,11 +1,5 @@
-using System.Reflection;
-using System.Runtime.CompilerServices;
 using System.Text;
 using System.Text.RegularExpressions;
-using CardManager.Classes;
-using CardManager.Views;
-using CardManager.Views.Popups;
-using CommunityToolkit.Maui.Views;
 using libSmartCard;
 using libSmartCard.Utility;
 using Xunit;
@@ -20,7 +14,7 @@ namespace CardManager.Tests;
 public class BaseCSP4PageTests(AppFixture app)
 {
     private static readonly CardFactory Factory = new(false);
-    private static readonly string[] Sections = { "ZENREREX mapfile viewer", "Container overview", "Filesystem viewer" };
+    private static readonly string[] Sections = { "Mini driver TCOS info", "ZENREREX mapfile viewer", "Container overview", "Filesystem viewer" };
 
     /// <summary>Chooses the TCOS 4 card on the main page and opens a section of Base CSP 4 (anew, after another one).</summary>
     private string Open(string section)
@@ -86,13 +80,13 @@ public class BaseCSP4PageTests(AppFixture app)
     public void ResetEmptiesTheContainerMapAndFreesTheAssignments()
     {
         using var saved = new SavedMinidriverFiles();
-        Open("Container overview");
-        var page = (BaseCSP4)app.Host.CurrentPage;
-        app.Host.Ui.Invoke(() => page.ShowPopupAsync(new ResetMscpPopup(page.GlobalIni.MyCard)));
+        Open("Mini driver TCOS info");
+        string screen = app.Host.Command("tap Reset");
+        Assert.Contains("-- ResetMscpPopup --", screen);
 
-        Assert.Contains("-- ResetMscpPopup --", app.Host.Command("show"));
-        app.Host.Command("tap Reset");
+        screen = app.Host.Command("tap " + Ref(screen, "Button \"Reset\""));
 
+        Assert.Contains("Success", screen);
         Assert.DoesNotContain("TCKey", Open("Container overview"));
         Assert.DoesNotContain("TCKey", Open("ZENREREX mapfile viewer"));
     }
@@ -101,11 +95,9 @@ public class BaseCSP4PageTests(AppFixture app)
     public void ShrinkLeavesTheFreeSlotsAtTheEndOfTheContainerMap()
     {
         using var saved = new SavedMinidriverFiles();
-        Open("Filesystem viewer");
-        var page = (BaseCSP4)app.Host.CurrentPage;
+        Open("Mini driver TCOS info");
 
-        app.Host.Ui.Invoke(() => typeof(BaseCSP4).GetMethod("ButtonInitMSCP_Clicked", BindingFlags.Instance | BindingFlags.NonPublic)
-            .Invoke(page, new object[] { null, EventArgs.Empty }));
+        app.Host.Command("tap Shrink CMAPFILE");
 
         Assert.Contains("mscp | cmapfile | 344 |", Open("Filesystem viewer"));
         Assert.Contains("3 | {969A0B39", Open("Container overview"));
@@ -114,19 +106,21 @@ public class BaseCSP4PageTests(AppFixture app)
     [Fact]
     public void KeyGenerationIsSwitchedOffAndOnAfterThePin()
     {
-        // BaseCSP4Config reads the registry when it is built, so its card part is taken without that (Windows only).
-        var config = (BaseCSP4Config)RuntimeHelpers.GetUninitializedObject(typeof(BaseCSP4Config));
-        config.MyCard = Factory.Connect(AppFixture.Tcos4Reader);
-        config.MyValues = new List<KeyValuePair<string, string>>();
-        Assert.True(config.MyCard.Login(0x00, "123456"u8.ToArray()).Success);
+        // The app skips the PIN entry when it logged PIN 0 in before; the card must then have it verified.
+        Assert.True(Factory.Connect(AppFixture.Tcos4Reader).Login(0x00, "123456"u8.ToArray()).Success);
+        Open("Mini driver TCOS info");
 
-        config.SetGAKP(false);
-        config.CheckGAKPcfg();
-        Assert.False(config.KeyGen);
-        config.SetGAKP(true);
-        config.CheckGAKPcfg();
-        Assert.True(config.KeyGen);
-        Assert.Contains(new KeyValuePair<string, string>("GAKP config ok", "Ja"), config.MyValues);
+        string screen = app.Host.Command("tap Deactivate key gen");
+        if (screen.Contains("-- LoginPopup --"))
+        {
+            app.Host.Command("type PinEntry 123456");
+            screen = app.Host.Command("tap OK");
+        }
+        Assert.Contains("GAKP Setting | KeyGen nicht aktiv", screen);
+        screen = app.Host.Command("tap Activate key gen");
+
+        Assert.Contains("GAKP Setting | KeyGen aktiv", screen);
+        Assert.Contains("\"Deactivate key gen\"", screen);
     }
 
     /// <summary>The minidriver files of the virtual TCOS 4 card as they were; disposing writes them back.</summary>
