@@ -76,7 +76,7 @@ public class MinidriverTests : IDisposable
     {
         Assert.True(CSP.createLinkFile(card, 0xB002, Convert.FromHexString("D2760000030D01"), 0xC002));
         Assert.Equal("000A043D0007D2760000030D01C002", Convert.ToHexString(Read("B002")));
-        string[] own = { CSP.CARDAPPS, CSP.CARDCF, CSP.CMAPFILE, CSP.ZENREREX };
+        string[] own = { CSP.CARDAPPS, CSP.CARDCF, CSP.CMAPFILE, "A003" };
         Assert.Contains("B002", CSP.ListDeleteableCSPFiles(card));
         Assert.Empty(CSP.ListDeleteableCSPFiles(card).Intersect(own));
 

@@ -25,7 +25,7 @@ namespace libSmartCard.Utility;
 /// </summary>
 public static class CSP
 {
-    public const int RecordSize = 86, EntrySize = 32, HeaderSize = 5;
+    internal const int RecordSize = 86, EntrySize = 32, HeaderSize = 5;
 
     public static string AIDCSP => "4D534350";
 
@@ -38,7 +38,7 @@ public static class CSP
     public static string CMAPFILE => "A002";
 
     /// <summary>The TCOS container assignment.</summary>
-    public static string ZENREREX => "A003";
+    internal static string ZENREREX => "A003";
 
     /// <summary>
     /// Gives the key of assignment entry index a free container of the map file, with a new name and its key size
