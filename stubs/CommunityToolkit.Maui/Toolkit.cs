@@ -66,18 +66,19 @@ namespace CommunityToolkit.Maui.Storage
 
         public static string Folder { get; set; } = Environment.CurrentDirectory;
 
-        public async Task<FileSaverResult> SaveAsync(string fileName, Stream stream, CancellationToken cancellationToken = default)
+        /// <summary>Writes at once, so the file is closed when the caller goes on.</summary>
+        public Task<FileSaverResult> SaveAsync(string fileName, Stream stream, CancellationToken cancellationToken = default)
         {
             try
             {
                 string path = Path.Combine(Folder, fileName);
-                await using (var file = File.Create(path))
-                    await stream.CopyToAsync(file, cancellationToken);
-                return new FileSaverResult(path, null);
+                using (var file = File.Create(path))
+                    stream.CopyTo(file);
+                return Task.FromResult(new FileSaverResult(path, null));
             }
             catch (Exception ex)
             {
-                return new FileSaverResult(null, ex);
+                return Task.FromResult(new FileSaverResult(null, ex));
             }
         }
     }
