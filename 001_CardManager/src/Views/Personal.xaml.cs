@@ -19,8 +19,6 @@ public partial class Personal : BasePage
 {
     private PersonalViewModel.CertData selectedCert;
 
-    private SmartCard loadedCard;
-
     public PersonalViewModel Model { get; set; }
 
     public PersonalViewModel.CertData SelectedCert
@@ -40,8 +38,14 @@ public partial class Personal : BasePage
             InitializeComponent();
             LoadBaseLayout(Content);
             Model = new PersonalViewModel { GlobalIni = GlobalIni, NotificationView = NotificationView };
+            // The minidriver application of a TCOS 4 card, as the Base CSP 4 page sets it (BaseCSP4ViewModel.RefreshData).
+            if (GlobalIni.MyCard.IsTCOS4Card)
+            {
+                tcosVFS.AIDCSP = CSP.AIDCSP11;
+            }
+            Model.Init();
             BindingContext = this;
-            Init();
+            Load();
         }
         catch
         {
@@ -49,31 +53,6 @@ public partial class Personal : BasePage
             {
                 MauiProgram.ShellNavigationTo("MainPage");
             }
-        }
-    }
-
-    /// <summary>
-    /// Reads the key configuration and the card in use; again when the page appears with another card.
-    /// </summary>
-    private void Init()
-    {
-        loadedCard = GlobalIni.MyCard;
-        // The minidriver application of a TCOS 4 card, as the Base CSP 4 page sets it (BaseCSP4ViewModel.RefreshData).
-        if (loadedCard?.IsTCOS4Card == true)
-        {
-            tcosVFS.AIDCSP = CSP.AIDCSP11;
-        }
-        Model.GAKP = null;
-        Model.Init();
-        Load();
-    }
-
-    protected override void OnAppearing()
-    {
-        base.OnAppearing();
-        if (GlobalIni.MyCard != loadedCard)
-        {
-            Init();
         }
     }
 
