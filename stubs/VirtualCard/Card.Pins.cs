@@ -43,7 +43,7 @@ namespace VirtualCard
 
         void CheckAccess(CardFile ef, string rule)
         {
-            if (rule != null && !Verified.Contains(FindPin(ef.Parent, Convert.ToByte(rule, 16))))
+            if (rule != null && !Verified.Contains(FindPin(ef.IsDf ? ef : ef.Parent, Convert.ToByte(rule, 16))))
                 throw new CardException(0x6982);
         }
 

@@ -414,7 +414,9 @@ public partial class PKCS15 : BasePage
                 // the app's own popup.
                 if (Util.IsWindows())
                 {
+#if WINDOWS
                     X509Certificate2UI.DisplayCertificate(cert);
+#endif
                 }
                 else
                 {
@@ -699,7 +701,7 @@ public partial class PKCS15 : BasePage
             }
 
             // PIN ids are looked up as two-digit strings, e.g. PinID 3 becomes "03".
-            Utility.PinInfo myInfo = GlobalIni.MyGlobals.getPinInfoByPinId(Model.PinID.ToString("00"));
+            libSmartCard.Utility.PinInfo myInfo = GlobalIni.MyGlobals.getPinInfoByPinId(Model.PinID.ToString("00"));
 
             if (myInfo == null)
             {
