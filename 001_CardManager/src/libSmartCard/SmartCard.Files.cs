@@ -38,13 +38,13 @@ public partial class SmartCard
 
     public CardResponse SelectFilebyID(string fid, eFileInfo info) => Select(0x02, SBConvert.HexStringToByte(fid), info);
 
-    /// <summary>A path of FIDs as hex: from the MF when it starts with 3F00, else from the current DF.</summary>
+    /// <summary>A path of FIDs from the MF as hex, with or without the MF's 3F00 in front (as the PKCS#15 page passes it).</summary>
     public CardResponse SelectFilePath(string path, eFileInfo info)
     {
         byte[] fids = SBConvert.HexStringToByte(path);
         if (fids.Length > 2 && fids[0] == 0x3F && fids[1] == 0x00)
             return Select(0x08, fids[2..], info);
-        return fids.Length == 2 && fids[0] == 0x3F && fids[1] == 0x00 ? Select(0x00, fids, info) : Select(0x09, fids, info);
+        return fids.Length == 2 && fids[0] == 0x3F && fids[1] == 0x00 ? Select(0x00, fids, info) : Select(0x08, fids, info);
     }
 
     public bool FileExists(string fid) => SelectFilebyID(fid).Success;
