@@ -17,9 +17,15 @@ public class KeyTests
     private static T OnCard<T>(Func<SmartCard, KeyInfo[], T> action)
     {
         SmartCard card = Factory.Connect(AppFixture.Tcos3Reader);
+        return action(card, Keys(card));
+    }
+
+    /// <summary>The configured key slots of the card's applications.</summary>
+    internal static KeyInfo[] Keys(SmartCard card)
+    {
         var version = new VersionInformation("CardManager", 1, 0) { TcosMajorVersion = card.getMajorVersion() };
         version.Applications.AddRange(card.ListApplications());
-        return action(card, KeyInfo.GetKeyConfiguration(version));
+        return KeyInfo.GetKeyConfiguration(version);
     }
 
     private static byte[] Sign(SmartCard card, KeyInfo k, byte[] data)
