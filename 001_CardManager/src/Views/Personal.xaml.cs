@@ -38,6 +38,11 @@ public partial class Personal : BasePage
             InitializeComponent();
             LoadBaseLayout(Content);
             Model = new PersonalViewModel { GlobalIni = GlobalIni, NotificationView = NotificationView };
+            // The minidriver application of a TCOS 4 card, as the Base CSP 4 page sets it (BaseCSP4ViewModel.RefreshData).
+            if (GlobalIni.MyCard.IsTCOS4Card)
+            {
+                tcosVFS.AIDCSP = CSP.AIDCSP11;
+            }
             Model.Init();
             BindingContext = this;
             Load();
@@ -205,7 +210,8 @@ public partial class Personal : BasePage
     {
         using var stream = new MemoryStream(data);
         var saved = await FileSaver.Default.SaveAsync(name, stream, CancellationToken.None);
-        Show(saved.IsSuccessful ? "SaveFileSuccess_Message" : "SaveFileFail_Message", saved.IsSuccessful ? NotificationType.Success : NotificationType.Fail);
+        string message = LocalizationResourceManager.Instance[saved.IsSuccessful ? "SaveFileSuccess_Message" : "SaveFileFail_Message"].ToString();
+        NotificationView.Show(new Notification(string.Format(message, saved.IsSuccessful ? saved.FilePath : saved.Exception?.Message), true, saved.IsSuccessful ? NotificationType.Success : NotificationType.Fail));
     }
 
     private async void Renew_Clicked(object sender, EventArgs e)
@@ -242,6 +248,9 @@ public partial class Personal : BasePage
 
     private void Register_Clicked(object sender, EventArgs e)
     {
+        CertCache c = Selected;
+        short keySize = (short)(c.K.IsRSA ? c.K.KeysizeinBitsRSA : c.K.KeysizeinBitsECC);
+        Done(CSPUniCard.activateContainer(GlobalIni.MyCard, CertHelper.SetTcosSecretID(c), SBConvert.HexStringToByte(c.K.PintoUse)[0], CertHelper.SetKeySpec(c.K), keySize) >= 0);
     }
 
     private void Deregister_Clicked(object sender, EventArgs e)
