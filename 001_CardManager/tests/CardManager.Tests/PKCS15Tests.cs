@@ -22,20 +22,13 @@ public class PKCS15Tests(AppFixture app)
     public void CreatingWhileThePinIsStillNullWarnsAndSendsNothing()
     {
         Removed();
-        PKCS15 page = app.Host.Ui.Invoke(() => (PKCS15)app.Host.CurrentPage);
-        app.Host.Ui.Invoke(() => page.Model.PinID = 3);
-        try
-        {
-            string screen = Do("tap Create PKCS15");
-            Assert.Contains("Init user PIN first", screen);
-            Assert.DoesNotContain("LoginPopup", screen);
-            Assert.Contains("\"Create PKCS15\"", screen);
-            Assert.False(OnCard());
-        }
-        finally
-        {
-            app.Host.Ui.Invoke(() => page.Model.PinID = 0);
-        }
+        app.Host.Ui.Invoke(() => ((PKCS15)app.Host.CurrentPage).Model.PinID = 3);
+
+        string screen = Do("tap Create PKCS15");
+        Assert.Contains("Init user PIN first", screen);
+        Assert.DoesNotContain("LoginPopup", screen);
+        Assert.Contains("\"Create PKCS15\"", screen);
+        Assert.False(OnCard());
     }
 
     [Fact]
@@ -112,16 +105,12 @@ public class PKCS15Tests(AppFixture app)
     public void OnTheTcos4CardThePageFindsTheApplicationAndListsItsKeys()
     {
         Do($"select {Ref(Do("menu Home"), "List")} {AppFixture.Tcos4Reader}");
-        // The shell keeps the page it built first, so this card gets a page of its own.
-        PKCS15 page = app.Host.Ui.Invoke(() => new PKCS15());
-        Assert.True(SpinWait.SpinUntil(() => app.Host.Ui.Invoke(() => page.Model.Submenu != null), 20000));
-        Assert.True(page.Model.IsInstalled());
-        Assert.Equal(new[] { "PrKDF 4401", "CDF 4402", "AODF 4404", "TokenInfo 5032" }, page.Model.Submenu.Select(item => item.Name));
+        string screen = Do("menu PKCS#15");
+        Assert.Matches(@"1. PrKDF 4401\n *2. CDF 4402\n *3. AODF 4404\n *4. TokenInfo 5032", screen);
+        Assert.DoesNotContain("Create PKCS15", screen);
 
-        app.Host.Ui.Invoke(() => page.Model.SelectedSubmenu = page.Model.Submenu[0]);
-        PKCS15ViewModel.PKCS15KeyListItem key = Assert.Single(page.Model.PKCS15KeyListItems);
-        Assert.Equal(("Test User key", "0780", "01", "01", "0520", "81"), (key.Label, key.Flags, key.AuthId, key.KeyId, key.Usage, key.TCOSId));
-        Assert.Equal(("4", 40, "3F00DF154E01", "256"), (key.IdType, key.IdValue.Length, key.Path, key.Length));
+        Assert.Contains("icon-F084 | Test User key | 0780 | 01 | 01 | 0520 | 4 | 5FE5A49925F783F5C465CE817F0A5078C19D7C53 | 3F00DF154E01 | 256 | 81",
+            Select(screen, "PrKDF"));
     }
 
     [Fact]
