@@ -60,7 +60,7 @@ public partial class SmartCard
     /// <summary>
     /// Runs commands that rely on the file they select, so that no other connection selects another in between.
     /// </summary>
-    private T InTransaction<T>(Func<T> commands)
+    internal T InTransaction<T>(Func<T> commands)
     {
         BeginTransaction();
         try

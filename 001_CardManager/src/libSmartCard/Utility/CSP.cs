@@ -44,7 +44,7 @@ public static class CSP
     /// Gives the key of assignment entry index a free container of the map file, with a new name and its key size
     /// as signature or key exchange key. Returns the container's number, or -1.
     /// </summary>
-    public static int activateContainer(int index, SmartCard card, short keySize, bool signatureKey) => Transaction(card, () =>
+    public static int activateContainer(int index, SmartCard card, short keySize, bool signatureKey) => card.InTransaction(() =>
     {
         byte[] cmap = ReadFile(card, CMAPFILE), assignment = ReadFile(card, ZENREREX);
         int entry = HeaderSize + index * EntrySize;
@@ -70,7 +70,7 @@ public static class CSP
     /// Writes the link file of a container: the AID of the key application and the FID of the certificate. An
     /// existing link file is overwritten.
     /// </summary>
-    public static bool createLinkFile(SmartCard card, ushort fileIDLink, byte[] aid, ushort fileIDCert) => Transaction(card, () =>
+    public static bool createLinkFile(SmartCard card, ushort fileIDLink, byte[] aid, ushort fileIDCert) => card.InTransaction(() =>
     {
         byte[] content = SBConvert.Combine(new[] { (byte)aid.Length }, aid, new[] { (byte)(fileIDCert >> 8), (byte)fileIDCert });
         byte[] file = SBConvert.Combine(new byte[] { 0, (byte)content.Length, 0x04, 0x3D, 0 }, content);
@@ -88,7 +88,7 @@ public static class CSP
     /// Empties container id of the map file (all: every container from id on) and takes it from the keys it was
     /// assigned to.
     /// </summary>
-    public static bool invalidateContainer(int id, SmartCard card, bool all) => Transaction(card, () =>
+    public static bool invalidateContainer(int id, SmartCard card, bool all) => card.InTransaction(() =>
     {
         byte[] cmap = ReadFile(card, CMAPFILE), assignment = ReadFile(card, ZENREREX);
         if (cmap == null || assignment == null || id < 0 || (!all && Record(id) + RecordSize > cmap.Length))
@@ -104,7 +104,7 @@ public static class CSP
     });
 
     /// <summary>Makes the valid container id the only default container.</summary>
-    public static bool setDefaultContainer(int id, SmartCard card) => Transaction(card, () =>
+    public static bool setDefaultContainer(int id, SmartCard card) => card.InTransaction(() =>
     {
         byte[] cmap = ReadFile(card, CMAPFILE);
         if (cmap == null || id < 0 || id * RecordSize >= Length(cmap) || (cmap[Record(id) + 80] & 1) == 0)
@@ -116,7 +116,7 @@ public static class CSP
     });
 
     /// <summary>Counts the container and file freshness of cardcf up, so that the minidriver reads the card anew.</summary>
-    public static bool updateCacheFile(SmartCard card) => Transaction(card, () =>
+    public static bool updateCacheFile(SmartCard card) => card.InTransaction(() =>
     {
         byte[] cardcf = ReadFile(card, CARDCF);
         if (cardcf == null || Length(cardcf) < 6)
@@ -147,7 +147,7 @@ public static class CSP
     /// Resets the minidriver application of a TCOS 4 card (see tcosVFS): empties its container map and frees every
     /// container assignment of ZENREREX_System.
     /// </summary>
-    public static bool cleanUp(SmartCard card) => Transaction(card, () =>
+    public static bool cleanUp(SmartCard card) => card.InTransaction(() =>
     {
         if (!CSPUniCard.invalidateContainer(0, card, true))
             return false;
@@ -175,7 +175,7 @@ public static class CSP
     private static bool SelectApplication(SmartCard card) => card.SelectMF().Success && card.SelectApplicationbyAppID(AIDCSP).Success;
 
     /// <summary>A whole file of the minidriver application, or null when it is missing or has no whole header.</summary>
-    internal static byte[] ReadFile(SmartCard card, string fid) => Transaction(card, () =>
+    internal static byte[] ReadFile(SmartCard card, string fid) => card.InTransaction(() =>
     {
         if (!SelectApplication(card) || !card.SelectFilebyID(fid).Success)
             return null;
@@ -185,19 +185,6 @@ public static class CSP
     });
 
     private static bool WriteFile(SmartCard card, string fid, byte[] file) =>
-        Transaction(card, () => SelectApplication(card) && card.SelectFilebyID(fid).Success && card.writeBinaryFile(file).Success);
+        card.InTransaction(() => SelectApplication(card) && card.SelectFilebyID(fid).Success && card.writeBinaryFile(file).Success);
 
-    /// <summary>Runs work in one transaction, so that no other connection selects a file in between.</summary>
-    private static T Transaction<T>(SmartCard card, Func<T> work)
-    {
-        card.BeginTransaction();
-        try
-        {
-            return work();
-        }
-        finally
-        {
-            card.EndTransaction();
-        }
-    }
 }

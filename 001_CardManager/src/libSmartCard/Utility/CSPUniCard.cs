@@ -34,7 +34,7 @@ public static class CSPUniCard
     }
 
     /// <summary>Empties container index of the container map (all: every container from index on).</summary>
-    public static bool invalidateContainer(int index, SmartCard card, bool all) => tcosVFS.Transaction(card, () =>
+    public static bool invalidateContainer(int index, SmartCard card, bool all) => card.InTransaction(() =>
     {
         byte[] cmap = tcosVFS.readCMAPFile(card);
         if (cmap == null || index < 0 || (!all && (index + 1) * CMAPRecord.Size > cmap.Length))
@@ -45,7 +45,7 @@ public static class CSPUniCard
     });
 
     /// <summary>Makes the valid container index the only default container.</summary>
-    public static bool setDefaultContainer(int index, SmartCard card) => tcosVFS.Transaction(card, () =>
+    public static bool setDefaultContainer(int index, SmartCard card) => card.InTransaction(() =>
     {
         byte[] cmap = tcosVFS.readCMAPFile(card);
         int flags = index * CMAPRecord.Size + CMAPRecord.FlagsOffset;
@@ -63,7 +63,7 @@ public static class CSPUniCard
     /// associated container) and a valid record of the container map with a new name and the key size as signature
     /// (key spec 2-5) or key exchange key. Returns the container's index, or -1.
     /// </summary>
-    public static int activateContainer(SmartCard card, ushort secretID, byte pinID, byte keySpec, short keySize) => tcosVFS.Transaction(card, () =>
+    public static int activateContainer(SmartCard card, ushort secretID, byte pinID, byte keySpec, short keySize) => card.InTransaction(() =>
     {
         byte[] cmap = tcosVFS.readCMAPFile(card);
         if (cmap == null || !card.SelectApplicationbyAppID(tcosVFS.AIDCSP).Success || !card.SelectFilebyID(tcosVFS.ZENREREX_System).Success)

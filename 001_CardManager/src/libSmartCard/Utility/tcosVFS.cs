@@ -21,7 +21,7 @@ public static class tcosVFS
     /// The files of the directory, each directory named once before its first file. Empty when the application or
     /// its directory cannot be selected.
     /// </summary>
-    public static List<FileEntry> ListAllFileEntries(SmartCard card) => Transaction(card, () =>
+    public static List<FileEntry> ListAllFileEntries(SmartCard card) => card.InTransaction(() =>
     {
         var entries = new List<FileEntry>();
         if (!card.SelectApplicationbyAppID(AIDCSP).Success || !card.SelectFilebyID(DirectoryFile).Success)
@@ -41,14 +41,14 @@ public static class tcosVFS
     });
 
     /// <summary>The content of a file; empty when there is no such file.</summary>
-    public static byte[] readFile(SmartCard card, string dir, string file) => Transaction(card, () =>
+    public static byte[] readFile(SmartCard card, string dir, string file) => card.InTransaction(() =>
     {
         FileEntry entry = Find(card, dir, file);
         return entry == null ? Array.Empty<byte>() : readFile(card, entry) ?? Array.Empty<byte>();
     });
 
     /// <summary>The content of a file entry: the first FileSize bytes of its EF; null when it cannot be read.</summary>
-    public static byte[] readFile(SmartCard card, FileEntry file) => Transaction(card, () =>
+    public static byte[] readFile(SmartCard card, FileEntry file) => card.InTransaction(() =>
     {
         if (file.RecordNr == 0 || !card.SelectApplicationbyAppID(AIDCSP).Success || !card.SelectFilebyID(ContentFile(file)).Success)
             return null;
@@ -57,14 +57,14 @@ public static class tcosVFS
     });
 
     /// <summary>Marks the file's directory record deleted; a directory, or a name that is not there, changes nothing.</summary>
-    public static void deleteFile(SmartCard card, string dir, string file) => Transaction(card, () =>
+    public static void deleteFile(SmartCard card, string dir, string file) => card.InTransaction(() =>
     {
         FileEntry entry = Find(card, dir, file);
         return entry != null && card.SelectFilebyID(DirectoryFile).Success && card.updateRecord(entry.RecordNr, new byte[] { FileEntry.DeletedFlag }).Success;
     });
 
     /// <summary>The container map mscp/cmapfile (CONTAINER_MAP_RECORDs, see CMAPRecord); null when it cannot be read.</summary>
-    public static byte[] readCMAPFile(SmartCard card) => Transaction(card, () =>
+    public static byte[] readCMAPFile(SmartCard card) => card.InTransaction(() =>
     {
         FileEntry entry = Find(card, CMAPDir, CMAPName);
         return entry == null ? null : readFile(card, entry);
@@ -79,7 +79,7 @@ public static class tcosVFS
     /// One entry a container: the assignments of ZENREREX_System give the count, the container map the records;
     /// a container the map does not reach has no data. Null when either file cannot be read.
     /// </summary>
-    public static List<CMAPEntry> readCMAPEntries(SmartCard card) => Transaction(card, () =>
+    public static List<CMAPEntry> readCMAPEntries(SmartCard card) => card.InTransaction(() =>
     {
         MiniDriverContainerInfo[] containers = readContainerInfo(card);
         byte[] cmap = readCMAPFile(card);
@@ -93,7 +93,7 @@ public static class tcosVFS
     /// The containers of ZENREREX_System, each with its record of the container map (an empty record past the
     /// map's end) and the key application of its files. Null when either file cannot be read.
     /// </summary>
-    public static MiniDriverContainerInfo[] readContainerInfo(SmartCard card) => Transaction(card, () =>
+    public static MiniDriverContainerInfo[] readContainerInfo(SmartCard card) => card.InTransaction(() =>
     {
         List<FileEntry> files = ListAllFileEntries(card);
         FileEntry cmapFile = files.FirstOrDefault(f => f.Dirname == CMAPDir && f.Filename == CMAPName);
@@ -114,26 +114,13 @@ public static class tcosVFS
     /// Writes a file's content into its EF and its new size into its directory record. False when the file is not
     /// there or the EF is too small.
     /// </summary>
-    internal static bool writeFile(SmartCard card, string dir, string file, byte[] data) => Transaction(card, () =>
+    internal static bool writeFile(SmartCard card, string dir, string file, byte[] data) => card.InTransaction(() =>
     {
         FileEntry entry = Find(card, dir, file);
         return entry != null && card.SelectFilebyID(ContentFile(entry)).Success && card.writeBinaryFile(data).Success
             && card.SelectFilebyID(DirectoryFile).Success && card.updateRecord(entry.RecordNr, entry.WithSize(data.Length)).Success;
     });
 
-    /// <summary>Runs the steps in one card transaction, so that no other connection selects in between.</summary>
-    internal static T Transaction<T>(SmartCard card, Func<T> steps)
-    {
-        card.BeginTransaction();
-        try
-        {
-            return steps();
-        }
-        finally
-        {
-            card.EndTransaction();
-        }
-    }
 
     /// <summary>The file's entry; the minidriver application stays selected.</summary>
     private static FileEntry Find(SmartCard card, string dir, string file) =>
