@@ -85,9 +85,13 @@ Public Class BoundDataGridView
         MyBase.OnCellValueChanged(e)
     End Sub
 
-    Protected Overrides Sub OnRowLeave(ByVal e As DataGridViewCellEventArgs)
-        DropUnchanged()
-        MyBase.OnRowLeave(e)
+    ''' <summary>
+    ''' Mono raises RowLeave and RowEnter also when the current cell moves inside one row, so the
+    ''' added item is dropped only when another row is entered.
+    ''' </summary>
+    Protected Overrides Sub OnRowEnter(ByVal e As DataGridViewCellEventArgs)
+        If mAdded IsNot Nothing AndAlso Rows(e.RowIndex).DataBoundItem IsNot mAdded Then DropUnchanged()
+        MyBase.OnRowEnter(e)
     End Sub
 
     Private Sub DropUnchanged()
@@ -117,8 +121,10 @@ Public Class BoundDataGridView
     End Sub
 
     Protected Overrides Sub OnLeave(ByVal e As EventArgs)
+        ' The edit is ended first: a value typed into the added item is a change.
+        Dim Ended As Boolean = DataSource IsNot Nothing AndAlso EndEdit()
         DropUnchanged()
-        If DataSource IsNot Nothing AndAlso EndEdit() Then Manager.EndCurrentEdit()
+        If Ended Then Manager.EndCurrentEdit()
         MyBase.OnLeave(e)
     End Sub
 

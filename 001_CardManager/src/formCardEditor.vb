@@ -316,10 +316,19 @@ Public Class formCardEditor
                     NewRow("Name") = GradeName
                     mGradeIndexList.Rows.Add(NewRow)
                 End If
+                OldIndex += 1
             End If
-
-            OldIndex += 1
         Next
+
+        ' Entries past the remaining steps belong to removed steps. Mono clears the combos' choices
+        ' when an entry is removed, so a choice that remains is put back.
+        Dim Grade As Object = cbGrade.SelectedValue
+        Dim Target As Object = cbTarget.SelectedValue
+        Do While mGradeIndexList.Rows.Count > OldIndex
+            mGradeIndexList.Rows.RemoveAt(OldIndex)
+        Loop
+        If Grade IsNot Nothing Then cbGrade.SelectedValue = Grade
+        If Target IsNot Nothing Then cbTarget.SelectedValue = Target
 
     End Sub
 

@@ -93,10 +93,27 @@ Public Class CardEditorTests
     End Sub
 
     <Fact>
-    Public Sub RemovingTheLastStepsRemovesTheirMaterials()
+    Public Sub ANewMaterialRowKeepsItsDefaultsWhenTheCurrentCellMovesInsideIt()
         SelectCard("炎の竜")
         OnDialog(Sub(Editor)
                      Dim Steps = Ctl(Of DataGridView)(Editor, "dgvGradeList")
+                     Steps.CurrentCell = Steps(0, 2)
+                     Application.DoEvents()
+                     Dim Materials = Ctl(Of DataGridView)(Editor, "dgvMaterials")
+                     EditCell(Materials, -1, "matcolMaterialId", "クリスタル")
+                     EditCell(Materials, 0, "matcolCount", "4")
+                     Click(Ctl(Of Button)(Editor, "btnOK"))
+                 End Sub)
+        Button("btnMod").PerformClick()
+        Assert.Equal("1:1:4", Query("SELECT group_concat(MaterialId||':'||GradeId||':'||Count) FROM MaterialTable WHERE CardId=1 AND [Index]=2"))
+    End Sub
+
+    <Fact>
+    Public Sub RemovingTheLastStepsRemovesTheirMaterialsAndLowersTheFinalGrade()
+        SelectCard("炎の竜")
+        OnDialog(Sub(Editor)
+                     Dim Steps = Ctl(Of DataGridView)(Editor, "dgvGradeList")
+                     Steps.Focus()
                      For Each Last In {2, 1}
                          Steps.CurrentCell = Steps(0, Last)
                          Raise(Steps, "OnKeyDown", New KeyEventArgs(Keys.Delete))
@@ -105,7 +122,7 @@ Public Class CardEditorTests
                      Click(Ctl(Of Button)(Editor, "btnOK"))
                  End Sub)
         Button("btnMod").PerformClick()
-        Assert.Equal(1L, Query("SELECT COUNT(*) FROM GradeIndexTable WHERE CardId=1"))
+        Assert.Equal("1|0", Query("SELECT COUNT(*)||'|'||(SELECT FinalGrade FROM CardTable WHERE Id=1) FROM GradeIndexTable WHERE CardId=1"))
         Assert.Equal("0,0", Query("SELECT group_concat([Index]) FROM MaterialTable WHERE CardId=1"))
     End Sub
 

@@ -10,7 +10,11 @@ Public Class PresentBoxTests
         Return Grid("dgvPresentBox")
     End Function
 
+    ''' <summary>
+    ''' Clicks tab 1 as a user does: the tabs take the focus first, so the grid is left.
+    ''' </summary>
     Private Sub LeaveTab()
+        Ctl(Of TabControl)(Main, "tabMain").Focus()
         Ctl(Of TabControl)(Main, "tabMain").SelectedIndex = 0
         Application.DoEvents()
     End Sub
@@ -44,6 +48,20 @@ Public Class PresentBoxTests
         Assert.Equal("オーブ|SS|3|0", Query("SELECT Name||'|'||Grade||'|'||AttributeId||'|'||Deleted FROM PresentBox WHERE Id=5"))
         Assert.Equal(DBNull.Value, Query("SELECT AttributeId FROM PresentBox WHERE Id=2"))
         Assert.False(Ctl(Of CheckBox)(Main, "chkEditPresentBox").Checked)
+    End Sub
+
+    <Fact>
+    Public Sub ANewRowEnteredEmptyIsKeptWhileTheCurrentCellMovesInsideIt()
+        Dim Presents = Box()
+        Ctl(Of CheckBox)(Main, "chkEditPresentBox").Checked = True
+        Presents.Focus()
+        Presents.CurrentCell = Presents.Rows(Presents.NewRowIndex).Cells("pbcolName")
+        Presents.BeginEdit(True)
+        Application.DoEvents()
+        EditCell(Presents, 3, "pbcolGrade", "s")
+        EditCell(Presents, 3, "pbcolName", "オーブ")
+        LeaveTab()
+        Assert.Equal("オーブ|S", Query("SELECT Name||'|'||Grade FROM PresentBox WHERE Id=5"))
     End Sub
 
     <Fact>
