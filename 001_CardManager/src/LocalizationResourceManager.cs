@@ -14,13 +14,19 @@ public class LocalizationResourceManager : INotifyPropertyChanged
 
     public static LocalizationResourceManager Instance { get; } = new();
 
-    public object this[string key] => Strings.GetString(key, CultureInfo.CurrentUICulture) ?? key;
+    /// <summary>
+    /// The culture is kept here: the thread's culture flows with the execution context, so one set in an
+    /// async handler is undone when the handler returns.
+    /// </summary>
+    private CultureInfo culture = CultureInfo.CurrentUICulture;
 
-    public CultureInfo GetCulture() => CultureInfo.CurrentUICulture;
+    public object this[string key] => Strings.GetString(key, culture) ?? key;
+
+    public CultureInfo GetCulture() => culture;
 
     public void SetCulture(CultureInfo culture)
     {
-        CultureInfo.CurrentUICulture = CultureInfo.DefaultThreadCurrentUICulture = culture;
+        this.culture = CultureInfo.CurrentUICulture = CultureInfo.DefaultThreadCurrentUICulture = culture;
         PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(null));
     }
 

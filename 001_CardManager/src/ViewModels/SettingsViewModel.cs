@@ -28,6 +28,7 @@ namespace CardManager.ViewModels
         public List<KeyValuePair<string, string>> LanguagePickerItemList { get; } = new List<KeyValuePair<string, string>>
         {
             new("en-US", "English"),
+            new("de-DE", "Deutsch"),
         };
 
         public KeyValuePair<string, string> SelectedLanguage { get; set; }

@@ -26,6 +26,21 @@ public class SettingsTests
         Assert.Contains("Online certificate check\n[4] CheckBox [ ]", after);
     }
 
+    [Fact]
+    public void TheChosenLanguageShowsThePageAndTheMenuAndIsKeptAfterARestart()
+    {
+        string folder = Directory.CreateTempSubdirectory("cardmanager-language").FullName;
+        string german = RunHost(folder, "menu Settings", "pick 1 Deutsch");
+        Assert.StartsWith("Menu: 1 Startseite  2 PIN-Verwaltung", german);
+        Assert.Contains("Einstellungen*\n== Settings ==\nAnzeige\nSprache\n[1] Picker : \"Deutsch\"", german);
+
+        string restarted = RunHost(folder, "menu Einstellungen");
+        Assert.Contains("Einstellungen*\n== Settings ==\nAnzeige\nSprache\n[1] Picker : \"Deutsch\"", restarted);
+
+        string english = RunHost(folder, "menu Einstellungen", "pick 1 English");
+        Assert.Contains("Settings*\n== Settings ==\nDisplay\nLanguage\n[1] Picker : \"English\"", english);
+    }
+
     /// <summary>Runs the host program with its preferences under the folder, sends the commands and quit, and returns the last screen.</summary>
     private static string RunHost(string configFolder, params string[] commands)
     {
