@@ -151,8 +151,8 @@ public partial class BaseCSP : BasePage {
 
         int gridPosition = 0;
 
-        // The registry-backed controls are shown only to an elevated process on Windows. Elsewhere
-        // only Reset and Protocol appear.
+        // The registry-backed controls are shown only to an elevated process on Windows, Protocol
+        // only on Windows. Elsewhere only Reset appears.
         if (Util.IsWindows() && Util.IsProcessElevated()) {
             buttonGrid.AddColumnDefinition(new ColumnDefinition { Width = new GridLength(1, GridUnitType.Star) });
             Button logButton = new Button();
@@ -302,15 +302,18 @@ public partial class BaseCSP : BasePage {
         resetButton.Clicked += ButtonReset_Clicked;
         buttonGrid.Add(resetButton);
 
-        Button protocolButton = new Button();
-        protocolButton.Text = LocalizationResourceManager.Instance["Protocol"].ToString();
-        protocolButton.SetValue(Grid.RowProperty, 0);
-        protocolButton.SetValue(Grid.ColumnProperty, gridPosition);
-        gridPosition += 1;
-        protocolButton.VerticalOptions = LayoutOptions.Center;
-        protocolButton.HorizontalOptions = LayoutOptions.Center;
-        protocolButton.Clicked += ButtonProtocol_Clicked;
-        buttonGrid.Add(protocolButton);
+        // The protocol lists the registry values and driver files, which exist only on Windows.
+        if (Util.IsWindows()) {
+            Button protocolButton = new Button();
+            protocolButton.Text = LocalizationResourceManager.Instance["Protocol"].ToString();
+            protocolButton.SetValue(Grid.RowProperty, 0);
+            protocolButton.SetValue(Grid.ColumnProperty, gridPosition);
+            gridPosition += 1;
+            protocolButton.VerticalOptions = LayoutOptions.Center;
+            protocolButton.HorizontalOptions = LayoutOptions.Center;
+            protocolButton.Clicked += ButtonProtocol_Clicked;
+            buttonGrid.Add(protocolButton);
+        }
 
         ScrollView buttonScroll = new ScrollView();
         buttonScroll.Orientation = ScrollOrientation.Horizontal;

@@ -346,38 +346,43 @@ public partial class BaseCSP4 : BasePage
             buttonKeyGen.Clicked += ButtonKeyGen_Clicked;
             grid.Add(buttonKeyGen);
 
-            // Item 0 shows the current PIN cache type. The other entries are listed, but the
-            // handler only puts the selection back to 0 and writes nothing.
-            Picker pickerPinCache = new Picker();
-            pickerPinCache.SetValue(Grid.RowProperty, 0);
-            pickerPinCache.SetValue(Grid.ColumnProperty, NrOfButtons);
-            NrOfButtons++;
-            pickerPinCache.VerticalOptions = LayoutOptions.Center;
-            pickerPinCache.HorizontalOptions = LayoutOptions.Center;
-            switch (Model.CSPConfig.RegPinCacheMode)
+            // The PIN cache type is a registry value, so the picker exists only on Windows.
+            if (Util.IsWindows())
             {
-                case 0x00:
-                    pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString() + ": Normal"); break;
-                case 0x01:
-                    pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString() + ": Timed"); break;
-                case 0x02:
-                    pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString() + ": None"); break;
-                case 0x03:
-                    pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString() + ": AlwaysPrompt"); break;
-                default:
-                    pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString()); break;
+                // Item 0 shows the current PIN cache type. The other entries are listed, but the
+                // handler only puts the selection back to 0 and writes nothing.
+                Picker pickerPinCache = new Picker();
+                pickerPinCache.SetValue(Grid.RowProperty, 0);
+                pickerPinCache.SetValue(Grid.ColumnProperty, NrOfButtons);
+                NrOfButtons++;
+                pickerPinCache.VerticalOptions = LayoutOptions.Center;
+                pickerPinCache.HorizontalOptions = LayoutOptions.Center;
+                switch (Model.CSPConfig.RegPinCacheMode)
+                {
+                    case 0x00:
+                        pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString() + ": Normal"); break;
+                    case 0x01:
+                        pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString() + ": Timed"); break;
+                    case 0x02:
+                        pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString() + ": None"); break;
+                    case 0x03:
+                        pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString() + ": AlwaysPrompt"); break;
+                    default:
+                        pickerPinCache.Items.Add(LocalizationResourceManager.Instance["PinCacheType"].ToString()); break;
+                }
+                pickerPinCache.Items.Add("Normal");
+                pickerPinCache.Items.Add("Timed");
+                pickerPinCache.Items.Add("None");
+                pickerPinCache.Items.Add("AlwaysPrompt");
+                pickerPinCache.SelectedIndex = 0;
+                pickerPinCache.SelectedIndexChanged += PickerPinCacheType_Changed;
+                iOSSpecific.Picker.SetUpdateMode(pickerPinCache.On<iOS>(), iOSSpecific.UpdateMode.WhenFinished);
+                grid.Add(pickerPinCache);
             }
-            pickerPinCache.Items.Add("Normal");
-            pickerPinCache.Items.Add("Timed");
-            pickerPinCache.Items.Add("None");
-            pickerPinCache.Items.Add("AlwaysPrompt");
-            pickerPinCache.SelectedIndex = 0;
-            pickerPinCache.SelectedIndexChanged += PickerPinCacheType_Changed;
-            iOSSpecific.Picker.SetUpdateMode(pickerPinCache.On<iOS>(), iOSSpecific.UpdateMode.WhenFinished);
-            grid.Add(pickerPinCache);
         }
 
-        // The reset, shrink and report buttons are shown whether or not the process is elevated.
+        // The reset and shrink buttons are shown whether or not the process is elevated, the report
+        // on Windows.
         Button buttonReset = new Button();
         buttonReset.Text = LocalizationResourceManager.Instance["Reset"].ToString();
         buttonReset.SetValue(Grid.RowProperty, 0);
@@ -398,15 +403,19 @@ public partial class BaseCSP4 : BasePage
         buttonShrink.Clicked += ButtonInitMSCP_Clicked;
         grid.Add(buttonShrink);
 
-        Button buttonProtocol = new Button();
-        buttonProtocol.Text = LocalizationResourceManager.Instance["Protocol"].ToString();
-        buttonProtocol.SetValue(Grid.RowProperty, 0);
-        buttonProtocol.SetValue(Grid.ColumnProperty, NrOfButtons);
-        NrOfButtons++;
-        buttonProtocol.VerticalOptions = LayoutOptions.Center;
-        buttonProtocol.HorizontalOptions = LayoutOptions.Center;
-        buttonProtocol.Clicked += ButtonProtocol_Clicked;
-        grid.Add(buttonProtocol);
+        // The report lists the registry values and driver files, which exist only on Windows.
+        if (Util.IsWindows())
+        {
+            Button buttonProtocol = new Button();
+            buttonProtocol.Text = LocalizationResourceManager.Instance["Protocol"].ToString();
+            buttonProtocol.SetValue(Grid.RowProperty, 0);
+            buttonProtocol.SetValue(Grid.ColumnProperty, NrOfButtons);
+            NrOfButtons++;
+            buttonProtocol.VerticalOptions = LayoutOptions.Center;
+            buttonProtocol.HorizontalOptions = LayoutOptions.Center;
+            buttonProtocol.Clicked += ButtonProtocol_Clicked;
+            grid.Add(buttonProtocol);
+        }
 
         // A horizontal scroll view lets up to nine equal-width columns fit on narrow windows.
         var buttonScrollView = new ScrollView
@@ -712,6 +721,7 @@ public partial class BaseCSP4 : BasePage
             // Index 0 of AssociatedKeyList is taken as the "no change" entry;
             // PickerAssociatedKey_Changed acts only on higher indices.
             pickerAssociatedKey.SelectedIndex = 0;
+            pickerAssociatedKey.SelectedIndexChanged += PickerAssociatedKey_Changed;
             iOSSpecific.Picker.SetUpdateMode(pickerAssociatedKey.On<iOS>(), iOSSpecific.UpdateMode.WhenFinished);
             pickerAssociatedKey.SetBinding(Picker.IsEnabledProperty, "ShowSelectAssociatedKey");
             pickerAssociatedKey.SetBinding(Picker.IsVisibleProperty, "ShowSelectAssociatedKey");

@@ -77,6 +77,21 @@ public class BaseCSP4PageTests(AppFixture app)
     }
 
     [Fact]
+    public void AnAssociatedKeyChosenInTheViewerIsWrittenToTheCardAndShownAgain()
+    {
+        using var saved = new SavedMinidriverFiles();
+        string screen = Open("ZENREREX mapfile viewer");
+        Assert.Contains("2 | 0802 | NetkeyPlus | 0 | AT_ECDSA_P256 | 02 |  |", screen);
+
+        app.Host.Command($"pick {Ref(screen, "2 | 0802 |", 1)} Container 3");
+
+        Assert.Contains("2 | 0802 | NetkeyPlus | 0 | AT_ECDSA_P256 | 02 | 3 |", Open("ZENREREX mapfile viewer"));
+        SmartCard card = Factory.Connect(AppFixture.Tcos4Reader);
+        Assert.True(card.SelectApplicationbyAppID(CSP.AIDCSP11).Success && card.SelectFilebyID(tcosVFS.ZENREREX_System).Success);
+        Assert.Equal(3, new serializedCardCSPData(card.readBinaryFile().Response, card).cci[2].bAssociated);
+    }
+
+    [Fact]
     public void ResetEmptiesTheContainerMapAndFreesTheAssignments()
     {
         using var saved = new SavedMinidriverFiles();
