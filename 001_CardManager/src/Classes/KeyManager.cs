@@ -60,6 +60,7 @@ namespace CardManager.Classes
 			{
 			}
 
+			bool encrypted = pkcs8 == null;
 			if (pkcs8 == null)
 			{
 				try
@@ -83,7 +84,10 @@ namespace CardManager.Classes
 				int iCount = 0;
 				// iCount is the number of bytes consumed. A value of 0 means nothing was decoded,
 				// and the empty result tells the caller the import failed.
-				Pkcs8PrivateKeyInfo decodedpkcs8 = System.Security.Cryptography.Pkcs.Pkcs8PrivateKeyInfo.DecryptAndDecode(password.ToCharArray(), pkcs8, out iCount);
+				// Only the encrypted export is decrypted; the plaintext one is decoded as it is.
+				Pkcs8PrivateKeyInfo decodedpkcs8 = encrypted
+					? System.Security.Cryptography.Pkcs.Pkcs8PrivateKeyInfo.DecryptAndDecode(password.ToCharArray(), pkcs8, out iCount)
+					: System.Security.Cryptography.Pkcs.Pkcs8PrivateKeyInfo.Decode(pkcs8, out iCount);
 				if (iCount == 0)
 				{
 					return new ECCKeyData();
@@ -1971,7 +1975,9 @@ namespace CardManager.Classes
 			if ((retVal = MyCard.SelectFilebyID(k.PublicKeyFile)).Success == false)
 				return retVal;
 
-			return MyCard.writeBinaryFile(r.PublicKey);
+			// The point goes into the key template (7F49) that GetPublicKeyData reads, as ImportECC writes it.
+			ECParams curve = r.Curve.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value ? ECParams.secp256r1 : ECParams.brainpoolP256r1;
+			return MyCard.ImportPublicKeyData(curve.OID, r.PublicKey, curve, k.PublicKeyRecord);
 		}
 
 		/// <summary>

@@ -140,7 +140,7 @@ public partial class Personal : BasePage
         byte[] key = KeyManager.GetPublicKeyData(GlobalIni.MyCard, Selected.K, false);
         if (key == null)
         {
-            Show("ReadFileError_Message", NotificationType.Fail);
+            NotificationView.Show(new Notification(string.Format(LocalizationResourceManager.Instance["ReadFileError_Message"].ToString(), Selected.K.PublicKeyFile), true, NotificationType.Fail));
             return;
         }
         this.ShowPopup(new PublicKeyPopup(Selected.K.Name, key));
@@ -228,7 +228,10 @@ public partial class Personal : BasePage
         {
             return;
         }
-        Done(CertificateManager.Overwrite(newCert, c.Cert, GlobalIni.MyCard, c.K.Aid, c.K.CertificateFile).Success);
+        // A certificate record is written as it is; a certificate file is resized to the new one.
+        Done((c.K.RecordOriented
+            ? CertificateManager.WriteCertificateToExistingRecord(newCert, GlobalIni.MyCard, c.K.Aid, c.K.CertificateFile, c.K.CertificateRecord)
+            : CertificateManager.Overwrite(newCert, c.Cert, GlobalIni.MyCard, c.K.Aid, c.K.CertificateFile)).Success);
     }
 
     private void Delete_Clicked(object sender, EventArgs e)
@@ -291,6 +294,8 @@ public partial class Personal : BasePage
 
     private void DeleteKey_Clicked(object sender, EventArgs e)
     {
+        // DeleteKeys frees the keyD record in the current DF before it selects the key's application.
+        GlobalIni.MyCard.SelectApplicationbyAppID(Selected.K.Aid);
         string message = KeyManager.DeleteKeys(GlobalIni.MyCard, Selected.K);
         NotificationView.Show(new Notification(message, true, NotificationType.Info));
         Load();

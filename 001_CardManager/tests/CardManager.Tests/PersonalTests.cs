@@ -61,6 +61,26 @@ public class PersonalTests
         return Do("tap Generate");
     }
 
+    /// <summary>The records of a record file of the key application on a card.</summary>
+    private static List<byte[]> Records(SmartCard on, string aid, string fid)
+    {
+        Assert.True(on.SelectApplicationbyAppID(aid).Success && on.SelectFilebyID(fid).Success);
+        var records = new List<byte[]>();
+        for (int nr = 1; on.readRecord(nr) is { Success: true } record; nr++)
+            records.Add(record.Response);
+        return records;
+    }
+
+    /// <summary>Asks for a request of the selected row, saved as PEM, and returns it with its signature verified.</summary>
+    private CertificateRequest VerifiedRequest(string commonName)
+    {
+        string file = TempFile("request.pem");
+        Do("folder " + Path.GetDirectoryName(file));
+        Do("tap Request");
+        Assert.Contains("Save file success: " + file, Generate(commonName));
+        return CertificateRequest.LoadSigningRequestPem(File.ReadAllText(file), HashAlgorithmName.SHA256);
+    }
+
     private static string TempFile(string name) => Path.Combine(Directory.CreateTempSubdirectory("cardmanager-personal").FullName, name);
 
     [Fact]
@@ -72,7 +92,7 @@ public class PersonalTests
 
         screen = Open(AppFixture.Tcos4Reader);
         Assert.Contains("TCOS 4 Signature Key TCOS 4 Signature Key 01/01/2036 RSA 2048 D2760000030C01 C000", screen);
-        Assert.Matches(@"Key 1 -- -- (ECC 256 )?D2760000030C01 0000", screen);
+        Assert.Matches(@"Key 1 -- -- (ECC 256 )?D2760000030C01 C000", screen);
     }
 
     [Fact]
@@ -199,6 +219,71 @@ public class PersonalTests
     }
 
     [Fact]
+    public void RenewOnTheTcos4CardWritesTheCertificateRecord()
+    {
+        SmartCard card4 = new CardFactory(false).Connect(AppFixture.Tcos4Reader);
+        const string TCKey4 = "D2760000030C01";
+        byte[] cardCertificate = Records(card4, TCKey4, "C000")[2];
+        using var key = X509CertificateLoader.LoadCertificate(cardCertificate).GetRSAPublicKey();
+        using RSA issuer = RSA.Create(2048);
+        string renewed = TempFile("renewed4.cer");
+        var request = new CertificateRequest("CN=Renewed TCOS 4 Key", key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1);
+        byte[] expected = request.Create(new X500DistinguishedName("CN=Test CA"), X509SignatureGenerator.CreateForRSA(issuer, RSASignaturePadding.Pkcs1),
+            DateTimeOffset.Now, DateTimeOffset.Now.AddYears(1), new byte[] { 1 }).RawData;
+        File.WriteAllBytes(renewed, expected);
+        try
+        {
+            Open(AppFixture.Tcos4Reader, "C000");
+            Do("tap Renew");
+
+            Assert.Contains("Renewed TCOS 4 Key", Do("file " + renewed));
+            Assert.Equal(expected, Records(card4, TCKey4, "C000")[2]);
+        }
+        finally
+        {
+            Assert.True(card4.updateRecord(3, cardCertificate).Success);
+        }
+    }
+
+    [Fact]
+    public void AnEccKeyImportedFromPkcs12SignsARequest()
+    {
+        using ECDsa key = ECDsa.Create(ECCurve.NamedCurves.nistP256);
+        var self = new CertificateRequest("CN=Imported ECC Key", key, HashAlgorithmName.SHA256);
+        string file = TempFile("ecc.p12");
+        File.WriteAllBytes(file, self.CreateSelfSigned(DateTimeOffset.Now, DateTimeOffset.Now.AddYears(1)).Export(X509ContentType.Pkcs12, "secret"));
+        Open(AppFixture.Tcos3Reader, "C003");
+        Do("tap Import");
+        Do("file " + file);
+        Do("type PasswordEntry secret");
+
+        Assert.Matches(@"Imported ECC Key Imported ECC Key [\d/]+ ECC 256 D2760000030D01 C003", Do("tap OK"));
+        Do($"select {Ref(Do("show"), "List")} C003");
+        Assert.Equal(key.ExportSubjectPublicKeyInfo(), VerifiedRequest("ECC Request").PublicKey.ExportSubjectPublicKeyInfo());
+    }
+
+    [Fact]
+    public void TheTcos4KeyGeneratedOnTheCardGetsASelfSignedCertificateInItsRecordAndSignsARequest()
+    {
+        SmartCard card4 = new CardFactory(false).Connect(AppFixture.Tcos4Reader);
+        try
+        {
+            Open(AppFixture.Tcos4Reader, "Key 1");
+            Do("tap Generate key on card");
+            Do($"select {Ref(Do("show"), "List")} Key 1");
+            Do("tap Self-signed certificate");
+
+            Assert.Matches(@"Key 81 Self Key 81 Self [\d/]+ ECC 256 D2760000030C01 C000", Generate("Key 81 Self"));
+            Do($"select {Ref(Do("show"), "List")} Key 81 Self");
+            Assert.Equal(KeyManager.GetPublicKeyData(card4, Key(card4, "Key 1"), false), VerifiedRequest("Key 81 Request").PublicKey.EncodedKeyValue.RawData);
+        }
+        finally
+        {
+            Assert.True(card4.SelectApplicationbyAppID("D2760000030C01").Success && card4.SelectFilebyID("C000").Success && card4.updateRecord(1, new byte[] { 0 }).Success);
+        }
+    }
+
+    [Fact]
     public void DeleteCertificateLeavesTheKey()
     {
         using RSA key = RSA.Create(2048);
@@ -265,17 +350,17 @@ public class PersonalTests
     {
         SmartCard card4 = new CardFactory(false).Connect(AppFixture.Tcos4Reader);
         byte[] before = KeyManager.GetPublicKeyData(card4, Key(card4, "Key 1"), false);
-        Open(AppFixture.Tcos4Reader, "C01 0000");
+        Open(AppFixture.Tcos4Reader, "Key 1");
         string screen = Do("tap Generate key on card");
 
-        Assert.Contains("icon-F084 Key 1 -- -- ECC 256 D2760000030C01 0000", screen);
+        Assert.Contains("icon-F084 Key 1 -- -- ECC 256 D2760000030C01 C000", screen);
         byte[] point = KeyManager.GetPublicKeyData(card4, Key(card4, "Key 1"), false);
         Assert.Equal((65, 0x04), (point.Length, point[0]));
         Assert.NotEqual(before, point);
     }
 
     [Fact]
-    public void DeleteKeyFreesTheSlot()
+    public void DeleteKeyFreesTheSlotAndItsKeyDRecordAndThePublicKeyIsThenMissing()
     {
         Assert.True(new KeyManager(card).GenerateAndInsertRSA(Key(card, "Key 2"), 2048));
         Open(AppFixture.Tcos3Reader, "C002");
@@ -284,6 +369,12 @@ public class PersonalTests
         Assert.Contains("Schlüsseldateien erfolgreich gelöscht!", screen);
         Assert.Matches(@"\n  \d\. Key 2 -- -- D2760000030D01 C002", screen);
         Assert.Null(KeyManager.GetPublicKeyData(card, Key(card, "Key 2")));
+        List<byte[]> keyD = Records(card, KeyApplication, "5349");
+        Assert.DoesNotContain(keyD, r => r.Length > 4 && r[2] == 0x83 && r[4] == 0x82);
+        Assert.Contains(keyD, r => r.SequenceEqual(new byte[] { 0xA0, 0x03, 0x83, 0x01, 0xFE }));
+
+        Do($"select {Ref(screen, "List")} C002");
+        Assert.Contains("Read file error: 4002", Do("tap Public key"));
     }
 
     [Fact]
