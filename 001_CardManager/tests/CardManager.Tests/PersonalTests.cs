@@ -16,7 +16,7 @@ namespace CardManager.Tests;
 [Collection("App")]
 public class PersonalTests
 {
-    private const string KeyApplication = "D2760000030D01";
+    private const string KeyApplication = "D2760000030D01", Tcos4KeyApplication = "D2760000030C01";
     private readonly AppFixture app;
     private readonly SmartCard card = new CardFactory(false).Connect(AppFixture.Tcos3Reader);
 
@@ -222,8 +222,7 @@ public class PersonalTests
     public void RenewOnTheTcos4CardWritesTheCertificateRecord()
     {
         SmartCard card4 = new CardFactory(false).Connect(AppFixture.Tcos4Reader);
-        const string TCKey4 = "D2760000030C01";
-        byte[] cardCertificate = Records(card4, TCKey4, "C000")[2];
+        byte[] cardCertificate = Records(card4, Tcos4KeyApplication, "C000")[2];
         using var key = X509CertificateLoader.LoadCertificate(cardCertificate).GetRSAPublicKey();
         using RSA issuer = RSA.Create(2048);
         string renewed = TempFile("renewed4.cer");
@@ -237,7 +236,7 @@ public class PersonalTests
             Do("tap Renew");
 
             Assert.Contains("Renewed TCOS 4 Key", Do("file " + renewed));
-            Assert.Equal(expected, Records(card4, TCKey4, "C000")[2]);
+            Assert.Equal(expected, Records(card4, Tcos4KeyApplication, "C000")[2]);
         }
         finally
         {
@@ -279,7 +278,7 @@ public class PersonalTests
         }
         finally
         {
-            Assert.True(card4.SelectApplicationbyAppID("D2760000030C01").Success && card4.SelectFilebyID("C000").Success && card4.updateRecord(1, new byte[] { 0 }).Success);
+            Assert.True(card4.SelectApplicationbyAppID(Tcos4KeyApplication).Success && card4.SelectFilebyID("C000").Success && card4.updateRecord(1, new byte[] { 0 }).Success);
         }
     }
 
