@@ -618,6 +618,7 @@ namespace libPCSC.pcscWrapper
             {
                 // pass as per initial protocol 
                 Protocol = pdwActiveProtocol;
+                dwProtocol = pdwActiveProtocol;
                 return hCard;
             }
             throw new pcscException(Ret);
@@ -782,7 +783,8 @@ namespace libPCSC.pcscWrapper
                 // do the effective PCSC call
                 nuint Ret = SCardControl(hCard, HelperClass.CTL_CODE(49, 3400, 0, 0), null, reqLen, outBuffer, outLen, ref outLen);
                 myLogger.LogResult(ReturnValues.UIntRet(Ret));
-                ReturnValues.IsRet(Ret, PCSC_RETURN.SCARD_S_SUCCESS);
+                if (!ReturnValues.IsRet(Ret, PCSC_RETURN.SCARD_S_SUCCESS))
+                    return new TerminalFeatures();
                 return new TerminalFeatures(outBuffer, outLen);
             }
             catch (Exception)

@@ -82,8 +82,7 @@ namespace libPCSC.pcscWrapper
                 if (s.Contains(d.Name + fdata))
                 {
                     myLogger.Log("Data file found !", LogLevel.Debug);
-                    FileStream fs;
-                    fs = File.OpenWrite(d.Name + fdata);
+                    using FileStream fs = File.OpenWrite(d.Name + fdata);
                     if (fs != null)
                     {
                         myLogger.Log("Data file open write succesful!", LogLevel.Debug);
@@ -173,7 +172,7 @@ namespace libPCSC.pcscWrapper
                 // Every write covers the whole 512-byte block, padded with zeros, and goes through
                 // with write-through. The card sees one block-sized request per command, not a
                 // partly cached file.
-                FileStream fs = new FileStream(sFile, FileMode.Open, FileAccess.Write, FileShare.Write, 512, (FileOptions)0x20000000 | FileOptions.WriteThrough);
+                using FileStream fs = new FileStream(sFile, FileMode.Open, FileAccess.Write, FileShare.Write, 512, (FileOptions)0x20000000 | FileOptions.WriteThrough);
                 fs.Write(bBlock, 0, bBlock.Length);
 				fs.Flush();
 				fs.Close();
@@ -185,7 +184,7 @@ namespace libPCSC.pcscWrapper
 		{
 			try
 			{
-                FileStream fs = new FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.Read, 512, (FileOptions)0x20000000 | FileOptions.WriteThrough);
+                using FileStream fs = new FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.Read, 512, (FileOptions)0x20000000 | FileOptions.WriteThrough);
                 myLogger.Log("Now i'm reading", LogLevel.Debug);
                 if(fs != null)
                     myLogger.Log("Can read: " + fs.CanRead.ToString(), LogLevel.Debug);
@@ -249,12 +248,14 @@ namespace libPCSC.pcscWrapper
                     return locateCard();
                 else
                 {
-                    if(containsFiles(myDrive))
-                        return true;
-                    else
+                    // A drive that was removed throws here; it is searched for again like a drive without its files.
+                    try
                     {
-                        return locateCard();
+                        if(containsFiles(myDrive))
+                            return true;
                     }
+                    catch (Exception) { }
+                    return locateCard();
                 } 
         }
 

@@ -146,6 +146,15 @@ namespace libPCSC.Tests
         }
 
         [Fact]
+        public void ConnectWithAShareModeReportsTheNegotiatedProtocol()
+        {
+            nuint protocol = (nuint)Protocols.Tx;
+            nuint hCard = wrapper.Connect(context, CardReader, 2, ref protocol);
+            wrapper.Disconnect(hCard, 0);
+            Assert.Equal((nuint)Protocols.T1, protocol);
+        }
+
+        [Fact]
         public void ConnectFailsWithoutACard()
         {
             Assert.Throws<pcscException>(() => wrapper.Connect(context, EmptyReader));

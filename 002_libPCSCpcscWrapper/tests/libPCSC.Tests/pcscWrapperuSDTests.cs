@@ -49,6 +49,23 @@ namespace libPCSC.Tests
         }
 
         [Fact]
+        public void ACardRemovedAfterItWasFoundReadsAsEmpty()
+        {
+            // a folder with the card's two files stands for the drive that was found before
+            string folder = System.IO.Path.Combine(System.IO.Path.GetTempPath(), Guid.NewGuid().ToString("N")) + "/";
+            System.IO.Directory.CreateDirectory(folder);
+            System.IO.File.WriteAllBytes(folder + "_tcos01.dat", new byte[512]);
+            System.IO.File.WriteAllBytes(folder + "_tcos00.dat", new byte[512]);
+            typeof(pcscWrapperuSD).GetField("myDrive", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .SetValue(wrapper, new System.IO.DriveInfo(folder));
+            nuint context = wrapper.EstablishContext();
+            Assert.True(wrapper.ReaderValidCard(context, Reader));
+            System.IO.Directory.Delete(folder, true);
+            Assert.True(wrapper.ReaderEmpty(context, Reader));
+            Assert.Equal((nuint)(uint)Return_Codes.SCARD_E_NO_SMARTCARD, wrapper.Connect(context, Reader));
+        }
+
+        [Fact]
         public void ConnectNeedsTheReaderAndACard()
         {
             nuint context = wrapper.EstablishContext();
