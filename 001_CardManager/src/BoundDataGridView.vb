@@ -128,6 +128,19 @@ Public Class BoundDataGridView
         MyBase.OnLeave(e)
     End Sub
 
+    ''' <summary>
+    ''' Mono throws a failed commit of the current item out of the move of the current cell, where
+    ''' .NET raises DataError.
+    ''' </summary>
+    Protected Overrides Function SetCurrentCellAddressCore(ByVal columnIndex As Integer, ByVal rowIndex As Integer, ByVal setAnchorCellAddress As Boolean, ByVal validateCurrentCell As Boolean, ByVal throughMouseClick As Boolean) As Boolean
+        Try
+            Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
+        Catch ex As DataException
+            OnDataError(False, New DataGridViewDataErrorEventArgs(ex, CurrentCellAddress.X, Manager.Position, DataGridViewDataErrorContexts.Commit))
+            Return False
+        End Try
+    End Function
+
     Protected Overrides Function CreateRowsInstance() As DataGridViewRowCollection
         Return New BoundRowCollection(Me)
     End Function

@@ -155,7 +155,7 @@ Public Class CardTable
 
     BeginInit()
     KeyDefinitions = New OleDbColumnInfoArray(New OleDbColumnInfo() _
-     {New OleDbColumnInfo(cidName, "@Key_Id", GetType(String), OleDb.OleDbType.Integer)})
+     {New OleDbColumnInfo(cidId, "@Key_Id", GetType(Integer), OleDb.OleDbType.Integer)})
     ' Id must stay the first entry because AutoIncrement below is set by index 0. The entries
     ' passing True are exactly the columns whose CardTableRow accessors handle DBNull. Every other
     ' column is read with a direct cast.

@@ -45,7 +45,7 @@ Public Class DbColumnInfoArray
     End Function
 
     ''' <summary>
-    ''' Keeps columns with a parameter name whose value in Source is not Nothing. Source must
+    ''' Keeps columns with a parameter name whose value in Source is not null. Source must
     ''' contain every such ColumnName, or the DataRow indexer throws.
     ''' </summary>
     Public Function ExceptNullValue(ByVal Source As System.Data.DataRow) As DbColumnInfoArray
@@ -53,7 +53,7 @@ Public Class DbColumnInfoArray
 
         For Each p In mItems
             If Not String.IsNullOrEmpty(p.ParameterName) Then
-                If Source(p.ColumnName) IsNot Nothing Then
+                If Source(p.ColumnName) IsNot DBNull.Value Then
                     list.Add(p)
                 End If
             End If
@@ -72,7 +72,7 @@ Public Class DbColumnInfoArray
         For Each p In mItems
             If Not p.AutoIncrement AndAlso _
             Not String.IsNullOrEmpty(p.ParameterName) Then
-                If Source(p.ColumnName) IsNot Nothing OrElse p.IsNullable Then
+                If Source(p.ColumnName) IsNot DBNull.Value OrElse p.IsNullable Then
                     list.Add(p)
                 End If
             End If
@@ -95,7 +95,7 @@ Public Class DbColumnInfoArray
             Not String.IsNullOrEmpty(p.ParameterName) Then
                 value = Source(p.ColumnName)
                 If Not value.Equals(Source(p.ColumnName, DataRowVersion.Original)) Then
-                    If value IsNot Nothing OrElse p.IsNullable Then
+                    If value IsNot DBNull.Value OrElse p.IsNullable Then
                         list.Add(p)
                     Else
                         ' The clone's parameter name is cleared without altering the shared

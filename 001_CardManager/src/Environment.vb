@@ -85,7 +85,7 @@ Public Class Environment
     End Function
 
     Public Shared Sub InitializeFormPosition(ByVal Form As System.Windows.Forms.Form)
-        Dim K As RegistryKey = GetUserBaseKey()
+        Using K As RegistryKey = GetUserBaseKey()
         If K IsNot Nothing Then
             Dim S As String = CStr(K.GetValue(Form.Name))
             If S IsNot Nothing Then
@@ -110,11 +110,12 @@ Public Class Environment
                 If (Data(0) And &H2) Then Form.Height = Data(4)
             End If
         End If
+        End Using
     End Sub
 
     Public Shared Function StoreFormPosition(ByVal Form As System.Windows.Forms.Form, Mode As Integer) As Boolean
         Try
-            Dim K As RegistryKey = GetUserBaseKey(True)
+            Using K As RegistryKey = GetUserBaseKey(True)
             If K IsNot Nothing Then
                 ' Stored as "Mode,Left,Top[,Width][,Height]". For example, mode 3 gives
                 ' "3,100,50,800,600".
@@ -134,6 +135,7 @@ Public Class Environment
                 K.SetValue(Form.Name, Buf.ToString, RegistryValueKind.String)
                 Return True
             End If
+            End Using
         Catch ex As Exception
 
         End Try
@@ -183,7 +185,7 @@ Public Class Environment
         If NumDecimalPlaces AndAlso (KeyChar = "."c) Then
             ' A point is accepted only if none exists yet, or if the selection covers the existing
             ' point and so replaces it.
-            If (PointPos > TotalLength) Or (Start < PointPos And (Start + SelectedLength) >= PointPos) Then
+            If (PointPos > TotalLength) Or (Start <= PointPos And (Start + SelectedLength) > PointPos) Then
                 Return True
             End If
         End If

@@ -35,7 +35,6 @@ Public Class GradeIndexTable
                                                     OleDb.OleDbType.SmallInt) _
                             })
             End With
-            KeyDefinitions = Nothing
             With Me
                 ' The order CardId, Index, GradeId sets the order of columns, value lists and
                 ' positional parameters.
@@ -54,7 +53,7 @@ Public Class GradeIndexTable
                                 New OleDbColumnInfo(cidGradeId, _
                                                     "@GradeId", _
                                                     GetType(Int32), _
-                                                    OleDb.OleDbType.SmallInt) _
+                                                    OleDb.OleDbType.Integer) _
                             })
             End With
 

@@ -860,10 +860,10 @@ Public Class formCardEditor
                 Dim Row As Integer = e.RowIndex
 
                 Dim SourceTable As System.Data.DataTable = dgvMaterials.DataSource
-                Dim SourceCount As Integer = SourceTable.Rows.Count
+                Dim SourceCount As Integer = SourceTable.Select(SourceTable.DefaultView.RowFilter).Length
 
-                ' A failed commit on a row past the end of the table belongs to the uncommitted
-                ' new row, so that row is dropped without a message.
+                ' A failed commit on a row past the step's rows of the table belongs to the
+                ' uncommitted new row, so that row is dropped without a message.
                 If Row >= SourceCount Then
                     dgvMaterials.Rows.RemoveAt(Row)
                 Else
@@ -932,6 +932,8 @@ Public Class formCardEditor
                     End If
                 End If
             Else
+                ' Plain Delete edits the count's text, so the combos' row removal is taken off.
+                RemoveHandler e.Control.KeyDown, AddressOf MaterialBox_KeyDown
                 RemoveHandler e.Control.KeyDown, AddressOf MaterialAmountBox_KeyDown
                 AddHandler e.Control.KeyDown, AddressOf MaterialAmountBox_KeyDown
                 RemoveHandler e.Control.KeyPress, AddressOf IntValueBox_KeyPress

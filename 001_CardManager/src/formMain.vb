@@ -1209,6 +1209,8 @@ Public Class formMain
         Dim Attribute As Integer = cbAttribute1.SelectedValue()
         Dim Row As DataGridViewRow = dgvList.CurrentRow()
         Dim CardId As Integer = Row.Cells("dgvcolId").Value()
+        ' The reload below takes the row out of the grid, so its position is kept here.
+        Dim RowIndex As Integer = Row.Index
         Dim CurrentGrade As Short = Row.Cells("dgvcolCurrentGrade").Value()
         Try
             Using Connection As New OleDb.OleDbConnection(mConnectionString)
@@ -1253,7 +1255,7 @@ Public Class formMain
         UpdateCardList()
         ' The card is reselected by position, because the evolved card may leave the filtered
         ' list. SelectCardListItemByIndex clamps to the last row.
-        SelectCardListItemByIndex(Row.Index)
+        SelectCardListItemByIndex(RowIndex)
     End Sub
 
     Private Sub dgvList_CellMouseEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dgvList.CellMouseEnter
@@ -1562,14 +1564,16 @@ Public Class formMain
             Dim Left As Int32 = lblSkillFilter.Left
             Dim Right As Int32 = Left + lblSkillFilter.Width - 1
             With e.Graphics
-                Dim GrayPen As New Pen(SystemColors.ControlText)
+                Using GrayPen As New Pen(SystemColors.ControlText)
                 .DrawLine(GrayPen, New Point(0, 0), New Point(Left, 0))
                 .DrawLine(GrayPen, New Point(Right, 0), New Point(Border, 0))
                 .DrawLine(GrayPen, New Point(Border, 0), New Point(Border, Bottom))
                 .DrawLine(GrayPen, New Point(Border, Bottom), New Point(0, Bottom))
                 .DrawLine(GrayPen, New Point(0, Bottom), New Point(0, 0))
-                Dim WhitePen As New Pen(SystemColors.ButtonShadow)
+                End Using
+                Using WhitePen As New Pen(SystemColors.ButtonShadow)
                 .DrawLine(WhitePen, New Point(Left, 0), New Point(Right, 0))
+                End Using
             End With
         End With
     End Sub

@@ -109,6 +109,29 @@ Public Class CardEditorTests
     End Sub
 
     <Fact>
+    Public Sub DeleteInTheCountBoxEditsTheTextAndANewRowRepeatingAMaterialIsDropped()
+        SelectCard("炎の竜")
+        OnDialog(Sub(Editor)
+                     Dim Materials = Ctl(Of DataGridView)(Editor, "dgvMaterials")
+                     Materials.Focus()
+                     Materials.CurrentCell = Materials(Materials.Columns("matcolCount").Index, 0)
+                     Materials.BeginEdit(True)
+                     Raise(Materials.EditingControl, "OnKeyDown", New KeyEventArgs(Keys.Delete))
+                     Assert.Equal(2, Column(Materials, "matcolCount").Length)
+                     Materials.EditingControl.Text = "4"
+                     Materials.EndEdit()
+                     ' the new row's defaults, クリスタル C, are those of row 0
+                     EditCell(Materials, -1, "matcolCount", "5")
+                     Materials.CurrentCell = Materials(0, 0)
+                     Application.DoEvents()
+                     Assert.Equal({"4", "1"}, Column(Materials, "matcolCount"))
+                     Click(Ctl(Of Button)(Editor, "btnOK"))
+                 End Sub)
+        Button("btnMod").PerformClick()
+        Assert.Equal("1:1:4,2:2:1", Query("SELECT group_concat(MaterialId||':'||GradeId||':'||Count) FROM MaterialTable WHERE CardId=1 AND [Index]=0"))
+    End Sub
+
+    <Fact>
     Public Sub RemovingTheLastStepsRemovesTheirMaterialsAndLowersTheFinalGrade()
         SelectCard("炎の竜")
         OnDialog(Sub(Editor)
