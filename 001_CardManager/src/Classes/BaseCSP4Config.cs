@@ -138,12 +138,11 @@ namespace CardManager.Classes
                 }
 
                 string user = (string)RegCyteNo.GetValue("UserPCP");
+                // Reset before reading, so that a missing value shows and counts as mode 0.
+                RegPinCacheMode = 0;
                 if (user != null)
                 {
                     int pincachemode = 0;
-                    // This reset happens only when UserPCP exists. If the value is absent, the
-                    // mode from the previous Refresh stays in place, but it is still listed below.
-                    RegPinCacheMode = 0;
                     try
                     {
                         pincachemode = Convert.ToInt32(user);
@@ -297,9 +296,12 @@ namespace CardManager.Classes
 
             // A card type counts as registered when its subkey exists under Calais\SmartCards. The
             // key name is the SmartCardsReg prefix plus the name.
-            MyValues.Add(new KeyValuePair<string, string>(Tcos23 + " Registrierung", (Registry.LocalMachine.OpenSubKey(SmartCardsReg + Tcos23) != null).ToString()));
-            MyValues.Add(new KeyValuePair<string, string>(Tcos23d + " Registrierung", (Registry.LocalMachine.OpenSubKey(SmartCardsReg + Tcos23d) != null).ToString()));
-            MyValues.Add(new KeyValuePair<string, string>(Tcos3 + " Registrierung", (Registry.LocalMachine.OpenSubKey(SmartCardsReg + Tcos3) != null).ToString()));
+            using (RegistryKey key = Registry.LocalMachine.OpenSubKey(SmartCardsReg + Tcos23))
+                MyValues.Add(new KeyValuePair<string, string>(Tcos23 + " Registrierung", (key != null).ToString()));
+            using (RegistryKey key = Registry.LocalMachine.OpenSubKey(SmartCardsReg + Tcos23d))
+                MyValues.Add(new KeyValuePair<string, string>(Tcos23d + " Registrierung", (key != null).ToString()));
+            using (RegistryKey key = Registry.LocalMachine.OpenSubKey(SmartCardsReg + Tcos3))
+                MyValues.Add(new KeyValuePair<string, string>(Tcos3 + " Registrierung", (key != null).ToString()));
         }
 
         /// <summary>
@@ -573,7 +575,8 @@ namespace CardManager.Classes
         {
             // The key is opened writable. If the key or the "Cache" value is missing, this throws,
             // so true is returned only when the value was deleted.
-            Registry.LocalMachine.OpenSubKey(CacheReg, true).DeleteValue("Cache");
+            using (RegistryKey key = Registry.LocalMachine.OpenSubKey(CacheReg, true))
+                key.DeleteValue("Cache");
             return true;
         }
 
@@ -634,8 +637,8 @@ namespace CardManager.Classes
                 string tsys = @"Software\CyteNo\";
                 string microsoft = @"SOFTWARE\Microsoft\Cryptography\Calais\SmartCards\";
 
-                RegistryKey KeyTsys = Registry.LocalMachine.OpenSubKey(tsys);
-                RegistryKey KeyMicrosoft = Registry.LocalMachine.OpenSubKey(microsoft);
+                using RegistryKey KeyTsys = Registry.LocalMachine.OpenSubKey(tsys);
+                using RegistryKey KeyMicrosoft = Registry.LocalMachine.OpenSubKey(microsoft);
 
                 XmlDocument doc = new XmlDocument();
                 root = doc.CreateElement(XmlConvert.EncodeName("InstallationProtocol"));
@@ -674,13 +677,13 @@ namespace CardManager.Classes
                 root.AppendChild(Driver);
 
                 Child = doc.CreateElement(XmlConvert.EncodeName("CyteNoRegistry"));
-                // ReadKey returns null for a missing key, which AppendChild rejects with an
-                // exception that is then rethrown to the caller.
-                Child.AppendChild(ReadKey(KeyTsys, doc));
+                // ReadKey returns null for a missing key, which AppendChild rejects, so a missing key
+                // leaves its element empty.
+                if (KeyTsys != null) Child.AppendChild(ReadKey(KeyTsys, doc));
                 root.AppendChild(Child);
 
                 Child = doc.CreateElement(XmlConvert.EncodeName("MicrosoftRegistry"));
-                Child.AppendChild(ReadKey(KeyMicrosoft, doc));
+                if (KeyMicrosoft != null) Child.AppendChild(ReadKey(KeyMicrosoft, doc));
                 root.AppendChild(Child);
                 return root;
             }
@@ -725,7 +728,8 @@ namespace CardManager.Classes
 
             foreach (string subkey in k.GetSubKeyNames())
             {
-                root.AppendChild(ReadKey(k.OpenSubKey(subkey), doc));
+                using RegistryKey sub = k.OpenSubKey(subkey);
+                root.AppendChild(ReadKey(sub, doc));
             }
             return root;
         }

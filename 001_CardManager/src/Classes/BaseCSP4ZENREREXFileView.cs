@@ -216,8 +216,8 @@ namespace CardManager.Classes
     private int[] GetECDHKeys()
     {
       List<int> iList = new List<int>();
-      // MyContainer is not null-checked here, so a null array throws.
-      foreach (MiniDriverContainerInfo ci in MyContainer)
+      // A null array lists no keys.
+      foreach (MiniDriverContainerInfo ci in MyContainer ?? Array.Empty<MiniDriverContainerInfo>())
       {
         if (ci.myInfo.bKeySpec == 6)
         {
@@ -270,9 +270,12 @@ namespace CardManager.Classes
 
     public void ChangeAssociatedKey(string secretId, byte tag)
     {
-      // Null when the ID matches no container; the offset step below then throws a
-      // NullReferenceException.
+      // Null when the ID matches no container; nothing is written then.
       MiniDriverContainerInfo mDriverInfo = this.getSelectedContainer(secretId);
+      if (mDriverInfo == null)
+      {
+        return;
+      }
       try
       {
         if (!MyCard.SelectApplicationbyAppID(tcosVFS.AIDCSP).Success)

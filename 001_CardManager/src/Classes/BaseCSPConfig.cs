@@ -462,7 +462,8 @@ namespace CardManager.Classes
 
     public void SetPinPad(bool bActivate)
     {
-      string key = "MSCP";
+      // Appended to the driver key, so it starts with its separator.
+      string key = "\\MSCP";
       // Signature cards keep usePinPad in the driver key itself, other cards in the MSCP subkey.
       if (MyCard.getCardType() == "Signature Card 2.0" || MyCard.getCardType() == "Signature Card 3.0")
       {
@@ -525,8 +526,8 @@ namespace CardManager.Classes
         string sKeyT = @"Software\T-Systems\";
         string sKeyM = @"SOFTWARE\Microsoft\Cryptography\Calais\SmartCards\";
 
-        RegistryKey? rkT = Registry.LocalMachine.OpenSubKey(sKeyT);
-        RegistryKey? rkM = Registry.LocalMachine.OpenSubKey(sKeyM);
+        using RegistryKey? rkT = Registry.LocalMachine.OpenSubKey(sKeyT);
+        using RegistryKey? rkM = Registry.LocalMachine.OpenSubKey(sKeyM);
 
         XmlDocument xmlDoc = new XmlDocument();
         XmlNode xmlChild;
@@ -557,12 +558,12 @@ namespace CardManager.Classes
         }
         xmlDriverInfo.AppendChild(xmlFile);
         xmlChild = xmlDoc.CreateElement(XmlConvert.EncodeName("CymeVosRegistry"));
-        // ReadKey gives null for a missing key, and AppendChild throws on null, so a missing key
-        // aborts the report.
-        xmlChild.AppendChild(ReadKey(rkT, xmlDoc));
+        // ReadKey gives null for a missing key, which AppendChild does not take, so a missing key
+        // leaves its element empty.
+        if (rkT != null) xmlChild.AppendChild(ReadKey(rkT, xmlDoc));
         xmlDriverInfo.AppendChild(xmlChild);
         xmlChild = xmlDoc.CreateElement(XmlConvert.EncodeName("MicrosoftRegistry"));
-        xmlChild.AppendChild(ReadKey(rkM, xmlDoc));
+        if (rkM != null) xmlChild.AppendChild(ReadKey(rkM, xmlDoc));
         xmlDriverInfo.AppendChild(xmlChild);
         return xmlDriverInfo;
 
@@ -581,7 +582,7 @@ namespace CardManager.Classes
     public XmlNode? ReadKey(RegistryKey? k, XmlDocument doc)
     {
 
-      // Walks the whole subtree recursively; the opened subkeys are never closed.
+      // Walks the whole subtree recursively, closing each subkey after it was read.
       if ((k == null) || (doc == null))
         return null;
       XmlNode n;
@@ -607,7 +608,8 @@ namespace CardManager.Classes
       }
       foreach (string sk in k.GetSubKeyNames())
       {
-        n.AppendChild(ReadKey(k.OpenSubKey(sk), doc));
+        using RegistryKey? sub = k.OpenSubKey(sk);
+        n.AppendChild(ReadKey(sub, doc));
       }
       return n;
     }

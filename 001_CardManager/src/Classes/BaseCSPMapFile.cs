@@ -174,9 +174,11 @@ namespace CardManager.Classes
       }
       myInfo.Id = (byte)iActivateResult;
 
-      // If the link file fails, the container is already active and stays so.
+      // If the link file fails, the container is already active and stays so, and the rows show
+      // it.
       if (!CSP.createLinkFile(MyCard, myInfo.FileIDLink, myInfo.AID, myInfo.FileIDCert))
       {
+        LoadData();
         return false;
       }
 

@@ -131,7 +131,7 @@ namespace CardManager.Classes
 
                 case 0x07: return "AT_ECDHE_P384";
 
-                case 0x08: return "AT_ECDHE_P512";
+                case 0x08: return "AT_ECDHE_P521";
                 default:
                     // Any code outside 1 to 8, including the 0 from SetKeySpec, ends up here and
                     // still gives a readable string.
@@ -266,7 +266,7 @@ namespace CardManager.Classes
             }
             public override bool Equals(Object obj)
             {
-                return (this.GetHashCode() == obj.GetHashCode());
+                return obj is CertCache other && EqualityComparer<KeyInfo>.Default.Equals(K, other.K) && EqualityComparer<X509Certificate2>.Default.Equals(Cert, other.Cert);
             }
             /// <summary>
             /// This reads through K, so it throws when K is null.
@@ -556,9 +556,8 @@ namespace CardManager.Classes
                 if (!myCard.SelectFilebyID(SBConvert.HexStringToByte(fID)).Success)
                     return false;
 
-                // Only 3 bytes are read, which is too few to reach bCert[3] in CertOK. Any
-                // exception there returns false.
-                CardResponse cr = myCard.readBinaryFile(3);
+                // The whole file is read, so CertOK sees the certificate's header and all its bytes.
+                CardResponse cr = myCard.readBinaryFile();
                 if (!cr.Success)
                     return false;
 
@@ -1084,12 +1083,14 @@ namespace CardManager.Classes
         public static bool ImportCertOnlyInTransaction(X509Certificate2 newCert, SmartCard myCard, string aID, string fID, string rNR, bool deletable)
         {
             myCard.BeginTransaction();
-
-            bool bRes = ImportCertOnly(newCert, myCard, aID, fID, rNR, deletable);
-
-            myCard.EndTransaction();
-
-            return bRes;
+            try
+            {
+                return ImportCertOnly(newCert, myCard, aID, fID, rNR, deletable);
+            }
+            finally
+            {
+                myCard.EndTransaction();
+            }
         }
 
         public static bool ImportCertEnveloped(X509Certificate2 newCert, SmartCard myCard, string aID, string fID, string fIDPublic, string rNR, bool deletable, KeyInfo kInfo = null)
@@ -1418,9 +1419,9 @@ namespace CardManager.Classes
 
                 int size = fcp.FileSize;
 
-                // Unlike ImportCertEnveloped, this recreates the file even when rNR is set, so the
-                // record path is taken only for slots that are not deletable.
-                if (deletable)
+                // As in ImportCertEnveloped, a record number writes its record, so only a deletable
+                // slot without one has its file recreated.
+                if (deletable && rNR == "")
                 {
                     FCP fileFCP;
 

@@ -244,7 +244,7 @@ namespace CardManager.Classes
 				return bRet;
 			}
 
-			if ((Res = MyCard.ImportKeyData(myKeyInfo.IdByte, bOID, pKeyData.bPrivateKey, ECParams.secp256r1, myKeyInfo.PrivateKeyRecordOffset)).Success == false)
+			if ((Res = MyCard.ImportKeyData(myKeyInfo.IdByte, bOID, pKeyData.bPrivateKey, (eCCAlgo.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value) ? libSmartCard.Utility.ECParams.secp256r1 : libSmartCard.Utility.ECParams.brainpoolP256r1, myKeyInfo.PrivateKeyRecordOffset)).Success == false)
 			{
 				MyCard.EndTransaction();
 				return bRet;
@@ -632,7 +632,8 @@ namespace CardManager.Classes
 				ECDsa eCDsa = ECDsa.Create();
 				eCDsa.KeySize = 256;
 				eCDsa.GenerateKey(eCCAlgo);
-				byte[] privateKey = eCDsa.ExportECPrivateKey();
+				// The card takes the private key's scalar, as the PKCS#12 import hands it on.
+				byte[] privateKey = DecodePrivateKey(eCDsa.ExportECPrivateKey());
 				byte[] publicKey = eCDsa.ExportSubjectPublicKeyInfo();
 				publicKey = DecodePublicKey(publicKey, kTarget, eCCAlgo);
 				ECCBundle b = new ECCBundle(privateKey, publicKey);
@@ -684,6 +685,7 @@ namespace CardManager.Classes
 			MyCard.BeginTransaction();
 			if (!MyCard.SelectApplicationbyAppID(k.Aid).Success)
 			{
+				MyCard.EndTransaction();
 				return "Konnte die Applikation " + k.Aid + " nicht selektieren!";
 			}
 			if (!MyCard.deleteFile(k.PublicKeyFile).Success)
@@ -719,13 +721,13 @@ namespace CardManager.Classes
 		}
 		public string DeleteCertificate(KeyInfo k)
 		{
-			MyCard.BeginTransaction();
-			MyCard.BeginTransaction();
 			if (k == null)
 				return "Kein Schlüsselbund ausgewählt!";
 
+			MyCard.BeginTransaction();
 			if (!MyCard.SelectApplicationbyAppID(k.Aid).Success)
 			{
+				MyCard.EndTransaction();
 				return "Konnte die Applikation " + k.Aid + " nicht selektieren!";
 			}
 
@@ -758,6 +760,7 @@ namespace CardManager.Classes
 
 			if (!myCard.SelectApplicationbyAppID(k.Aid).Success)
 			{
+				myCard.EndTransaction();
 				return "Konnte die Applikation " + k.Aid + " nicht selektieren!";
 			}
 
@@ -808,10 +811,7 @@ namespace CardManager.Classes
 						return "Schlüsseldateien erfolgreich gelöscht!";
 					}
 
-					if (myCard.SelectFilebyID(k.PublicKeyFile).Success)
-					{
-						myCard.EndTransaction();
-					}
+					myCard.EndTransaction();
 					return "Konnte das KeyFile " + k.PublicKeyFile + " nicht löschen!";
 				}
 
@@ -863,6 +863,7 @@ namespace CardManager.Classes
 				return b;
 			}
 
+			myCard.EndTransaction();
 			return false;
 		}
 		/// <summary>
@@ -1098,13 +1099,13 @@ namespace CardManager.Classes
 
 			// Existing key files are deleted before being recreated. A file that cannot be
 			// selected is treated as absent.
-			if ((retVal = MyCard.SelectFilebyID(k.PublicKeyFile)).Success && !MyCard.deleteFile().Success)
+			if ((retVal = MyCard.SelectFilebyID(k.PublicKeyFile)).Success && !(retVal = MyCard.deleteFile()).Success)
 			{
 				MyCard.EndTransaction();
 				return retVal;
 			}
 
-			if ((retVal = MyCard.SelectFilebyID(k.PrivateKeyFile)).Success && !MyCard.deleteFile().Success)
+			if ((retVal = MyCard.SelectFilebyID(k.PrivateKeyFile)).Success && !(retVal = MyCard.deleteFile()).Success)
 			{
 				MyCard.EndTransaction();
 				return retVal;
@@ -1497,18 +1498,17 @@ namespace CardManager.Classes
 					return null;
 				iLenValue = asn1Utilities.DerLengthDecode(bPublic, i);
 				iLenLength = asn1Utilities.DerLenLengthDecode(bPublic, i);
-				// Here the modulus and exponent copies include their length bytes but not their
-				// tag.
-				bM = new byte[iLenValue + iLenLength];
-				Array.ConstrainedCopy(bPublic, i, bM, 0, iLenValue + iLenLength);
+				// The modulus and exponent copies take their values, without tag and length bytes.
+				bM = new byte[iLenValue];
+				Array.ConstrainedCopy(bPublic, i + iLenLength, bM, 0, iLenValue);
 				i += iLenValue + iLenLength;
 
 				if (bPublic[i++] != 0x82)
 					return null;
 				iLenValue = asn1Utilities.DerLengthDecode(bPublic, i);
 				iLenLength = asn1Utilities.DerLenLengthDecode(bPublic, i);
-				bE = new byte[iLenValue + iLenLength];
-				Array.ConstrainedCopy(bPublic, i, bE, 0, iLenValue + iLenLength);
+				bE = new byte[iLenValue];
+				Array.ConstrainedCopy(bPublic, i + iLenLength, bE, 0, iLenValue);
 				i += iLenValue + iLenLength;
 
 				asn1Sequence a = new asn1Sequence(new asn1[] { new asn1Integer(bM), new asn1Integer(bE) });
@@ -1622,7 +1622,7 @@ namespace CardManager.Classes
 							byte[] bPublicKey = new byte[(kInfo.KeysizeinBitsECC / 8) * 2];
 							for (int i = 0; i < bPublicKey.Length; i++)
 							{
-								bPublicKey[i] = bKeyData[iStart + 2 + i];
+								bPublicKey[i] = bKeyData[iStart + 3 + i];
 							}
 
 							return bPublicKey;
@@ -2031,8 +2031,8 @@ namespace CardManager.Classes
 					return null;
 				iLenValue = asn1Utilities.DerLengthDecode(bPublic, i);
 				iLenLength = asn1Utilities.DerLenLengthDecode(bPublic, i);
-				bM = new byte[iLenValue + iLenLength];
-				Array.ConstrainedCopy(bPublic, i, bM, 0, iLenValue + iLenLength);
+				bM = new byte[iLenValue];
+				Array.ConstrainedCopy(bPublic, i + iLenLength, bM, 0, iLenValue);
 				i += iLenValue + iLenLength;
 
 				if (bPublic[i++] != 0x82)

@@ -113,11 +113,11 @@ namespace CardManager.Classes
         /// </summary>
         public static string PKCS15EF_TranslateDF07DOEintraegeLoeschen()
         {
-            return "send: 00a4000000, 9000|send: 00a4080402df0700, 9000|send: 00a4080402544F00, 9000|send: 00e40000, 9000";
+            return "send: 00a4000000, 9000|send: 00a4080402df0700, 9000|send: 00a4080404df07544F00, 9000|send: 00e40000, 9000";
         }
         public static string PKCS15EF_TranslateDF08DOEintraegeLoeschen()
         {
-            return "send: 00a4000000, 9000|send: 00a4080402df0800, 9000|send: 00a4080402544F00, 9000|send: 00e40000, 9000";
+            return "send: 00a4000000, 9000|send: 00a4080402df0800, 9000|send: 00a4080404df08544F00, 9000|send: 00e40000, 9000";
         }
         /// <summary>
         /// Writes the directory record into EF 2F00 after selecting it under the master file; the

@@ -29,8 +29,8 @@ namespace CardManager.Classes
             if (!UpdateFile(myCard, "5032", bFileData)) return false;
             bFileData = CreatePinInfo();
             if (!UpdateFile(myCard, "4404", bFileData)) return false;
-            // CreateKeyInfo returns null when anything in its body throws, and that null is passed
-            // on to the write as it is.
+            // CreateKeyInfo returns null when anything in its body throws; UpdateFile then leaves
+            // the file as it is.
             bFileData = CreateKeyInfo(myCard);
             if (!UpdateFile(myCard, "4401", bFileData)) return false;
             bFileData = CreateCertificateInfo(myCard);
@@ -43,6 +43,8 @@ namespace CardManager.Classes
         /// </summary>
         private static bool UpdateFile(SmartCard myCard, string fileID, byte[] bFileData)
         {
+            // Content that could not be built is not written, so the file is not emptied.
+            if (bFileData == null) return false;
             if (myCard.getCardType() == "TCOS 4 IDLM")
             {
                 try

@@ -75,9 +75,15 @@ namespace CardManager.ViewModels
         {
             PathChange("");
             GlobalIni.MyCard.BeginTransaction();
-            GlobalIni.MyCard.SelectMF();
-            ListDirectory(false);
-            GlobalIni.MyCard.EndTransaction();
+            try
+            {
+                GlobalIni.MyCard.SelectMF();
+                ListDirectory(false);
+            }
+            finally
+            {
+                GlobalIni.MyCard.EndTransaction();
+            }
         }
 
         /// <summary>
@@ -88,10 +94,16 @@ namespace CardManager.ViewModels
         {
             PathChange(fileID);
             GlobalIni.MyCard.BeginTransaction();
-            GlobalIni.MyCard.SelectMF();
-            GlobalIni.MyCard.SelectApplicationbyFileID(fileID);
-            ListDirectory(true);
-            GlobalIni.MyCard.EndTransaction();
+            try
+            {
+                GlobalIni.MyCard.SelectMF();
+                GlobalIni.MyCard.SelectApplicationbyFileID(fileID);
+                ListDirectory(true);
+            }
+            finally
+            {
+                GlobalIni.MyCard.EndTransaction();
+            }
         }
 
         /// <summary>
@@ -103,120 +115,125 @@ namespace CardManager.ViewModels
             SmartCard mySmartCard;
             mySmartCard = GlobalIni.MyCard;
             if (mySmartCard == null) return;
-            // The change notice fires here, while the list is still empty. List<T> raises nothing
-            // for the Adds below.
+            // The change notice fires here, while the list is still empty, and again once it is filled.
             MyNodes = new List<FileBrowserItem>();
             List<FileBrowserItem> nodes = new List<FileBrowserItem>();
             List<FileBrowserItem> nodesDir = new List<FileBrowserItem>();
             mySmartCard.BeginTransaction();
-
-            string[] files = mySmartCard.ListFiles();
-            string[] dirs = mySmartCard.ListDirectories();
-
-            Array.Sort(files, StringComparer.InvariantCulture);
-
-            if (isSubDir)
+            try
             {
-                FileBrowserItem item = new FileBrowserItem();
-                item.Text = "...";
-                item.Tag = "UpFolder";
-                item.Icon = "UpFolder";
-                MyNodes.Add(item);
-            }
+                string[] files = mySmartCard.ListFiles();
+                string[] dirs = mySmartCard.ListDirectories();
 
+                if (files != null) Array.Sort(files, StringComparer.InvariantCulture);
 
-            if (files != null)
-            {
-                foreach (string s in files)
+                if (isSubDir)
                 {
-                    byte[] result;
-                    // Each file is selected to read its FCP. System files show their type
-                    // description as text, and other files get a record icon or a plain file icon.
-                    // The tooltip keeps the file ID in every case.
-                    result = mySmartCard.SelectFilebyID(s, eFileInfo.Response).Response;
-                    FCP fcp = mySmartCard.getFCPFromData(result);
                     FileBrowserItem item = new FileBrowserItem();
-                    item.Text = s;
-                    item.Tag = "File";
-                    if (fcp.FileType != InternalFileType.Notset)
+                    item.Text = "...";
+                    item.Tag = "UpFolder";
+                    item.Icon = "UpFolder";
+                    MyNodes.Add(item);
+                }
+
+
+                if (files != null)
+                {
+                    foreach (string s in files)
                     {
-                        string displayType = FCP.getFileTypeDescription(fcp.FileType);
-                        item.Icon = "File_System";
-                        item.Text = displayType;
-                    }
-                    else
-                    {
-                        if (fcp.isRecord == true)
+                        byte[] result;
+                        // Each file is selected to read its FCP. System files show their type
+                        // description as text, and other files get a record icon or a plain file icon.
+                        // The tooltip keeps the file ID in every case.
+                        result = mySmartCard.SelectFilebyID(s, eFileInfo.Response).Response;
+                        FCP fcp = mySmartCard.getFCPFromData(result);
+                        FileBrowserItem item = new FileBrowserItem();
+                        item.Text = s;
+                        item.Tag = "File";
+                        if (fcp.FileType != InternalFileType.Notset)
                         {
-                            item.Icon = "File_Record";
+                            string displayType = FCP.getFileTypeDescription(fcp.FileType);
+                            item.Icon = "File_System";
+                            item.Text = displayType;
                         }
                         else
                         {
-                            item.Icon = "File";
-                        }
-                    }
-                    item.Tooltip = s;
-                    nodes.Add(item);
-                }
-            }
-
-            if (dirs != null)
-            {
-                foreach (string s in dirs)
-                {
-                    FileBrowserItem item = new FileBrowserItem();
-                    item.Text = s;
-                    if (isSubDir == false)
-                    {
-                        libSmartCard.Applications[] Applications = mySmartCard.ListApplications();
-                        // The master file is selected again before each folder, because selecting
-                        // the previous folder moved the current directory.
-                        mySmartCard.SelectMF();
-                        byte[] result_dir = mySmartCard.SelectApplicationbyFileID(s, eFileInfo.Response).Response;
-                        FCP fcp_application = mySmartCard.getFCPFromData(result_dir);
-                        // An empty AID marks a plain folder, which keeps its file ID as text.
-                        if (fcp_application.AIDAsString != "")
-                        {
-                            string displayName = "";
-                            if (Applications != null)
+                            if (fcp.isRecord == true)
                             {
-                                // The card's own application list is searched first, and the last
-                                // match wins. AppIDs is the fallback, and the raw AID is shown
-                                // when both come up empty.
-                                foreach (libSmartCard.Applications app in Applications)
-                                {
-                                    if (app.AID == fcp_application.AIDAsString) displayName = app.Name;
-                                }
-                            }
-                            if (displayName == "") displayName = AppIDs.getAppNamebyAID(fcp_application.AIDAsString);
-                            if (displayName != "")
-                            {
-                                item.Text = displayName;
+                                item.Icon = "File_Record";
                             }
                             else
                             {
-                                item.Text = fcp_application.AIDAsString;
+                                item.Icon = "File";
                             }
-                            item.Tooltip = fcp_application.AIDAsString + " - " + s;
                         }
-                        else
-                        {
-                            item.Tooltip = s;
-                        }
-
-                        // Name keeps the file ID even when Text shows a display name.
-                        item.Name = s;
-                        item.Tag = "Folder";
-                        item.Icon = "Folder";
-                        nodesDir.Add(item);
+                        item.Tooltip = s;
+                        nodes.Add(item);
                     }
                 }
+
+                if (dirs != null)
+                {
+                    foreach (string s in dirs)
+                    {
+                        FileBrowserItem item = new FileBrowserItem();
+                        item.Text = s;
+                        if (isSubDir == false)
+                        {
+                            libSmartCard.Applications[] Applications = mySmartCard.ListApplications();
+                            // The master file is selected again before each folder, because selecting
+                            // the previous folder moved the current directory.
+                            mySmartCard.SelectMF();
+                            byte[] result_dir = mySmartCard.SelectApplicationbyFileID(s, eFileInfo.Response).Response;
+                            FCP fcp_application = mySmartCard.getFCPFromData(result_dir);
+                            // An empty AID marks a plain folder, which keeps its file ID as text.
+                            if (fcp_application.AIDAsString != "")
+                            {
+                                string displayName = "";
+                                if (Applications != null)
+                                {
+                                    // The card's own application list is searched first, and the last
+                                    // match wins. AppIDs is the fallback, and the raw AID is shown
+                                    // when both come up empty.
+                                    foreach (libSmartCard.Applications app in Applications)
+                                    {
+                                        if (app.AID == fcp_application.AIDAsString) displayName = app.Name;
+                                    }
+                                }
+                                if (displayName == "") displayName = AppIDs.getAppNamebyAID(fcp_application.AIDAsString);
+                                if (displayName != "")
+                                {
+                                    item.Text = displayName;
+                                }
+                                else
+                                {
+                                    item.Text = fcp_application.AIDAsString;
+                                }
+                                item.Tooltip = fcp_application.AIDAsString + " - " + s;
+                            }
+                            else
+                            {
+                                item.Tooltip = s;
+                            }
+
+                            // Name keeps the file ID even when Text shows a display name.
+                            item.Name = s;
+                            item.Tag = "Folder";
+                            item.Icon = "Folder";
+                            nodesDir.Add(item);
+                        }
+                    }
+                }
+
+                MyNodes.AddRange(nodesDir);
+                MyNodes.AddRange(nodes);
+                // The list is filled after it was set, so its change is told again.
+                OnPropertyChanged(nameof(MyNodes));
             }
-
-            MyNodes.AddRange(nodesDir);
-            MyNodes.AddRange(nodes);
-
-            mySmartCard.EndTransaction();
+            finally
+            {
+                mySmartCard.EndTransaction();
+            }
         }
 
         #endregion

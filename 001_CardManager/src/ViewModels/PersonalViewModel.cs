@@ -459,6 +459,8 @@ namespace CardManager.ViewModels
                     CertCacheToCertDataTCOS4();
                     return;
                 }
+                // Without a key configuration the rows are rebuilt empty.
+                CertCacheToCertDataTCOS4();
             }
             else
             {

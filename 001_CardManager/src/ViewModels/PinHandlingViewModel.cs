@@ -165,9 +165,10 @@ namespace CardManager.ViewModels
                     {
                         if(PinStatus.NullPin == true)
                         {
-                            // When the PIN has no value yet, the PinPad length is capped at 6. For
-                            // example, MinLen 8 gives MaxLen 6, and MinLen 4 gives MaxLen 4.
-                            SelectedPin.MaxLen = System.Math.Min(6, SelectedPin.MinLen);
+                            // When the PIN has no value yet, the PinPad length is 6, or MinLen when
+                            // that is longer. For example, MinLen 8 gives MaxLen 8, and MinLen 4
+                            // gives MaxLen 6.
+                            SelectedPin.MaxLen = System.Math.Max(6, SelectedPin.MinLen);
                         }
                         else
                         {

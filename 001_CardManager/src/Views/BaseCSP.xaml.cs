@@ -1230,16 +1230,14 @@ public partial class BaseCSP : BasePage {
             bool loginResponse = false;
             // The PIN pad call blocks until the user acts on the reader, so it runs off the UI
             // thread. Closing the popup and showing the notification are sent back to the
-            // dispatcher.
-            await Task.Run(() => {
+            // dispatcher, and awaited there, so loginResponse is set before it is returned.
+            await Task.Run(async () => {
                 PinPopupReturn popupResponse = popup.LoginPinPad();
-                Application.Current.Dispatcher.Dispatch(() => {
+                await Application.Current.Dispatcher.DispatchAsync(() => {
                     popup.Close();
                     loginResponse = CheckLoginResponse(popupResponse);
                 });
             });
-            // Dispatch only queues the callback, so loginResponse is read here without waiting for
-            // that callback to run.
             return loginResponse;
         } else {
             // For this PIN kind the user is first told that a PIN pad is recommended. Cancel

@@ -1363,12 +1363,11 @@ public partial class BaseCSP4 : BasePage
             LoginPinPadPopup popup = new(PinModel);
             this.ShowPopup(popup);
             bool loginResponse = false;
-            // The dispatched action is queued, not awaited. loginResponse may still be false when
-            // this returns, so a successful pin pad entry can be reported as a failure.
-            await Task.Run(() =>
+            // The dispatched action is awaited, so loginResponse is set before it is returned.
+            await Task.Run(async () =>
             {
                 PinPopupReturn popupResponse = popup.LoginPinPad();
-                Application.Current.Dispatcher.Dispatch(() =>
+                await Application.Current.Dispatcher.DispatchAsync(() =>
                 {
                     popup.Close();
                     loginResponse = CheckLoginResponse(popupResponse);

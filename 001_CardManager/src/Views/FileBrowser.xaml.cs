@@ -69,6 +69,10 @@ public partial class FileBrowser : BasePage
             {
                 Model.ListMF();
             }
+            catch (Exception exc)
+            {
+                Application.Current.Dispatcher.Dispatch(() => NotificationView.Show(new Notification(exc.Message, true, NotificationType.Fail)));
+            }
             finally
             {
                 // UpdateItems touches the Nodes controls, so it must run on the UI thread.
@@ -95,8 +99,8 @@ public partial class FileBrowser : BasePage
     }
 
     /// <summary>
-    /// Navigation runs in the background, then rebuilds the buttons on the UI thread. With no
-    /// try/finally here, the indicator stays on if a listing throws.
+    /// Navigation runs in the background, then rebuilds the buttons on the UI thread, also when a
+    /// listing throws; its error is shown.
     /// </summary>
     private void Folder_Clicked(object sender, System.EventArgs e)
     {
@@ -104,28 +108,37 @@ public partial class FileBrowser : BasePage
 
         Task.Run(() =>
         {
-            // Reading sender here happens off the UI thread. It works because only BindingContext
-            // is read.
-            FileBrowserItem btn = (FileBrowserItem)((Microsoft.Maui.Controls.Button)sender).BindingContext;
-
-            // UpFolder always returns to the master file listing, so going up is one level deep
-            // from the root.
-            switch (btn.Tag)
+            try
             {
-                case "UpFolder":
-                    Model.ListMF();
-                    break;
+                // Reading sender here happens off the UI thread. It works because only BindingContext
+                // is read.
+                FileBrowserItem btn = (FileBrowserItem)((Microsoft.Maui.Controls.Button)sender).BindingContext;
 
-                case "Folder":
-                    Model.ListSubDir(btn.Name);
-                    break;
+                // UpFolder always returns to the master file listing, so going up is one level deep
+                // from the root.
+                switch (btn.Tag)
+                {
+                    case "UpFolder":
+                        Model.ListMF();
+                        break;
+
+                    case "Folder":
+                        Model.ListSubDir(btn.Name);
+                        break;
+                }
             }
-
-            Application.Current.Dispatcher.Dispatch(() =>
+            catch (Exception exc)
             {
-                this.UpdateItems();
-                this.PageActivityIndicator.Off();
-            });
+                Application.Current.Dispatcher.Dispatch(() => NotificationView.Show(new Notification(exc.Message, true, NotificationType.Fail)));
+            }
+            finally
+            {
+                Application.Current.Dispatcher.Dispatch(() =>
+                {
+                    this.UpdateItems();
+                    this.PageActivityIndicator.Off();
+                });
+            }
         });
     }
 

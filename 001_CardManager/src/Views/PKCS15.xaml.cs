@@ -77,6 +77,10 @@ public partial class PKCS15 : BasePage
                 // Load page data here...
                 Model.ReadConfig();
             }
+            catch (Exception exc)
+            {
+                Application.Current.Dispatcher.Dispatch(() => NotificationView.Show(new Notification(exc.Message, true, NotificationType.Fail)));
+            }
             finally
             {
                 // Everything after the background read touches controls, so it is marshalled back
@@ -397,17 +401,12 @@ public partial class PKCS15 : BasePage
         // The Tag of the row holds the certificate's path. The cast throws if this handler is ever
         // attached to a button whose context is a different item type.
         string Id = ((PKCS15ViewModel.PKCS15CertificateListItem)((sender as Button).BindingContext)).Tag;
-        // TrimStart takes a set of characters, not a prefix: it strips any leading run of '3', 'f'
-        // and '0' (then '3', 'F', '0'), so an Id whose file part itself begins with one of those
-        // characters loses them too. Two calls are needed because each set matches only one letter
-        // case.
-        Id = Id.TrimStart("3f00".ToCharArray());
-        Id = Id.TrimStart("3F00".ToCharArray());
-        // LoadCert is called outside the try, so an exception while reading the card is not turned
-        // into the error notification.
-        X509Certificate2 cert = Model.MyCertMan.LoadCert(Id);
+        // The MF's 3F00 in front of the path is dropped, in either letter case.
+        if (Id.StartsWith("3F00", StringComparison.OrdinalIgnoreCase)) Id = Id.Substring(4);
         try
         {
+            // An exception while reading the card is turned into the error notification.
+            X509Certificate2 cert = Model.MyCertMan.LoadCert(Id);
             if (cert != null)
             {
                 // The native certificate dialog is used only on Windows. Every other platform gets
@@ -725,13 +724,13 @@ public partial class PKCS15 : BasePage
 
                 popup = new LoginPinPadPopup(login);
                 this.ShowPopup(popup);
-                await Task.Run(() =>
+                await Task.Run(async () =>
                 {
                     // LoginPinPad runs off the UI thread because it blocks while the user types on
                     // the reader's pin pad. Closing the popup and showing the notification must
                     // then go back through the dispatcher.
                     var popupResponse = popup.LoginPinPad();
-                    Application.Current.Dispatcher.Dispatch(() =>
+                    await Application.Current.Dispatcher.DispatchAsync(() =>
                     {
                         popup.Close();
 
@@ -739,9 +738,7 @@ public partial class PKCS15 : BasePage
                     });
                 });
 
-                // loginResponse is written inside a Dispatch callback that is queued, not awaited,
-                // so this return can run before that callback and report false even after a
-                // successful entry.
+                // loginResponse is written inside the awaited Dispatch callback.
                 return loginResponse;
             }
             else

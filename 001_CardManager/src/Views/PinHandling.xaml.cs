@@ -1202,8 +1202,7 @@ public partial class PinHandling : BasePage
         keyInfo.Add (TextLabel (Translate ("KeyID_Label")), 0, 2);
         keyInfo.Add (TextLabel (new Binding ("Model.SelectedCrKey.ID")), 1, 2);
         keyInfo.Add (TextLabel (Translate ("KeyDFile_Label")), 0, 3);
-        // F0 prints the number with no decimals after the literal "0x" prefix; it is not a
-        // hexadecimal format, so 32 is shown as "0x32".
+        // The file IDs are hex strings, such as "0013", which F0 leaves as they are: "0x0013".
         keyInfo.Add (TextLabel (new Binding ("Model.SelectedCrKey.KeyDFile", stringFormat: "0x{0:F0}")), 1, 3);
         keyInfo.Add (TextLabel (Translate ("KeyFile_Label")), 0, 4);
         keyInfo.Add (TextLabel (new Binding ("Model.SelectedCrKey.KeyFile", stringFormat: "0x{0:F0}")), 1, 4);

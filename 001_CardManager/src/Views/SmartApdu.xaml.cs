@@ -154,8 +154,8 @@ public partial class SmartApdu : BasePage
 
             // clear current screen
             case OutputType.NewScreenClear:
-                // The message has already been appended, so the clear also removes that line.
-                editor.UpdateText("");
+                // The new screen keeps only this event's message.
+                editor.UpdateText(e.Message.Length > 0 ? time : "");
                 break;
         }
     }

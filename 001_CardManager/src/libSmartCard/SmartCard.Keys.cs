@@ -1,4 +1,3 @@
-using System.Formats.Asn1;
 using libSmartCard.Utility;
 
 namespace libSmartCard;
@@ -51,22 +50,15 @@ public partial class SmartCard
     }
 
     /// <summary>
-    /// Writes an ECC private key (SEC1 ECPrivateKey or the bare scalar) to the key keyId of the current
+    /// Writes an ECC private key (the bare scalar) to the key keyId of the current
     /// application: PUT DATA (00 DB 3F FF) with 4D { 84 01 keyId, 06 curve OID, 92 scalar }. The card finds the
     /// key's place (file and record) through its keyD record; the curve and record offset of the slot are
     /// those of that record.
     /// </summary>
     public CardResponse ImportKeyData(byte keyId, byte[] oid, byte[] privateKey, ECParams curve, string recordOffset)
     {
-        byte[] scalar = privateKey;
-        if (privateKey[0] == 0x30)
-        {
-            AsnReader sequence = new AsnReader(privateKey, AsnEncodingRules.DER).ReadSequence();
-            sequence.ReadInteger();
-            scalar = sequence.ReadOctetString();
-        }
         byte[] template = TLVObject.generateTLVObject(0x4D, SBConvert.Combine(
-            new byte[] { 0x84, 0x01, keyId }, TLVObject.generateTLVObject(0x06, oid), TLVObject.generateTLVObject(0x92, scalar)));
+            new byte[] { 0x84, 0x01, keyId }, TLVObject.generateTLVObject(0x06, oid), TLVObject.generateTLVObject(0x92, privateKey)));
         return Send(0xDB, 0x3F, 0xFF, template);
     }
 

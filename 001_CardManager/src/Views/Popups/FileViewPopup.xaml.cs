@@ -59,7 +59,11 @@ public partial class FileViewPopup : BasePopup
             if (AFID == "")
                 MyCard.SelectMF();
             else
+            {
+                // The application's file ID is resolved from the MF, whatever was selected before.
+                MyCard.SelectMF();
                 MyCard.SelectApplicationbyFileID(AFID, eFileInfo.FCI);
+            }
 
             // The card selection stays on this file afterwards, so InitContentTab reads records or
             // binary data from it without selecting again. Any select between here and

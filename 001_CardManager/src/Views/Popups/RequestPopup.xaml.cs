@@ -128,7 +128,8 @@ public partial class RequestPopup : BasePopup
 		{
 			byte[] csr = GenerateCSR(bIsECC);
 
-			if (RbPEM.IsChecked)
+			// A CSR that could not be made (null) is handed on as it is.
+			if (RbPEM.IsChecked && csr != null)
 			{
 				csr = GeneratePEM(csr);
 			}
@@ -142,6 +143,12 @@ public partial class RequestPopup : BasePopup
 		else
 		{
 			byte[] cert = GenerateCertificate(bIsECC);
+			// As with a CSR, a certificate that could not be made is handed on as null.
+			if (cert == null)
+			{
+				Close(new RequestPopupReturn());
+				return;
+			}
 			// If C:\Temp exists, the certificate bytes are also written to CertErr.crt there
 			// before parsing.
 			if (Directory.Exists("C:\\Temp"))
@@ -829,6 +836,10 @@ public partial class RequestPopup : BasePopup
 		if (isECCKey == true)
 		{
 			byte[] bCurveOID = KeyManager.GetCurveOID(MyCard, KeyInfo);
+			if (bCurveOID == null)
+			{
+				return null;
+			}
 			MyPubKeyInfoSeq = new asn1Sequence(
 									asn1.oidECPublicKey(new asn1ObjectIdentifier(bCurveOID)),
 									new asn1BitString(KeyManager.GetPublicKeyData(MyCard, KeyInfo, false))
