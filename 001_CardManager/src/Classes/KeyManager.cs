@@ -236,15 +236,16 @@ namespace CardManager.Classes
 				return bRet;
 			}
 
-			// The curve parameters follow the same two-way choice: nistP256, or brainpoolP256r1
-			// for anything else.
-			if ((Res = MyCard.ImportPublicKeyData(bOID, pKeyData.bPublicKey, (eCCAlgo.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value) ? libSmartCard.Utility.ECParams.secp256r1 : libSmartCard.Utility.ECParams.brainpoolP256r1, myKeyInfo.PublicKeyRecord)).Success == false)
+			// The curve parameters of both keys follow the same two-way choice: nistP256, or
+			// brainpoolP256r1 for anything else.
+			ECParams curve = (eCCAlgo.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value) ? libSmartCard.Utility.ECParams.secp256r1 : libSmartCard.Utility.ECParams.brainpoolP256r1;
+			if ((Res = MyCard.ImportPublicKeyData(bOID, pKeyData.bPublicKey, curve, myKeyInfo.PublicKeyRecord)).Success == false)
 			{
 				MyCard.EndTransaction();
 				return bRet;
 			}
 
-			if ((Res = MyCard.ImportKeyData(myKeyInfo.IdByte, bOID, pKeyData.bPrivateKey, (eCCAlgo.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value) ? libSmartCard.Utility.ECParams.secp256r1 : libSmartCard.Utility.ECParams.brainpoolP256r1, myKeyInfo.PrivateKeyRecordOffset)).Success == false)
+			if ((Res = MyCard.ImportKeyData(myKeyInfo.IdByte, bOID, pKeyData.bPrivateKey, curve, myKeyInfo.PrivateKeyRecordOffset)).Success == false)
 			{
 				MyCard.EndTransaction();
 				return bRet;
