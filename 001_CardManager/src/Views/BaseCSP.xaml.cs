@@ -1021,7 +1021,7 @@ public partial class BaseCSP : BasePage {
         }
 
         if (await PinEntered()) {
-            // The view is redrawn only on success. A failure leaves the table as it was.
+            // The view is redrawn either way: a failed link file leaves the container active.
             if (Model.MapFile.Create(containerInfo)) {
                 Notification accessNotification = new Notification(LocalizationResourceManager.Instance["CreateContainerSuccess_Message"].ToString(), true, NotificationType.Success);
                 NotificationView.Show(accessNotification);
@@ -1029,6 +1029,7 @@ public partial class BaseCSP : BasePage {
             } else {
                 Notification accessNotification = new Notification(LocalizationResourceManager.Instance["CreateContainerFail_Message"].ToString(), true, NotificationType.Fail);
                 NotificationView.Show(accessNotification);
+                ShowMapFile();
             }
         }
     }

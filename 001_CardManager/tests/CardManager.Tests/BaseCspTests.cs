@@ -3,6 +3,7 @@ using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Text.RegularExpressions;
 using libSmartCard;
+using libSmartCard.Types;
 using libSmartCard.Utility;
 using Xunit;
 
@@ -92,6 +93,27 @@ public class BaseCspTests
         Assert.Contains("icon-F00C | icon-F00C | icon-F00C |  | 0 | AT_SIGNATURE | 2048 | RSA | C001 |", screen);
         Assert.True(Key81.Valid);
         Assert.Equal("000A043D0007" + KeyApplication + "C001", Convert.ToHexString(Read(CSP.AIDCSP, "B001")));
+    }
+
+    [Fact]
+    public void CreateWhoseLinkFileFailsShowsTheContainerItActivated()
+    {
+        Assert.True(CSP.invalidateContainer(0, card));
+        CSP.DeleteCSPFiles(card, new[] { "B001" });
+        Assert.True(card.SelectMF().Success && card.SelectApplicationbyAppID(CSP.AIDCSP).Success);
+        Assert.True(card.createFile(card.createBinaryFCP(4, 0xB001, 0, LifeCycleStatus.Activated, InternalFileType.Notset, false, false, ACL.TCOS3_ALL)).Success);
+        try
+        {
+            string screen = Pin(RowMenu("Create"));
+
+            Assert.Contains("Create container fail", screen);
+            Assert.Contains("icon-F00C | icon-F00C | icon-F00C |  | 0 | AT_SIGNATURE | 2048 | RSA | C001 |", screen);
+            Assert.Equal((0, true), ((int)Key81.Id, Key81.Valid));
+        }
+        finally
+        {
+            CSP.DeleteCSPFiles(card, new[] { "B001" });
+        }
     }
 
     [Fact]
