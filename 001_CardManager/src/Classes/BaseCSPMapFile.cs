@@ -176,14 +176,10 @@ namespace CardManager.Classes
 
       // If the link file fails, the container is already active and stays so, and the rows show
       // it.
-      if (!CSP.createLinkFile(MyCard, myInfo.FileIDLink, myInfo.AID, myInfo.FileIDCert))
-      {
-        LoadData();
-        return false;
-      }
+      bool linked = CSP.createLinkFile(MyCard, myInfo.FileIDLink, myInfo.AID, myInfo.FileIDCert);
 
       LoadData();
-      return true;
+      return linked;
     }
   }
 }

@@ -1025,12 +1025,11 @@ public partial class BaseCSP : BasePage {
             if (Model.MapFile.Create(containerInfo)) {
                 Notification accessNotification = new Notification(LocalizationResourceManager.Instance["CreateContainerSuccess_Message"].ToString(), true, NotificationType.Success);
                 NotificationView.Show(accessNotification);
-                ShowMapFile();
             } else {
                 Notification accessNotification = new Notification(LocalizationResourceManager.Instance["CreateContainerFail_Message"].ToString(), true, NotificationType.Fail);
                 NotificationView.Show(accessNotification);
-                ShowMapFile();
             }
+            ShowMapFile();
         }
     }
 
