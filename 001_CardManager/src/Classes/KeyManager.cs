@@ -168,6 +168,14 @@ namespace CardManager.Classes
 		}
 
 		/// <summary>
+		/// The curve parameters of the key templates: nistP256, or brainpoolP256r1 for anything else.
+		/// </summary>
+		private static ECParams CurveParams(ECCurve curve)
+		{
+			return (curve.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value) ? ECParams.secp256r1 : ECParams.brainpoolP256r1;
+		}
+
+		/// <summary>
 		/// Writes the certificate (if present), the public key and the private key for an ECC key
 		/// into the application, all in one card transaction. It returns false at the first step
 		/// that fails.
@@ -236,9 +244,8 @@ namespace CardManager.Classes
 				return bRet;
 			}
 
-			// The curve parameters of both keys follow the same two-way choice: nistP256, or
-			// brainpoolP256r1 for anything else.
-			ECParams curve = (eCCAlgo.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value) ? libSmartCard.Utility.ECParams.secp256r1 : libSmartCard.Utility.ECParams.brainpoolP256r1;
+			// The curve parameters of both keys are the same.
+			ECParams curve = CurveParams(eCCAlgo);
 			if ((Res = MyCard.ImportPublicKeyData(bOID, pKeyData.bPublicKey, curve, myKeyInfo.PublicKeyRecord)).Success == false)
 			{
 				MyCard.EndTransaction();
@@ -1977,7 +1984,7 @@ namespace CardManager.Classes
 				return retVal;
 
 			// The point goes into the key template (7F49) that GetPublicKeyData reads, as ImportECC writes it.
-			ECParams curve = r.Curve.Oid.Value == ECCurve.NamedCurves.nistP256.Oid.Value ? ECParams.secp256r1 : ECParams.brainpoolP256r1;
+			ECParams curve = CurveParams(r.Curve);
 			return MyCard.ImportPublicKeyData(curve.OID, r.PublicKey, curve, k.PublicKeyRecord);
 		}
 
