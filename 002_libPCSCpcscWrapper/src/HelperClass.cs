@@ -41,9 +41,9 @@ namespace libPCSC
         /// <summary>
         /// Text such as a PIN as its ASCII bytes.
         /// </summary>
-        public static byte[] StringToHexValues(string hex)
+        public static byte[] StringToHexValues(string text)
         {
-            return Encoding.ASCII.GetBytes(hex);
+            return Encoding.ASCII.GetBytes(text);
         }
 
         public static string HexValuesToHexString(byte[] data)

@@ -42,8 +42,8 @@ namespace libPCSC
         public nuint dwProtocol;
         public nuint cbPciLength;
 
-        public static SCARD_IO_REQUEST T0 => new SCARD_IO_REQUEST { dwProtocol = 1, cbPciLength = (nuint)Marshal.SizeOf<SCARD_IO_REQUEST>() };
-        public static SCARD_IO_REQUEST T1 => new SCARD_IO_REQUEST { dwProtocol = 2, cbPciLength = (nuint)Marshal.SizeOf<SCARD_IO_REQUEST>() };
+        public static SCARD_IO_REQUEST T0 => new SCARD_IO_REQUEST { dwProtocol = (nuint)Protocols.T0, cbPciLength = (nuint)Marshal.SizeOf<SCARD_IO_REQUEST>() };
+        public static SCARD_IO_REQUEST T1 => new SCARD_IO_REQUEST { dwProtocol = (nuint)Protocols.T1, cbPciLength = (nuint)Marshal.SizeOf<SCARD_IO_REQUEST>() };
     }
 
     /// <summary>
@@ -57,8 +57,6 @@ namespace libPCSC
         public byte[] ATR;
         public uint OldState;
         public uint NewState;
-
-        public byte[] bATR => ATR;
     }
 
     /// <summary>

@@ -63,8 +63,8 @@ namespace libPCSC
 
     public static class Globals
     {
-        public static readonly nuint SCARD_INVALID_HANDLE = unchecked((nuint)0);
-        public static readonly nuint SCARD_INFINITE = unchecked((nuint)0xFFFFFFFF);
+        public static readonly nuint SCARD_INVALID_HANDLE = 0;
+        public static readonly nuint SCARD_INFINITE = 0xFFFFFFFF;
     }
 
     public class pcscException : Exception

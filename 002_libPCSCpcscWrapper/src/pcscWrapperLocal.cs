@@ -23,7 +23,7 @@ namespace libPCSC.pcscWrapper
         /// <summary>
         /// Holds the protocol that is used to make the connection
         /// </summary>
-        static nuint Protocol = (nuint)3;
+        static nuint Protocol = (nuint)Protocols.Tx;
 
         [DllImport(pcscLib, EntryPoint = "SCardEstablishContext")]
         internal static extern nuint SCardEstablishContext(
@@ -161,7 +161,7 @@ namespace libPCSC.pcscWrapper
         {
             // Stored in a static field, so the new protocol applies to every instance and to the
             // next Connect(hContext, sReader).
-            Protocol = (nuint)(int)protocol;
+            Protocol = (nuint)protocol;
         }
 
         /// <summary>
@@ -262,11 +262,10 @@ namespace libPCSC.pcscWrapper
                 throw new pcscException(Ret);
             }
             // now prepare queryy for the actual call
-            byte[] mszGroups;
-            mszGroups = new byte[(int)BufferLength];
+            byte[] mszReaders = new byte[(int)BufferLength];
 
             // Do the actual call
-            Ret = SCardListReaders(hContext, null, mszGroups, ref BufferLength);
+            Ret = SCardListReaders(hContext, null, mszReaders, ref BufferLength);
             if (!ReturnValues.IsRet(Ret, PCSC_RETURN.SCARD_S_SUCCESS))
             {
                 myLogger.LogResult(ReturnValues.UIntRet(Ret));
@@ -274,9 +273,8 @@ namespace libPCSC.pcscWrapper
             }
             // we have a null seperated multi string - unfortunately, this can not be marshalled to a simple C# Type, so we have to convert it.
             // As outlined as Microsoft unsafe string type, now we convert the byte array buffer to a C# string array:
-            System.Text.ASCIIEncoding enc = new ASCIIEncoding();
             // the StringSplitOptions.RemoveEmptyEntries removes the last entry which is empty
-            string[] strReader = enc.GetString(mszGroups).Split(new char[] { '\0' }, StringSplitOptions.RemoveEmptyEntries);
+            string[] strReader = Encoding.ASCII.GetString(mszReaders).Split(new char[] { '\0' }, StringSplitOptions.RemoveEmptyEntries);
             myLogger.Log(" Reader Found", strReader, LogLevel.Debug);
             myLogger.LogResult(ReturnValues.UIntRet(Ret));
             return strReader;
@@ -382,9 +380,9 @@ namespace libPCSC.pcscWrapper
                 // cbAtr is the ATR length the call reported for this slot, so the copy takes only
                 // the valid bytes and not the whole fixed buffer.
                 returnValue[i].ATR = new byte[ReaderState[i].cbAtr];
-                for (Int32 j = 0; j < ReaderState[i].cbAtr; j++)
+                for (int j = 0; j < ReaderState[i].cbAtr; j++)
                 {
-                    returnValue[i].bATR[j] = ReaderState[i].rgbAtr[j];
+                    returnValue[i].ATR[j] = ReaderState[i].rgbAtr[j];
                 }
                 returnValue[i].Reader = ReaderState[i].szReader;
                 returnValue[i].OldState = ReaderState[i].dwCurrentState;
@@ -491,13 +489,11 @@ namespace libPCSC.pcscWrapper
                 if (HelperClass.Is64BitRuntime())
                 {
                     ulong newState = RS64.dwEventState;
-                    ulong oldState = RS64.dwCurrentState;
                     return (newState & readerChange.SCARD_STATE_PRESENT) == 0;
                 }
                 else
                 {
                     uint newState = (uint)RS64.dwEventState;
-                    uint oldState = (uint)RS64.dwCurrentState;
                     return (newState & readerChange.SCARD_STATE_PRESENT) == 0;
                 }
             }
@@ -507,7 +503,6 @@ namespace libPCSC.pcscWrapper
                 RS32 = (READERSTATE32)getReaderState(hContext, sReader);
                 myLogger.LogResult(PCSC_RETURN.SCARD_S_SUCCESS);
                 uint newState = RS32.dwEventState;
-                uint oldState = RS32.dwCurrentState;
                 return (newState & readerChange.SCARD_STATE_PRESENT) == 0;
             }
         }
@@ -540,7 +535,6 @@ namespace libPCSC.pcscWrapper
                 if (HelperClass.Is64BitRuntime())
                 {
                     ulong newState = RS64.dwEventState;
-                    ulong oldState = RS64.dwCurrentState;
                     ulong nMute = newState & readerChange.SCARD_STATE_MUTE;
                     ulong nPresent = newState & readerChange.SCARD_STATE_PRESENT;
                     return (nMute == 0) && (nPresent != 0);
@@ -548,7 +542,6 @@ namespace libPCSC.pcscWrapper
                 else
                 {
                     uint newState = (uint)RS64.dwEventState;
-                    uint oldState = (uint)RS64.dwCurrentState;
                     uint nMute = newState & readerChange.SCARD_STATE_MUTE;
                     uint nPresent = newState & readerChange.SCARD_STATE_PRESENT;
                     return (nMute == 0) && (nPresent != 0);
@@ -561,7 +554,6 @@ namespace libPCSC.pcscWrapper
                 RS32 = (READERSTATE32)getReaderState(hContext, sReader);
                 myLogger.LogResult(PCSC_RETURN.SCARD_S_SUCCESS);
                 uint newState = RS32.dwEventState;
-                uint oldState = RS32.dwCurrentState;
                 uint nMute = newState & readerChange.SCARD_STATE_MUTE;
                 uint nPresent = newState & readerChange.SCARD_STATE_PRESENT;
                 return (nMute == 0) && (nPresent != 0);
@@ -647,20 +639,18 @@ namespace libPCSC.pcscWrapper
             Thread t1 = new Thread(() => myLogger.LogAPDU(Command, true));
             t1.Start();
             // Prepare Buffers
-            SCARD_IO_REQUEST SendPCI = new SCARD_IO_REQUEST();
             byte[] cBuffer = new byte[8192];
-            nuint cbBuffer = (nuint)8192;
-            SendPCI.cbPciLength = 8192u;
+            nuint cbBuffer = (nuint)cBuffer.Length;
 
             SCARD_IO_REQUEST tSend, tRecv;
             nuint Ret;
             // Set IO_Protocol
-            if ((long)dwProtocol == 2 || (long)dwProtocol == 3)
+            if (dwProtocol == (nuint)Protocols.T1 || dwProtocol == (nuint)Protocols.Tx)
             {
                 tSend = SCARD_IO_REQUEST.T1;
                 tRecv = SCARD_IO_REQUEST.T1;
             }
-            else if ((long)dwProtocol == 1)
+            else if (dwProtocol == (nuint)Protocols.T0)
             {
                 tSend = SCARD_IO_REQUEST.T0;
                 tRecv = SCARD_IO_REQUEST.T0;
@@ -703,10 +693,10 @@ namespace libPCSC.pcscWrapper
         public void ReaderPoll(nuint hCard)
         {
             StringBuilder Reader = new StringBuilder();
-            nuint ReaderLength = unchecked((nuint)0);
-            nuint State = unchecked((nuint)0);
-            nuint Protocol = unchecked((nuint)0);
-            nuint AtrLength = unchecked((nuint)0);
+            nuint ReaderLength = 0;
+            nuint State = 0;
+            nuint Protocol = 0;
+            nuint AtrLength = 0;
             byte[] ATR = new byte[256];
             // the only usage of this function so far ignores return codes...
             SCardStatus(hCard, Reader, ref ReaderLength, ref State, ref Protocol, ATR, ref AtrLength);
@@ -759,7 +749,6 @@ namespace libPCSC.pcscWrapper
             myLogger.LogAsHex("Disposition : ", dwDisposition, LogLevel.Debug);
             nuint Ret = SCardDisconnect(hCard, dwDisposition);
             myLogger.LogResult(ReturnValues.UIntRet(Ret));
-            ReturnValues.IsRet(Ret, PCSC_RETURN.SCARD_S_SUCCESS);
             return Ret;
         }
 
@@ -778,8 +767,8 @@ namespace libPCSC.pcscWrapper
                 // build PCSC control code for this action (this is the officially documented one in the Microsoft MSDN library!)
 
                 byte[] outBuffer = new byte[1024];
-                nuint outLen = (nuint)1024;
-                nuint reqLen = (nuint)0;
+                nuint outLen = (nuint)outBuffer.Length;
+                nuint reqLen = 0;
                 // do the effective PCSC call
                 nuint Ret = SCardControl(hCard, HelperClass.CTL_CODE(49, 3400, 0, 0), null, reqLen, outBuffer, outLen, ref outLen);
                 myLogger.LogResult(ReturnValues.UIntRet(Ret));
@@ -810,8 +799,7 @@ namespace libPCSC.pcscWrapper
             myLogger.LogAsHex("CardHandle : ", hCard, LogLevel.Debug);
             // initialize buffers
             byte[] Buffer = new byte[2048];
-            nuint BufferLength = (nuint)2048;
-            nuint dwBytesReturned = (nuint)0;
+            nuint BufferLength = (nuint)Buffer.Length;
             // BufferLength is both the input capacity and the ref that receives the reply length.
             // After the call it holds the returned byte count, and zero bytes returns null.
             nuint Ret = SCardControl(hCard, CTLCODE, Command, CommandLength, Buffer, BufferLength, ref BufferLength);
@@ -820,8 +808,8 @@ namespace libPCSC.pcscWrapper
             {
                 return null;
             }
-            byte[] returnBuffer = new byte[(int)BufferLength.ToUInt32()];
-            for (int i = 0; i < BufferLength.ToUInt32(); i++)
+            byte[] returnBuffer = new byte[(int)BufferLength];
+            for (int i = 0; i < (int)BufferLength; i++)
             {
                 returnBuffer[i] = Buffer[i];
             }

@@ -22,7 +22,7 @@ namespace libPCSC.pcscWrapper
 
         public nuint GetProtocol()
         {
-            return (uint)0x02;
+            return (nuint)Protocols.T1;
         }
 
 
@@ -141,7 +141,7 @@ namespace libPCSC.pcscWrapper
                             }
                         }
                     }
-                    catch (Exception e) { }
+                    catch (Exception) { }
                 }
                 myLogger.Log("No compatible drive found!", LogLevel.Debug);
                 return false;
@@ -172,7 +172,7 @@ namespace libPCSC.pcscWrapper
                 // Every write covers the whole 512-byte block, padded with zeros, and goes through
                 // with write-through. The card sees one block-sized request per command, not a
                 // partly cached file.
-                using FileStream fs = new FileStream(sFile, FileMode.Open, FileAccess.Write, FileShare.Write, 512, (FileOptions)0x20000000 | FileOptions.WriteThrough);
+                using FileStream fs = new FileStream(sFile, FileMode.Open, FileAccess.Write, FileShare.Write, BLOCK_SIZE, (FileOptions)0x20000000 | FileOptions.WriteThrough);
                 fs.Write(bBlock, 0, bBlock.Length);
 				fs.Flush();
 				fs.Close();
@@ -184,7 +184,7 @@ namespace libPCSC.pcscWrapper
 		{
 			try
 			{
-                using FileStream fs = new FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.Read, 512, (FileOptions)0x20000000 | FileOptions.WriteThrough);
+                using FileStream fs = new FileStream(sFile, FileMode.Open, FileAccess.Read, FileShare.Read, BLOCK_SIZE, (FileOptions)0x20000000 | FileOptions.WriteThrough);
                 myLogger.Log("Now i'm reading", LogLevel.Debug);
                 if(fs != null)
                     myLogger.Log("Can read: " + fs.CanRead.ToString(), LogLevel.Debug);
@@ -206,7 +206,7 @@ namespace libPCSC.pcscWrapper
 
         public nuint IsValidContext(nuint hContext, nuint hCard)
         {
-            return (hContext);
+            return hContext;
         }
 
         private uint cardResponse()
@@ -398,7 +398,7 @@ namespace libPCSC.pcscWrapper
                 {
                     // A present card is reported as changed, present and in use, and both the
                     // current and the event state are set alike.
-                    r.dwCurrentState = r.dwEventState = (uint)(updateCard() ? (uint)(SCARD_STATE.CHANGED | SCARD_STATE.PRESENT | SCARD_STATE.INUSE) : (uint)(SCARD_STATE.EMPTY));
+                    r.dwCurrentState = r.dwEventState = (uint)(updateCard() ? SCARD_STATE.CHANGED | SCARD_STATE.PRESENT | SCARD_STATE.INUSE : SCARD_STATE.EMPTY);
                     r.szReader = myConfig.MyName;
                     r.rgbAtr = myConfig.MyATR;
                     r.cbAtr = (uint)r.rgbAtr.Length;
@@ -411,7 +411,7 @@ namespace libPCSC.pcscWrapper
                 READERSTATE32 r = new READERSTATE32();
                 if (hContext == myContextHandle && sReader == myConfig.MyName)
                 {
-                    uint myState = ((updateCard() ? (uint)(SCARD_STATE.CHANGED | SCARD_STATE.PRESENT | SCARD_STATE.INUSE) : (uint)(SCARD_STATE.EMPTY)));
+                    uint myState = (uint)(updateCard() ? SCARD_STATE.CHANGED | SCARD_STATE.PRESENT | SCARD_STATE.INUSE : SCARD_STATE.EMPTY);
                     r.dwEventState = myState;
                     r.dwCurrentState = myState;
                     
@@ -435,7 +435,7 @@ namespace libPCSC.pcscWrapper
                     byte[] bTemp = new byte[4];
                     bTemp[3] = 0x01;
                     writeBlock(StatusFile, bTemp);
-                    return (myCardHandle);
+                    return myCardHandle;
                 }
                 else
                     return (uint)Return_Codes.SCARD_E_NO_SMARTCARD;
@@ -458,7 +458,7 @@ namespace libPCSC.pcscWrapper
 			// Disconnect only checks the handle and leaves the card files untouched.
 			if (hCard == myCardHandle)
 			{
-				return (uint)Return_Codes.SCARD_S_SUCCESS; ;
+				return (uint)Return_Codes.SCARD_S_SUCCESS;
 			}
 			else
 				return (uint)Return_Codes.SCARD_E_UNKNOWN_CARD;
@@ -503,7 +503,7 @@ namespace libPCSC.pcscWrapper
                 bTemp[0] = HelperClass.HiByte(Command.Length + 2);
                 bTemp[1] = HelperClass.LoByte(Command.Length + 2);
                 Array.Copy(Command, 0, bTemp, 2, Command.Length);
-                uint ret = (uint)Return_Codes.SCARD_F_COMM_ERROR; ;
+                uint ret = (uint)Return_Codes.SCARD_F_COMM_ERROR;
 
                 myLogger.Log("Transmit[0] -> write", LogLevel.Debug);
                 if (writeBlock(DataFile, bTemp) == (uint)Return_Codes.SCARD_S_SUCCESS)
@@ -525,7 +525,7 @@ namespace libPCSC.pcscWrapper
 					// gives a two-byte answer. A header below two gives a negative array size and
 					// throws here, before the range check below runs.
 					bRes = new byte[(bTemp[0] << 8) + bTemp[1] - 2];
-                    if (bRes.Length < 2 || bRes.Length > 510)
+                    if (bRes.Length < 2 || bRes.Length > BLOCK_SIZE - 2)
                         return null;
                     Array.Copy(bTemp, 2, bRes, 0, bRes.Length);
                 }
