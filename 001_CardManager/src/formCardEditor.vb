@@ -407,7 +407,7 @@ Public Class formCardEditor
     Private Sub UpdateCardTable()
 
         Dim Row As CardTableRow
-        Dim LocalTest As String
+        Dim LocalName As String
         Dim LocalRuby As String
         Dim LocalSingle As Single
         Dim LocalShort As Short
@@ -424,12 +424,12 @@ Public Class formCardEditor
 
         Row.AttributeId = cbAttribute.SelectedValue
 
-        LocalTest = txtName.Text
-        Row.CardName = LocalTest
+        LocalName = txtName.Text
+        Row.CardName = LocalName
 
         LocalRuby = txtRuby.Text
         ' A blank reading falls back to the name.
-        If LocalRuby = "" Then LocalRuby = LocalTest
+        If LocalRuby = "" Then LocalRuby = LocalName
         Row.Phonetic = LocalRuby
 
         Row.Category = cbCategory.Text

@@ -38,7 +38,7 @@ Public Class formMain
         HideSkillFilter()
 
         ' InitializeComponent() 呼び出しの後で初期化を追加します。
-        Dim Stocks As New DataTable
+        Dim PresentNames As New DataTable
         Dim Grades As New DataTable
         Dim Presents As DataTable
         mCardList = New DataTable
@@ -69,7 +69,7 @@ Public Class formMain
                     Adapter.Fill(Grades)
 
                     Presents = LoadPresentList(Adapter, False)
-                    Stocks = LoadPresentNameList(Adapter)
+                    PresentNames = LoadPresentNameList(Adapter)
                 End Using
             End Using
             LoadCardList(Connection)
@@ -139,7 +139,7 @@ Public Class formMain
         End With
         With cbPresentName
             .DisplayMember = "Name"
-            .DataSource = Stocks.DefaultView
+            .DataSource = PresentNames.DefaultView
         End With
 
         ' The inserted row has a null Id, which gives the grid's attribute list an entry that
@@ -501,17 +501,17 @@ Public Class formMain
         ByVal LoadAll As Boolean _
     ) As DataTable
 
-        Dim DebugMessage As String
+        Dim CommandText As String
         Dim TargettedTable As New DataTable
 
         Try
-            DebugMessage = "SELECT * FROM PresentList"
+            CommandText = "SELECT * FROM PresentList"
             ' By default, rows flagged Deleted are left out. LoadAll brings them back for the
             ' "show all" view.
             If Not LoadAll Then
-                DebugMessage &= " WHERE Deleted=0"
+                CommandText &= " WHERE Deleted=0"
             End If
-            Adapter.SelectCommand.CommandText = DebugMessage & ";"
+            Adapter.SelectCommand.CommandText = CommandText & ";"
             Adapter.Fill(TargettedTable)
             Return TargettedTable
         Catch ex As Exception
@@ -949,7 +949,6 @@ Public Class formMain
     End Sub
 
     Private Sub AppendItem()
-        Dim currentAttribute As Integer = cbAttribute1.SelectedValue()
         Using dialog As New formCardEditor(Me)
             If dialog.ShowDialog() = Windows.Forms.DialogResult.OK AndAlso
                     mListChanged Then
@@ -1441,7 +1440,6 @@ Public Class formMain
         ' first and added back only for the Grade column.
         RemoveHandler e.Control.KeyPress, AddressOf GradeBox_KeyPress
         Dim Column As DataGridViewColumn = dgvPresentBox.CurrentCell.OwningColumn
-        Dim ImeMode As ImeMode = ImeMode.NoControl
         If Column Is pbcolName Then
             e.Control.ImeMode = ImeMode.Hiragana
         ElseIf Column Is pbcolGrade Then
@@ -1564,15 +1562,15 @@ Public Class formMain
             Dim Left As Int32 = lblSkillFilter.Left
             Dim Right As Int32 = Left + lblSkillFilter.Width - 1
             With e.Graphics
-                Using GrayPen As New Pen(SystemColors.ControlText)
-                .DrawLine(GrayPen, New Point(0, 0), New Point(Left, 0))
-                .DrawLine(GrayPen, New Point(Right, 0), New Point(Border, 0))
-                .DrawLine(GrayPen, New Point(Border, 0), New Point(Border, Bottom))
-                .DrawLine(GrayPen, New Point(Border, Bottom), New Point(0, Bottom))
-                .DrawLine(GrayPen, New Point(0, Bottom), New Point(0, 0))
+                Using BorderPen As New Pen(SystemColors.ControlText)
+                .DrawLine(BorderPen, New Point(0, 0), New Point(Left, 0))
+                .DrawLine(BorderPen, New Point(Right, 0), New Point(Border, 0))
+                .DrawLine(BorderPen, New Point(Border, 0), New Point(Border, Bottom))
+                .DrawLine(BorderPen, New Point(Border, Bottom), New Point(0, Bottom))
+                .DrawLine(BorderPen, New Point(0, Bottom), New Point(0, 0))
                 End Using
-                Using WhitePen As New Pen(SystemColors.ButtonShadow)
-                .DrawLine(WhitePen, New Point(Left, 0), New Point(Right, 0))
+                Using GapPen As New Pen(SystemColors.ButtonShadow)
+                .DrawLine(GapPen, New Point(Left, 0), New Point(Right, 0))
                 End Using
             End With
         End With
