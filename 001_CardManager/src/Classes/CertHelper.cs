@@ -657,8 +657,7 @@ namespace CardManager.Classes
                     return null;
                 }
 
-                X509Certificate2 certGen = new X509Certificate2(bCert);
-                return certGen;
+                return new X509Certificate2(bCert);
             }
             catch (Exception)
             {

@@ -87,7 +87,7 @@ public class Global
                 }
             }
         }
-        catch (Exception ex) { ReInit(); }
+        catch (Exception) { ReInit(); }
     }
 
     public static void ReInit()

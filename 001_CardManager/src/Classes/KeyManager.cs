@@ -131,14 +131,12 @@ namespace CardManager.Classes
 
 		public static RSAKeyData GetSecretfromPrivateKey(AsymmetricAlgorithm privateKey)
 		{
-			AsymmetricAlgorithm keyCopy = privateKey;
-
 			RSAKeyData data = new RSAKeyData();
 
 			XmlDocument xmldoc = new XmlDocument();
 			// ToXmlString(true) includes the private CRT parameters. It throws if the key cannot
 			// be exported.
-			xmldoc.LoadXml(keyCopy.ToXmlString(true));
+			xmldoc.LoadXml(privateKey.ToXmlString(true));
 
 			XmlNodeList xmlnodes = xmldoc.GetElementsByTagName("Modulus");
 			// The key size is the modulus byte length times 8. For example, a 256-byte modulus
@@ -358,8 +356,7 @@ namespace CardManager.Classes
 			CardResponse rKeys;
 			if (k.IsRSA)
 			{
-				RSAKeyData rsaKeyData = new RSAKeyData();
-				rsaKeyData = GetSecretfromCertificate(myP12);
+				RSAKeyData rsaKeyData = GetSecretfromCertificate(myP12);
 
 				if (k.RecordOriented)
 				{
@@ -384,8 +381,7 @@ namespace CardManager.Classes
 			}
 			else
 			{
-				ECCKeyData eccKeyData = new ECCKeyData();
-				eccKeyData = GetSecretfromCertificateECC(myP12, password);
+				ECCKeyData eccKeyData = GetSecretfromCertificateECC(myP12, password);
 				// KeySizeInBits of 0 is the failure marker returned by
 				// GetSecretfromCertificateECC.
 				if (eccKeyData.KeySizeInBits == 0)
@@ -513,8 +509,6 @@ namespace CardManager.Classes
 			string pub = rSACryptoServiceProvider.ToXmlString(true);
 			string priv = rSACryptoServiceProvider.ToXmlString(false);
 
-			KeyInfo k = new KeyInfo(false);
-
 			return null;
 		}
 
@@ -524,8 +518,6 @@ namespace CardManager.Classes
 		/// </summary>
 		public bool GenerateAndInsertRSA(KeyInfo kTarget, int keySize = 0)
 		{
-			KeyManager k = new KeyManager(MyCard);
-
 			RSACryptoServiceProvider rSACryptoServiceProvider = new RSACryptoServiceProvider((keySize == 0) ? kTarget.KeysizeinBitsRSA : keySize);
 
 			RSAKeyData keyData = GetSecretfromPrivateKey(rSACryptoServiceProvider);
@@ -651,7 +643,7 @@ namespace CardManager.Classes
 				// byte.
 				return ImportECC(kTarget, b, eCCAlgo, CryptoConfig.EncodeOID(eCCAlgo.Oid.Value).Skip(2).ToArray());
 			}
-			catch (Exception exc)
+			catch (Exception)
 			{
 				return false;
 			}
@@ -1183,7 +1175,7 @@ namespace CardManager.Classes
 
 			// The public file holds two records, the modulus and the padded exponent. Its size is
 			// 8 × 66 = 528.
-			FCP fcpPublic = MyCard.createRecordFCP((short)(8 * 66), (ushort)SBConvert.HexStringToInt(k.PublicKeyFile), 0x0102, 6, 0x00, (FileDescriptor)0x14, LifeCycleStatus.Initialisation, InternalFileType.EF, false, false, new ACL(new byte[] { 0x84, 0x01, 0xB2, 0x84, 0x01, 0xB3, 0x84, 0x01, 0xE4, 0x90, 0x00 }));
+			FCP fcpPublic = MyCard.createRecordFCP(8 * 66, (ushort)SBConvert.HexStringToInt(k.PublicKeyFile), 0x0102, 6, 0x00, (FileDescriptor)0x14, LifeCycleStatus.Initialisation, InternalFileType.EF, false, false, new ACL(new byte[] { 0x84, 0x01, 0xB2, 0x84, 0x01, 0xB3, 0x84, 0x01, 0xE4, 0x90, 0x00 }));
 			if ((retVal = MyCard.createFile(fcpPublic)).Success == false)
 			{
 				MyCard.EndTransaction();
@@ -1260,8 +1252,6 @@ namespace CardManager.Classes
 		/// </summary>
 		public static byte[] GetTCOS4PublicFromPublicKey(byte[] pubExpo, byte[] pubModulus)
 		{
-			List<byte> bl = new List<byte>();
-
 			byte[] tlvexpo = TLVObject.generateTLVObject(0x02, pubExpo);
 			byte[] tlvmod = TLVObject.generateTLVObject(0x02, pubModulus);
 
@@ -1403,8 +1393,7 @@ namespace CardManager.Classes
 			// For this key the public key is taken from the certificate, not from the key file.
 			if (kInfo.Name == "EF.C.ICC.QES")   // add Inhalt von Card Management-File, wenn nicht vorhanden hole aus Zertifikat
 			{
-				byte[] bPublicKeyFromCert = ReadPublicKeyFromCert(myCard, kInfo);
-				return bPublicKeyFromCert;
+				return ReadPublicKeyFromCert(myCard, kInfo);
 			}
 
 			byte[] bPublicKey = ReadPublicKeyData(myCard, kInfo);
@@ -1430,7 +1419,6 @@ namespace CardManager.Classes
 		/// </summary>
 		private static byte[] GetPublicKeyData(byte[] bPublic, bool isECC, bool bWithPaddingIndikator = true)
 		{
-			byte[] key;
 			if (isECC)
 			{
 				int i = 0;
@@ -1649,10 +1637,10 @@ namespace CardManager.Classes
 			return null;
 		}
 
-		public static byte[] ReadPublicKeyDataCurrent(SmartCard myCard, KeyInfo kInfo, int lenght)
+		public static byte[] ReadPublicKeyDataCurrent(SmartCard myCard, KeyInfo kInfo, int length)
 		{
 			// A non-zero length limits the read of a binary public key file to that many bytes.
-			return ReadPublicKeyData(myCard, kInfo.PublicKeyFile, kInfo.KeyType, kInfo.Aid, (kInfo.RecordOriented) ? kInfo.PublicKeyRecord : "", false, lenght);
+			return ReadPublicKeyData(myCard, kInfo.PublicKeyFile, kInfo.KeyType, kInfo.Aid, (kInfo.RecordOriented) ? kInfo.PublicKeyRecord : "", false, length);
 		}
 
 		public static byte[] ReadPublicKeyData(SmartCard myCard, KeyInfo kInfo, bool bSelectAID = true)
@@ -1690,8 +1678,7 @@ namespace CardManager.Classes
 							if (r.Success == false)
 								return null;
 
-								byte[] b = r.Response;
-							return b;
+							return r.Response;
 						}
 
 						byte[] bM = null;
@@ -1788,7 +1775,7 @@ namespace CardManager.Classes
 				else
 					bBKeyPublic = o.PublicKey;
 			}
-			catch (Exception exc)
+			catch (Exception)
 			{
 				return new CardResponse(0x00, 0x0000, null, "Invalid parameters!", "writeKeysStructuredFile");
 			}
@@ -1901,7 +1888,7 @@ namespace CardManager.Classes
 				iIdPublic = Convert.ToInt32(k.PublicKeyRecord);
 				bkeyPublic = r.PublicTLVTCOS4;
 			}
-			catch (Exception exc)
+			catch (Exception)
 			{
 				return new CardResponse(0x00, 0x0000, null, "Invalid parameters!", "writeKeysStructuredFile");
 			}
@@ -2072,7 +2059,7 @@ namespace CardManager.Classes
 			else if (bValue[0] == 0x82)   // Special ASN.1
 			{
 				iLenLength = 3;
-				return ((int)(bValue[1]) * 256) + bValue[2];
+				return (bValue[1] * 256) + bValue[2];
 			}
 			else
 			{

@@ -56,8 +56,8 @@ namespace CardManager.Classes
                     if (myCard.SelectMF().Success)
                     {
                         if (myCard.SelectApplicationbyFileID(new byte[] {
-                            (byte)0xdf,
-                            (byte)0x15}).Success)
+                            0xdf,
+                            0x15}).Success)
                         {
                             // The file is emptied before writing, so a new record that is shorter
                             // than the old one leaves no old bytes behind.
@@ -318,7 +318,7 @@ namespace CardManager.Classes
 
                     byte[] objtcosid = TLVObject.generateTLVObject(0x02, SBConvert.HexStringToByte(keyinfo.TCOSId));
 
-                    byte[] objversion1 = TLVObject.generateTLVObject(0x02, (byte)4);
+                    byte[] objversion1 = TLVObject.generateTLVObject(0x02, 4);
                     // When no subject key hash is present, an empty OCTET STRING is encoded in its
                     // place.
                     byte[] subjectkeyhash = keyinfo.SubjectKeyHash == null ? new byte[] { } : keyinfo.SubjectKeyHash;

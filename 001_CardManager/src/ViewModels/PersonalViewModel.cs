@@ -141,7 +141,7 @@ namespace CardManager.ViewModels
             bool isMsMiniDriver = false;
             if (GlobalIni.MyVersion != null)
             {
-                isMsMiniDriver = GlobalIni.MyVersion.ContainsAID("4D534350") || GlobalIni.MyVersion.ContainsAID("4D5343502056312E31") || GlobalIni.MyVersion.ContainsAID("D2760000030C01");
+                isMsMiniDriver = GlobalIni.MyVersion.ContainsAID(CSP.AIDCSP) || GlobalIni.MyVersion.ContainsAID(CSP.AIDCSP11) || GlobalIni.MyVersion.ContainsAID("D2760000030C01");
             }
             if (GlobalIni.MyCard != null)
             {
@@ -303,7 +303,7 @@ namespace CardManager.ViewModels
                 // Re-read on every refresh so the rows match the card's current container map.
                 MyZENREREXContainer = tcosVFS.readContainerInfo(card);
 
-                List<KeyIdAndAID> AllReadableKeyReeds = new List<KeyIdAndAID>();
+                List<KeyIdAndAID> AllReadableKeyDRecords = new List<KeyIdAndAID>();
                 if (MyKeys != null)
                 {
                     List<string> aids = new List<string>();
@@ -319,7 +319,7 @@ namespace CardManager.ViewModels
 
                     foreach (var aid in aids)
                     {
-                        AllReadableKeyReeds.AddRange(ReadKeyD(aid));
+                        AllReadableKeyDRecords.AddRange(ReadKeyD(aid));
                     }
 
                     // Keyreading ends here
@@ -332,7 +332,7 @@ namespace CardManager.ViewModels
                             // application's key records; keys of the excluded AID skip this check.
                             // A key that fails it gets no card access, keeps cert null, and its
                             // file flags are not touched here.
-                            if ((AllReadableKeyReeds.IndexOf(new KeyIdAndAID { aid = k.Aid, keyid = k.IdByte }) != -1) || (k.Aid == "D2760000030102"))
+                            if ((AllReadableKeyDRecords.IndexOf(new KeyIdAndAID { aid = k.Aid, keyid = k.IdByte }) != -1) || (k.Aid == "D2760000030102"))
                             {
                                 // On major version 4, a record-oriented key with a certificate
                                 // file other than "0000" has its certificate read as a single
@@ -1153,10 +1153,9 @@ namespace CardManager.ViewModels
                 // decided above.
                 if (GlobalIni.MyCard.IsSignatureCard2 || GlobalIni.MyCard.IsSignatureCard3)
                 {
-                    bool dummy = false;
-                    entrySetDefault = dummy;
-                    entryDeregistrieren = dummy;
-                    entryRegistrieren = dummy;
+                    entrySetDefault = false;
+                    entryDeregistrieren = false;
+                    entryRegistrieren = false;
                 }
             }
 

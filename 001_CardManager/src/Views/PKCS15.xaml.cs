@@ -234,7 +234,7 @@ public partial class PKCS15 : BasePage
         var listView = new DataGrid()
         {
             Style = dataGridStyle as Style,
-            ItemsSource = Model.PKCS15KeyListItems as IList,
+            ItemsSource = Model.PKCS15KeyListItems,
         };
 
         listView.Columns.Add(new DataGridColumn
@@ -331,7 +331,7 @@ public partial class PKCS15 : BasePage
         var listView = new DataGrid()
         {
             Style = dataGridStyle as Style,
-            ItemsSource = Model.PKCS15CertificateListItems as IList,
+            ItemsSource = Model.PKCS15CertificateListItems,
         };
 
         listView.Columns.Add(new DataGridColumn
@@ -451,7 +451,7 @@ public partial class PKCS15 : BasePage
         var listView = new DataGrid()
         {
             Style = dataGridStyle as Style,
-            ItemsSource = Model.PKCS15PinListItems as IList,
+            ItemsSource = Model.PKCS15PinListItems,
         };
 
         listView.Columns.Add(new DataGridColumn
@@ -575,7 +575,7 @@ public partial class PKCS15 : BasePage
         var listView = new DataGrid()
         {
             Style = dataGridStyle as Style,
-            ItemsSource = Model.PKCS15TokenInfoListItems as IList,
+            ItemsSource = Model.PKCS15TokenInfoListItems,
         };
 
         listView.Columns.Add(new DataGridColumn

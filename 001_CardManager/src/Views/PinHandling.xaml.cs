@@ -1031,7 +1031,7 @@ public partial class PinHandling : BasePage
         // The translate extension is resolved once here into a binding, so labels follow later
         // language changes through that binding rather than keeping a fixed string.
         static BindingBase Translate (string name) =>
-            ((IMarkupExtension<BindingBase>) new TranslateExtension { Name = name }).ProvideValue (null!);
+            new TranslateExtension { Name = name }.ProvideValue (null!);
 
         // Passing 0 for rows or columns leaves that definition collection empty, and the grid
         // then uses its implicit single row or column.

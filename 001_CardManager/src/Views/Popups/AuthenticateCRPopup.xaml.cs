@@ -125,13 +125,13 @@ public partial class AuthenticateCRPopup : BasePopup
     void Entry_Focused(object sender, FocusEventArgs e)
     {
         Application.Current.Resources.TryGetValue("EntryBorderFocused", out var v);
-        ((Border)((VisualElement)e.VisualElement).Parent).Style = v as Style;
+        ((Border)e.VisualElement.Parent).Style = v as Style;
     }
 
     void Entry_Unfocused(object sender, FocusEventArgs e)
     {
         Application.Current.Resources.TryGetValue("EntryBorder", out var v);
-        ((Border)((VisualElement)e.VisualElement).Parent).Style = v as Style;
+        ((Border)e.VisualElement.Parent).Style = v as Style;
     }
 
     private void Loaded(object sender, EventArgs e)

@@ -44,7 +44,7 @@ public partial class ChangePinPopup : BasePopup
                 return;
             }
 
-            PinRuleReturnValue ruleResult = new PinRuleReturnValue(null, PinVerifyReturn.UnknownError);
+            PinRuleReturnValue ruleResult;
             // The new PIN is checked against the card's PIN rules before anything is sent. Only Success
             // reaches the card, so a rule failure costs no retry counter.
             PinVerifyReturn verifyResult = Model.DoPinVerify(HelperClass.StringToHexValues(newPin), out ruleResult);

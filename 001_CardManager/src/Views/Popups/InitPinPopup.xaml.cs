@@ -34,7 +34,7 @@ public partial class InitPinPopup :BasePopup
     private void ButtonOk_Clicked(object sender, EventArgs e)
     { 
 
-        var tmp = new PinPopupReturn();
+        var result = new PinPopupReturn();
 
         if ((Model.GlobalIni.MyCard != null) && (Model.GlobalIni.MyCard.Connected))
         {
@@ -48,11 +48,11 @@ public partial class InitPinPopup :BasePopup
             // MaxLen is already capped by the entries' MaxLength.
             if ((p1 == null) || (p1.Length < Model.SelectedPin.MinLen) || (p1 != p2)) { return; }
 
-            PinRuleReturnValue dummy = new PinRuleReturnValue(null, PinVerifyReturn.UnknownError);
+            PinRuleReturnValue ruleResult;
             // The rule check runs before the card is touched; any outcome other than Success
             // closes with PinVerifyError and sends no command.
-            var VerifyResult = Model.DoPinVerify(HelperClass.StringToHexValues(p1), out dummy);
-            tmp.Rule = dummy;
+            var VerifyResult = Model.DoPinVerify(HelperClass.StringToHexValues(p1), out ruleResult);
+            result.Rule = ruleResult;
 
             switch (VerifyResult)
             {
@@ -78,29 +78,28 @@ public partial class InitPinPopup :BasePopup
 
                     // The status word is kept as four hex digits so the caller can show it
                     // whatever the outcome.
-                    tmp.Message = r.SW.ToString("X4");
+                    result.Message = r.SW.ToString("X4");
 
                     if (r.Success)
                     {
 
-                        tmp.Login = LoginReturn.LoggedIn;
+                        result.Login = LoginReturn.LoggedIn;
 
                     } else
                     {
-                        // These decimal status words are 0x63C2, 0x63C1, 0x63C0 and 0x6983; the
-                        // first three carry the tries left in the low nibble. Any other failure
-                        // maps to the generic WrongTry.
-                        if (r.SW == 25538) { tmp.Login = LoginReturn.WrongTry_2_left; }
-                        else if (r.SW == 25537) { tmp.Login = LoginReturn.WrongTry_1_left; }
-                        else if (r.SW == 25536) { tmp.Login = LoginReturn.WrongTry_0_left; }
-                        else if (r.SW == 27011) { tmp.Login = LoginReturn.Locked; }
-                        else tmp.Login = LoginReturn.WrongTry;
+                        // 63C2, 63C1 and 63C0 carry the tries left in the low nibble. Any other
+                        // failure maps to the generic WrongTry.
+                        if (r.SW == 0x63C2) { result.Login = LoginReturn.WrongTry_2_left; }
+                        else if (r.SW == 0x63C1) { result.Login = LoginReturn.WrongTry_1_left; }
+                        else if (r.SW == 0x63C0) { result.Login = LoginReturn.WrongTry_0_left; }
+                        else if (r.SW == 0x6983) { result.Login = LoginReturn.Locked; }
+                        else result.Login = LoginReturn.WrongTry;
 
                     }
 
                     break;
                 default:
-                    tmp.Login = LoginReturn.PinVerifyError;
+                    result.Login = LoginReturn.PinVerifyError;
                     break;
             }
 
@@ -109,18 +108,18 @@ public partial class InitPinPopup :BasePopup
         {
             // With no card or a lost connection the dialog still closes, so the caller always gets
             // a result.
-            tmp.Login = LoginReturn.ConnError;
+            result.Login = LoginReturn.ConnError;
         }
 
-        Close(tmp);
+        Close(result);
     }
 
     private void ButtonCancel_Clicked(object sender, EventArgs e)
     {
-        PinPopupReturn tmp = new PinPopupReturn();
+        PinPopupReturn result = new PinPopupReturn();
         
-        tmp.Login = LoginReturn.Cancelled;
-        Close(tmp);
+        result.Login = LoginReturn.Cancelled;
+        Close(result);
     }
 
     private void Entry_Focused(object sender, FocusEventArgs e)

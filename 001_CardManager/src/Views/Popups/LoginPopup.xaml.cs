@@ -68,12 +68,12 @@ public partial class LoginPopup : BasePopup
 
     private void Entry_Focused(object sender, FocusEventArgs e)
     {
-        (((Border)((Element)e.VisualElement).Parent)).Style = Application.Current.Resources.TryGetValue("EntryBorderFocused", out var st) ? st as Style : null;
+        ((Border)e.VisualElement.Parent).Style = Application.Current.Resources.TryGetValue("EntryBorderFocused", out var st) ? st as Style : null;
     }
 
     private void Entry_Unfocused(object sender, FocusEventArgs e)
     {
-        (((Border)((Element)e.VisualElement).Parent)).Style = Application.Current.Resources.TryGetValue("EntryBorder", out var st) ? st as Style : null;
+        ((Border)e.VisualElement.Parent).Style = Application.Current.Resources.TryGetValue("EntryBorder", out var st) ? st as Style : null;
     }
 
     private void Loaded(object sender, EventArgs e)

@@ -775,13 +775,13 @@ public partial class RequestPopup : BasePopup
 		int iKeysize;
 		if (isECCKey == true)
 		{
-			iKeysize = (int)KeyInfo.KeysizeinBitsECC;
+			iKeysize = KeyInfo.KeysizeinBitsECC;
 		}
 		else
 		{
 			// The RSA size is stored in bits, and padding needs bytes. For example, 2048 / 8 =
 			// 256. ECC keeps its bit size, but SignRequestECC does not use it.
-			iKeysize = (int)KeyInfo.KeysizeinBitsRSA / 8;
+			iKeysize = KeyInfo.KeysizeinBitsRSA / 8;
 		}
 
 		// A signature-card login is needed only for PIN reference 81 on the two signature card

@@ -60,7 +60,7 @@ public partial class ResetPinPopup : BasePopup
             }
 
 
-            libSmartCard.Utility.PinRuleReturnValue PinRuleReturn = new ();
+            libSmartCard.Utility.PinRuleReturnValue PinRuleReturn;
             // The new PIN is checked against the PIN rules before the card is contacted; only Success
             // reaches resetPin, and any other result is reported as PinVerifyError
             // without sending anything.
@@ -132,13 +132,13 @@ public partial class ResetPinPopup : BasePopup
     {
         // Assumes every entry sits directly inside a Border; the cast fails otherwise.
         App.Current.Resources.TryGetValue("EntryBorderFocused", out var _Style);
-        ((Border)(((Element)e.VisualElement).Parent)).Style = _Style as Style;
+        ((Border)e.VisualElement.Parent).Style = _Style as Style;
     }
 
     private void Entry_Unfocused(object? sender, FocusEventArgs e)
     {
         App.Current.Resources.TryGetValue("EntryBorder", out var _Style);
-        ((Border)(((Element)e.VisualElement).Parent)).Style = _Style as Style;
+        ((Border)e.VisualElement.Parent).Style = _Style as Style;
     }
 
     private void Loaded(object? sender, EventArgs e)
