@@ -1277,13 +1277,13 @@ namespace CardManager.Classes
 					t = new TLVObject(key);
 					if (t.hasSubObject(0x03))
 					{
-						byte[] f6 = t.getSubObject(0x03).Value;
+						byte[] bitString = t.getSubObject(0x03).Value;
 						// A leading 0 is the BIT STRING unused-bits byte, and it is stripped to
 						// return the bare point.
-						if (f6[0] == 0)
-							return f6.Skip(1).ToArray();
+						if (bitString[0] == 0)
+							return bitString.Skip(1).ToArray();
 
-						return f6;
+						return bitString;
 					}
 				}
 				else

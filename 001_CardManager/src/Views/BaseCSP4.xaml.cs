@@ -1122,9 +1122,8 @@ public partial class BaseCSP4 : BasePage
             // Clears any row still highlighted from an earlier click before marking this one.
             foreach (var tableRow in Model.MapFile.ContainerData)
                 tableRow.RowColor = defaultColor; // Reset all rows to default color
-            Application.Current.Resources.TryGetValue("Primary", out object tmp);
-            var color3 = (tmp as Color);
-            container.RowColor = color3; // Change color of the touched row
+            Application.Current.Resources.TryGetValue("Primary", out object primary);
+            container.RowColor = primary as Color; // Change color of the touched row
 #if WINDOWS
             var nativeView = ((button.Handler as Microsoft.Maui.Handlers.ViewHandler).PlatformView as Microsoft.UI.Xaml.FrameworkElement);
             // A new Closed handler is added on every click and none is ever removed, so each old
