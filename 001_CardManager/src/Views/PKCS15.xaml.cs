@@ -4,7 +4,6 @@ using CommunityToolkit.Maui.Views;
 using libSmartCard;
 using System.Security.Cryptography.X509Certificates;
 using UraniumUI.Material.Controls;
-using System.Collections;
 using CardManager.Classes;
 
 namespace CardManager.Views;
